@@ -1,0 +1,7 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace LURITSWCFServiceTest
+    
+End Namespace

@@ -1,0 +1,484 @@
+Imports System.Xml
+Imports SASAMSInterfaceHelpers
+Imports System.Data.SqlClient
+Imports System.Data.OleDb
+Imports System.ServiceModel
+Imports System.IO
+Imports System.Xml.XPath
+Partial Public Class SASamsInterfaceProcessor
+
+
+    ''' <summary>
+    ''' Reads every type 2 record in the loaded learner XML and inserts one Learner_Info row per
+    ''' record. A file whose record lookup returns Nothing is moved to the errors folder before
+    ''' anything is written.
+    ''' </summary>
+    Private Sub ImportLearnerRecords(ByVal foundFile As String)
+
+        ' examine the incoming learner file and synchronise what we find there into our System
+        ' ----------------- first variable setup
+
+        Dim nodeLst As XmlNodeList
+        Dim tmp As Object
+        Dim todaysDate As Date
+        Dim extracurriculars As OleDbCommand
+        Dim recCount As Integer
+        ' Taken once, so every row imported from this file gets the same TSDateLastUpdate.
+        todaysDate = Date.Now
+
+        ' ----------------- then database setup
+        da.InsertCommand = New OleDbCommand("" _
+           & "insert into Learner_Info " _
+           & "(LuritsNumber,SName,FName,SecondName,ThirdName,Citizenship,IDNo,NameDiacritics,BirthDate,Race,Gender" _
+           & ",Address1,Address2,Address3,AddressCode,DeceasedParent,PreviousPlacementofSchool,PreviousSchoolProvince,CountryResidence,FirstProvince,PreviousPlacementofSchool" _
+           & ",Boarder,SGRegister,SGReceive,PSNP,LSENDisabilities,HomeLanguage,OtherHomeLanguag,InstructionLanguage,OtherTeachingLanguage" _
+           & ",PreferredLanguage,OtherPreferredLanguage,TheDate,AccessionNo,Grade,LSENStatus,OtherLanguage" _
+           & ",TSSentFileName,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@LearnerNumber" _
+           & ",@LearnerSurname,@LearnerName1,@LearnerName2,@LearnerName3,@ImmigrantID,@NationalIDNo,@NameDiacriticsID,@BirthDate,@PopulationGroupID,@GenderID" _
+           & ",@Address1,@Suburb,@TownCityID,@PostalCode,@OrphanID,@AtSchoolLastYearID,@PreviousProvinceID,@OtherCountryID,@FirstProvinceID" _
+           & ",@PrePrimaryProgrammeID,@BoarderID,@SocialGrantRegisterID,@SocialGrantReceiveID,@NutritionProgrammeID,@BarriersToLearningID,@HomeLanguageID" _
+           & ",@OtherHomeLanguage,@LanguageTeachingLearningID,@OtherTeachingLanguage,@PreferredLanguageID,@OtherPreferredLanguage,@DateRegistered" _
+           & ",@AccessionNo,@GradeID,@SNEStatusID,@OtherLanguage" _
+           & ",@TSSentFileName,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)" _
+           & "", Me.dbConnection)
+
+
+        ' ----------------- now do the actual syncing of our file
+        Dim Record2Lst As XmlNodeList
+        ' Only a Nothing result counts as an invalid file. An empty list just skips the loop,
+        ' inserts nothing and leaves the file in the receiving folder.
+        Record2Lst = xmlp.getAnyNodeSet("//Record[@type=""2""]")
+        If Record2Lst Is Nothing Then
+            ' an invalid file issue here  - move this one to the error folder and abort this file
+            My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
+            ' This leaves before any insert, so nothing from an invalid file reaches the database.
+            Exit Sub
+        End If
+        ' OleDb ignores parameter names and binds by position. Each Parameters.Add below must stay
+        ' in the same order as the VALUES placeholders, or the values land in the wrong columns.
+        For Each MyType2Record As XmlElement In Record2Lst
+            AddNodeAsParam(da.InsertCommand, "@LearnerNumber", "./LearnerNumber", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerSurname", "./LearnerSurname", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName1", "./LearnerName1", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName2", "./LearnerName2", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName3", "./LearnerName3", MyType2Record, OleDb.OleDbType.VarChar)
+            ' Any code other than "1", including a missing one, is stored as "SA Citizen".
+            tmp = xmlp.getAnyNodeValueInNodeSet("./ImmigrantID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = "SA Citizen"
+                Case "1"
+                    tmp = "Immigrant"
+                Case Else
+                    tmp = "SA Citizen"
+            End Select
+            da.InsertCommand.Parameters.Add("@ImmigrantID", OleDbType.VarChar).Value = tmp
+
+            AddNodeAsParam(da.InsertCommand, "@NationalIDNo", "./NationalIDNo", MyType2Record, OleDb.OleDbType.VarChar)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./NameDiacriticsID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = "N"
+                Case "1"
+                    tmp = "Y"
+                Case Else
+                    tmp = "N"
+            End Select
+            da.InsertCommand.Parameters.Add("@NameDiacriticsID", OleDbType.VarChar).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@BirthDate", "./BirthDate", MyType2Record, OleDb.OleDbType.Date)
+            ' An unknown or missing population group is stored as a database null, not as text.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PopulationGroupID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = "African/Black"
+                Case "2"
+                    tmp = "Coloured"
+                Case "3"
+                    tmp = "Asian/Indian"
+                Case "4"
+                    tmp = "White"
+                Case Else
+                    tmp = Convert.DBNull
+            End Select
+            da.InsertCommand.Parameters.Add("@PopulationGroupID", OleDbType.VarChar).Value = tmp
+            tmp = xmlp.getAnyNodeValueInNodeSet("./GenderID", MyType2Record)
+            ' records "1" "2"
+            Select Case tmp
+                Case "1"
+                    tmp = "Male"
+                Case "2"
+                    tmp = "Female"
+                Case Else
+                    tmp = Convert.DBNull
+            End Select
+            da.InsertCommand.Parameters.Add("@GenderID", OleDbType.VarChar).Value = tmp
+            ' Street number and street name are joined with one space, so "12" and "Main Rd"
+            ' become "12 Main Rd". If both parts are missing, the space is still stored.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./StreetNo", MyType2Record) & " " & xmlp.getAnyNodeValueInNodeSet("./StreetName", MyType2Record)
+            da.InsertCommand.Parameters.Add("@Address1", OleDbType.VarChar).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@Suburb", "./Suburb", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@TownCityID", "./TownCityID", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@PostalCode", "./PostalCode", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OrphanID", "./OrphanID", MyType2Record, OleDb.OleDbType.VarChar)
+
+
+            ' "0" becomes "2" and every other value, including a missing one, becomes "1". The
+            ' result goes into a text column.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./AtSchoolLastYearID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = "2"
+                Case Else
+                    tmp = "1"
+            End Select
+            'This is where a boolean value is required in a text field.
+            da.InsertCommand.Parameters.Add("@AtSchoolLastYearID", OleDbType.VarChar).Value = tmp
+
+            ' Codes 1 to 9 and 99 become province names. Any other value is stored as null.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PreviousProvinceID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = "Western Cape"
+                Case "2"
+                    tmp = "Eastern Cape"
+                Case "3"
+                    tmp = "Northern Cape"
+                Case "4"
+                    tmp = "Free State"
+                Case "5"
+                    tmp = "KwaZulu Natal"
+                Case "6"
+                    tmp = "North West"
+                Case "7"
+                    tmp = "Gauteng"
+                Case "8"
+                    tmp = "Mpumalanga"
+                Case "9"
+                    tmp = "Limpopo"
+                Case "99"
+                    tmp = "National"
+                Case Else
+                    tmp = Convert.DBNull
+            End Select
+            da.InsertCommand.Parameters.Add("@PreviousProvinceID", OleDbType.VarChar).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@OtherCountryID", "./OtherCountryID", MyType2Record, OleDb.OleDbType.Date)
+
+            ' The flag is inverted, so "1" becomes "0" and "0" becomes "1". A missing or unknown
+            ' value becomes "1".
+            tmp = xmlp.getAnyNodeValueInNodeSet("./FirstProvinceID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = "0"
+                Case "0"
+                    tmp = "1"
+                Case Else
+                    tmp = "1" 'Defaults to yes.
+            End Select
+            da.InsertCommand.Parameters.Add("@FirstProvinceID", OleDbType.VarChar).Value = tmp
+
+            ' The scale is reversed, so 3 becomes 1 and 1 becomes 3, while 2 stays 2. Anything
+            ' else is stored as null.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PrePrimaryProgrammeID", MyType2Record)
+            Select Case tmp
+                Case "3"
+                    tmp = "1"
+                Case "2"
+                    tmp = "2"
+                Case "1"
+                    tmp = "3"
+                Case Else
+                    tmp = Convert.DBNull
+            End Select
+            da.InsertCommand.Parameters.Add("@PrePrimaryProgrammeID", OleDbType.VarChar).Value = tmp
+
+            ' Only "1" gives a boarder. "3" and all other values give "0".
+            tmp = xmlp.getAnyNodeValueInNodeSet("./BoarderID", MyType2Record)
+            Select Case tmp
+                Case "3"
+                    tmp = "0"
+                Case "1"
+                    tmp = "1"
+                Case Else
+                    tmp = "0"
+            End Select
+            da.InsertCommand.Parameters.Add("@BoarderID", OleDbType.VarChar).Value = tmp
+            ' An unknown or missing code is stored as "0" rather than null.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantRegisterID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = 0
+                Case "1"
+                    tmp = 1
+                Case Else
+                    tmp = "0"
+            End Select
+            da.InsertCommand.Parameters.Add("@SocialGrantRegisterID", OleDbType.VarChar).Value = tmp
+            ' Only "0" and "1" give a value here. Anything else is stored as null in the integer
+            ' column.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantReceiveID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = 0
+                Case "1"
+                    tmp = 1
+                Case "0"
+                    tmp = 2
+                Case Else
+                    tmp = DBNull.Value
+            End Select
+            da.InsertCommand.Parameters.Add("@SocialGrantReceiveID", OleDbType.Integer).Value = tmp
+            tmp = xmlp.getAnyNodeValueInNodeSet("./NutritionProgrammeID", MyType2Record)
+            Select Case tmp
+                Case "0"
+                    tmp = 0
+                Case "1"
+                    tmp = 1
+                Case "0"
+                    tmp = 2
+                Case Else
+                    tmp = DBNull.Value
+            End Select
+            da.InsertCommand.Parameters.Add("@NutritionProgrammeID", OleDbType.Integer).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@BarriersToLearningID", "./BarriersToLearningID", MyType2Record, OleDb.OleDbType.VarChar)
+            ' The source language codes are renumbered to local IDs, for example 5 becomes 4, 4
+            ' becomes 8 and 6 becomes 11, while 12 and 13 keep their number. Unknown codes fall
+            ' back to 13. The same table is used for teaching and preferred language, so a change
+            ' here must be made in all three places.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./HomeLanguageID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = 1
+                Case "2"
+                    tmp = 2
+                Case "3"
+                    tmp = 3
+                Case "5"
+                    tmp = 4
+                Case "9"
+                    tmp = 5
+                Case "10"
+                    tmp = 6
+                Case "11"
+                    tmp = 7
+                Case "4"
+                    tmp = 8
+                Case "8"
+                    tmp = 9
+                Case "7"
+                    tmp = 10
+                Case "6"
+                    tmp = 11
+                Case "12"
+                    tmp = 12
+                Case "13"
+                    tmp = 13
+                Case Else
+                    tmp = 13
+            End Select
+            da.InsertCommand.Parameters.Add("@HomeLanguageID", OleDbType.Integer).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@OtherHomeLanguage", "./OtherHomeLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./LanguageTeachingLearningID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = 1
+                Case "2"
+                    tmp = 2
+                Case "3"
+                    tmp = 3
+                Case "5"
+                    tmp = 4
+                Case "9"
+                    tmp = 5
+                Case "10"
+                    tmp = 6
+                Case "11"
+                    tmp = 7
+                Case "4"
+                    tmp = 8
+                Case "8"
+                    tmp = 9
+                Case "7"
+                    tmp = 10
+                Case "6"
+                    tmp = 11
+                Case "12"
+                    tmp = 12
+                Case "13"
+                    tmp = 13
+                Case Else
+                    tmp = 13
+
+            End Select
+            da.InsertCommand.Parameters.Add("@LanguageTeachingLearningID", OleDbType.Integer).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@OtherTeachingLanguage", "./OtherTeachingLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PreferredLanguageID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = 1
+                Case "2"
+                    tmp = 2
+                Case "3"
+                    tmp = 3
+                Case "5"
+                    tmp = 4
+                Case "9"
+                    tmp = 5
+                Case "10"
+                    tmp = 6
+                Case "11"
+                    tmp = 7
+                Case "4"
+                    tmp = 8
+                Case "8"
+                    tmp = 9
+                Case "7"
+                    tmp = 10
+                Case "6"
+                    tmp = 11
+                Case "12"
+                    tmp = 12
+                Case "13"
+                    tmp = 13
+                Case Else
+                    tmp = 13
+            End Select
+            da.InsertCommand.Parameters.Add("@PreferredLanguageID", OleDbType.Integer).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@OtherPreferredLanguage", "./OtherPreferredLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@DateRegistered", "./DateRegistered", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@AccessionNo", "./AccessionNo", MyType2Record, OleDb.OleDbType.VarChar)
+
+            ' The local grade is the source code minus 2, so 1 becomes -1, 2 becomes 0 and 14
+            ' becomes 12. Codes outside 1 to 14 are stored as null.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./GradeID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = -1
+                Case "2"
+                    tmp = 0
+                Case "3"
+                    tmp = 1
+                Case "4"
+                    tmp = 2
+                Case "5"
+                    tmp = 3
+                Case "6"
+                    tmp = 4
+                Case "7"
+                    tmp = 5
+                Case "8"
+                    tmp = 6
+                Case "9"
+                    tmp = 7
+                Case "10"
+                    tmp = 8
+                Case "11"
+                    tmp = 9
+                Case "12"
+                    tmp = 10
+                Case "13"
+                    tmp = 11
+                Case "14"
+                    tmp = 12
+                Case Else
+                    tmp = DBNull.Value
+            End Select
+            da.InsertCommand.Parameters.Add("@GradeID", OleDbType.Integer).Value = tmp
+
+            ' Codes 2 and 3 swap places, while 1 and 4 stay the same. Anything else is stored as
+            ' null.
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SNEStatusID", MyType2Record)
+            Select Case tmp
+                Case "1"
+                    tmp = 1
+                Case "3"
+                    tmp = 2
+                Case "2"
+                    tmp = 3
+                Case "4"
+                    tmp = 4
+                Case Else
+                    tmp = DBNull.Value
+            End Select
+            da.InsertCommand.Parameters.Add("@SNEStatusID", OleDbType.Integer).Value = tmp
+            AddNodeAsParam(da.InsertCommand, "@OtherLanguage", "./OtherLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+
+            ' These audit fields are fixed for every imported row and do not depend on the file
+            ' contents.
+            da.InsertCommand.Parameters.Add("@TSSentFileName", OleDbType.VarWChar).Value = ""
+            da.InsertCommand.Parameters.Add("@TSStatusFlag", OleDbType.Integer).Value = 3
+            da.InsertCommand.Parameters.Add("@TSDateLastUpdate", OleDbType.Date).Value = todaysDate
+            da.InsertCommand.Parameters.Add("@TSLastUpdatedBy", OleDbType.VarWChar).Value = "Lurits Learner Import function"
+
+            da.InsertCommand.ExecuteNonQuery()
+            ' The same command object is reused for every record. Clearing the parameters here
+            ' stops the next record's values from being appended after this record's, which would
+            ' shift every position.
+            da.InsertCommand.Parameters.Clear()
+
+            Dim curElem As XmlElement
+            ' no external fields needed for the extra mural stuff
+            ' but we do need the ID of the new person
+            nodeLst = MyType2Record.SelectNodes("../../LearnerActivity/Record/ExtraCurricularActivitiesID")
+            If nodeLst.Count > 0 Then
+                ' The new learner's key is taken as the highest ID straight after the insert. This
+                ' depends on IDs increasing and on no other insert into Learner_Info happening in
+                ' between.
+                getRows("select max(ID) from learner_info")
+                tmp = ds.Tables(0).Rows(0).Item(0).ToString
+                If OldTableExists() Then
+                    ' The parameters below are added in placeholder order. Their position in the
+                    ' collection is what the activity ID indexes into, so the order must not
+                    ' change.
+                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,,Boxing,,Chess,,Cricket,,Dance,,DebatingSociety,,Drama,,DrumMajorettes,,Hockey,,Karate,,Music,,Netball,,Rugby,,Soccer,,Softball,,Tennis,,VisualArt,,Volleyball,,WaterSports,,@Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
+                    ' Every activity starts as "No", and only the IDs found in the file are
+                    ' switched on.
+                    extracurriculars.Parameters.AddWithValue("@Athletics", "No")
+                    extracurriculars.Parameters.AddWithValue("@Boxing", "No")
+                    extracurriculars.Parameters.AddWithValue("@Chess", "No")
+                    extracurriculars.Parameters.AddWithValue("@Cricket", "No")
+                    extracurriculars.Parameters.AddWithValue("@Dance", "No")
+                    extracurriculars.Parameters.AddWithValue("@DebatingSociety", "No")
+                    extracurriculars.Parameters.AddWithValue("@Drama", "No")
+                    extracurriculars.Parameters.AddWithValue("@DrumMajorettes", "No")
+                    extracurriculars.Parameters.AddWithValue("@Hockey", "No")
+                    extracurriculars.Parameters.AddWithValue("@Karate", "No")
+                    extracurriculars.Parameters.AddWithValue("@Music", "No")
+                    extracurriculars.Parameters.AddWithValue("@Netball", "No")
+                    extracurriculars.Parameters.AddWithValue("@Rugby", "No")
+                    extracurriculars.Parameters.AddWithValue("@Soccer", "No")
+                    extracurriculars.Parameters.AddWithValue("@Softball", "No")
+                    extracurriculars.Parameters.AddWithValue("@Tennis", "No")
+                    extracurriculars.Parameters.AddWithValue("@VisualArt", "No")
+                    extracurriculars.Parameters.AddWithValue("@Volleyball", "No")
+                    extracurriculars.Parameters.AddWithValue("@WaterSports", "No")
+                    extracurriculars.Parameters.AddWithValue("@Other", "No")
+                    ' Each activity node holds a number, and the loop handles one number per node.
+                    For Each curElem In nodeLst
+                        tmp = curElem.InnerText.Trim()
+
+
+                        Try
+                            ' Activity IDs are 1-based while parameter positions are 0-based. ID 1
+                            ' selects @Athletics and ID 20 selects @Other.
+                            recCount = Integer.Parse(tmp)
+                            recCount -= 1
+                        Catch ex As Exception
+                            ' A value that does not parse as an integer is skipped, and the
+                            ' remaining activities are still processed.
+                            Continue For
+                        End Try
+
+                        extracurriculars.Parameters.Item(recCount).Value = "yes"
+                    Next
+
+                End If
+            End If
+
+        Next
+        ' The insert command is disposed only once, after the loop has handled every record of the
+        ' file.
+        da.InsertCommand.Dispose()
+    End Sub
+
+End Class
