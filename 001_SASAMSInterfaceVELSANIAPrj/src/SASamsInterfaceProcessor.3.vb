@@ -130,6 +130,9 @@ Partial Public Class SASamsInterfaceProcessor
   '
   '----------------------------------------------------------------------------------------------------------
 
+  Private Sub getSchoolDatabaseData()
+  End Sub
+
   Private Sub setSchoolDatabaseData()
     ' writes the system data attributes of the current emis number back into the data section
     ' of the system interface database

@@ -23,7 +23,7 @@ Public Class SASamsInterfaceXMLProcessor
     ''' <param name="attributeValue">Value for the attribute (can be null)</param>
     ''' <param name="nodeValue">Value for the node (can be null)</param>
     ''' <returns>Child element added to the parent </returns>
-    Public Function addChildOfRoot(ByVal childName As String, ByVal attributeName As String, ByVal attributeValue As Object, ByVal nodeValue As Object) As XmlElement
+    Public Function addChildOfRoot(ByVal childName As String, Optional ByVal attributeName As String = Nothing, Optional ByVal attributeValue As Object = Nothing, Optional ByVal nodeValue As Object = Nothing) As XmlElement
         If (Not childName = Nothing) Then
             xmlChild = xmlDocument.CreateElement(childName)
 
@@ -49,7 +49,7 @@ Public Class SASamsInterfaceXMLProcessor
 
     End Function
 
-    Public Function addChildOfChild(ByVal xmlChild As XmlElement, ByVal childName As String, ByVal attributeName As String, ByVal attributeValue As Object, ByVal nodeValue As Object) As XmlElement
+    Public Function addChildOfChild(ByVal xmlChild As XmlElement, ByVal childName As String, Optional ByVal attributeName As String = Nothing, Optional ByVal attributeValue As Object = Nothing, Optional ByVal nodeValue As Object = Nothing) As XmlElement
 
         If (Not childName = Nothing) Then
             xmlChildOfChild = xmlDocument.CreateElement(childName)
