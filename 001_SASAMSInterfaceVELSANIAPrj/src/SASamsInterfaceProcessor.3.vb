@@ -126,12 +126,44 @@ Partial Public Class SASamsInterfaceProcessor
 
   '----------------------------------------------------------------------------------------------------------
   '
-  '   SET SCHOOL DATABASE DATA
+  '   GET SCHOOL DATABASE DATA
   '
   '----------------------------------------------------------------------------------------------------------
 
   Private Sub getSchoolDatabaseData()
+    ' reads the system data attributes of the current emis number from the data section
+    ' of the system interface database, adding the row with extraction and feedback on when there is none
+    sql = "select * from SchoolDatabases where SchoolDatabaseEMISCode = ?"
+    getSystemRows(sql, emisNumber)
+    If dsSystem.Tables(0).Rows.Count = 0 Then
+      Dim insertCommand As New OleDbCommand("insert into SchoolDatabases (SchoolDatabaseEMISCode, SchoolDatabaseExtractionFlag, SchoolDatabaseFeedbackFlag) values (?, ?, ?)", dbSystemConnection)
+      If dbSystemConnection.State <> ConnectionState.Open Then dbSystemConnection.Open()
+      insertCommand.Parameters.Add("@SchoolDatabaseEMISCode", OleDbType.VarChar).Value = emisNumber
+      insertCommand.Parameters.Add("@SchoolDatabaseExtractionFlag", OleDbType.Boolean).Value = True
+      insertCommand.Parameters.Add("@SchoolDatabaseFeedbackFlag", OleDbType.Boolean).Value = True
+      insertCommand.ExecuteNonQuery()
+      insertCommand.Dispose()
+      getSystemRows(sql, emisNumber)
+    End If
+    ' an empty value reads as Nothing, which gives an empty code, the earliest date and a flag that is off
+    Dim schoolDatabaseRow As DataRow = dsSystem.Tables(0).Rows(0)
+    Dim readValue = Function(columnName As String) If(IsDBNull(schoolDatabaseRow(columnName)), Nothing, schoolDatabaseRow(columnName))
+    schoolDatabaseDeploymentCode = readValue("SchoolDatabaseDeploymentCode")
+    schoolDatabaseDeploymentDate = readValue("SchoolDatabaseDeploymentDate")
+    schoolDatabaseExtractionDate = readValue("SchoolDatabaseExtractionDate")
+    schoolDatabaseFeedbackDate = readValue("SchoolDatabaseFeedbackDate")
+    schoolDatabaseExtractionFlag = readValue("SchoolDatabaseExtractionFlag")
+    schoolDatabaseFeedbackFlag = readValue("SchoolDatabaseFeedbackFlag")
+    schoolDatabaseRecoveryMode1 = readValue("SchoolDatabaseRecoveryMode1")
+    schoolDatabaseRecoveryMode2 = readValue("SchoolDatabaseRecoveryMode2")
+    schoolDatabaseRecoveryMode3 = readValue("SchoolDatabaseRecoveryMode3")
   End Sub
+
+  '----------------------------------------------------------------------------------------------------------
+  '
+  '   SET SCHOOL DATABASE DATA
+  '
+  '----------------------------------------------------------------------------------------------------------
 
   Private Sub setSchoolDatabaseData()
     ' writes the system data attributes of the current emis number back into the data section
