@@ -125,6 +125,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             i = 0
             For Each foundFile In My.Computer.FileSystem.GetFiles(filePath + "\sending")
+                foundFile = foundFile.Replace("/", "\")
                 fileNames.SetValue(foundFile.Trim().Substring(foundFile.LastIndexOf("\") + 1), i)
                 filePaths.SetValue(foundFile, i)
                 i += 1
@@ -457,6 +458,7 @@ Partial Public Class SASamsInterfaceProcessor
             'of reset transaction sequence numbers file transaction generated file
             If checkForTxSequenceReset = True Then
                 For Each foundFile In My.Computer.FileSystem.GetFiles(filePath + "\receiving")
+                    foundFile = foundFile.Replace("/", "\")
                     'create the XML document
                     xmlp = New SASamsInterfaceXMLProcessor
                     xmlp.createDocument()
@@ -468,6 +470,7 @@ Partial Public Class SASamsInterfaceProcessor
             'if for each file in the receiving directory
             If updateFeedbackFiles Then
                 For Each foundFile In My.Computer.FileSystem.GetFiles(filePath + "\receiving")
+                    foundFile = foundFile.Replace("/", "\")
                     'create the XML document
                     xmlp = New SASamsInterfaceXMLProcessor
                     xmlp.createDocument()

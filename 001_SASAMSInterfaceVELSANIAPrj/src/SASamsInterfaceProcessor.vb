@@ -257,6 +257,7 @@ Partial Public Class SASamsInterfaceProcessor
         End If
         counter = 0
         For Each pathFile In My.Computer.FileSystem.GetFiles(filePath & "\sending")
+            pathFile = pathFile.Replace("/", "\")
             ' Keeps only the part after the last backslash, so "C:\data\sending\a.xml" gives
             ' "a.xml".
             fileNames.SetValue(pathFile.Trim.Substring(pathFile.LastIndexOf("\") + 1), counter)

@@ -67,6 +67,7 @@ Module SASAMSInterfaceMainCMD
             ' Every file at the top level of the configuration folder is treated as a school
             ' configuration, whatever its extension.
             For Each configurationFileName In My.Computer.FileSystem.GetFiles(configurationFilePath)
+                configurationFileName = configurationFileName.Replace("/", "\")
                 schoolConfigurationFound = True
                 ' A configuration that can't be read counts as abnormal but is left in place.
                 If Not getSchoolConfiguration(configurationFileName.Trim) Then
@@ -506,6 +507,7 @@ Module SASAMSInterfaceMainCMD
         ' A missing "receiving" folder makes GetFiles throw.
         If processingEnvironment = "p" And Not interfaceProcessor Is Nothing Then
             For Each filename In My.Computer.FileSystem.GetFiles(xmlArgs(4) & "\receiving")
+                filename = filename.Replace("/", "\")
 
                 xmlp = New SasamsInterfaceXMLProcessor
                 xmlp.createDocument()
@@ -786,6 +788,7 @@ Module SASAMSInterfaceMainCMD
                 (schoolStatusId = "8" And processingEnvironment = "s") Then
                 ' Get the feedback files
                 For Each filename In My.Computer.FileSystem.GetFiles(filePath & "\sent")
+                    filename = filename.Replace("/", "\")
 
                     ' ArrayList.BinarySearch needs the sort above. It compares full path strings.
                     Dim OK As Integer = newlySentFiles.BinarySearch(filename)
@@ -1176,6 +1179,7 @@ Module SASAMSInterfaceMainCMD
             End If
             ' Get the feedback files
             For Each fileName In My.Computer.FileSystem.GetFiles(filePath & "\sent")
+                fileName = fileName.Replace("/", "\")
 
                 ' A non-negative result means the file was uploaded in this run, so feedback can't
                 ' exist yet.

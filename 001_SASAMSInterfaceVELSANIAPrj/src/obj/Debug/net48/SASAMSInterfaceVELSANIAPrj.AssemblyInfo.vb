@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("SASAMSInterfaceVELSANIAPrj"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+8b7d65a915fc87784864357eca90647eae58dfda"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b23ca1a858d48a4a46033614ee3b1f1378427ca4"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("SASAMSInterfaceVELSANIAPrj"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("SASAMSInterfaceVELSANIAPrj"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

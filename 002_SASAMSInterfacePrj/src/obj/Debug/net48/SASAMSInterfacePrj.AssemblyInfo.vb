@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("SASAMSInterfaceCMD"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+ec51013a74f18168b5c8d9a599e3b24eeb75e617"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b23ca1a858d48a4a46033614ee3b1f1378427ca4"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("SASAMSInterfaceCMD"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("SASAMSInterfaceCMD"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
