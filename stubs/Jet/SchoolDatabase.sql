@@ -1,0 +1,560 @@
+-- Stand-in for the school administration program's database (the school .mdb), for running here: only the tables and columns the interface library reads or writes.
+
+-- School record (export Tx03, retrieveEmisNumber, retrieveDistrictName, feedback 3, import 18).
+CREATE TABLE General_Info (
+  SchoolID INTEGER PRIMARY KEY AUTOINCREMENT,
+  EmisCode TEXT COLLATE NOCASE,
+  District TEXT COLLATE NOCASE,
+  ProvincialDep TEXT COLLATE NOCASE,
+  PostAddress1 TEXT COLLATE NOCASE,
+  PostAddress2 TEXT COLLATE NOCASE,
+  PostCode TEXT COLLATE NOCASE,
+  Address1 TEXT COLLATE NOCASE,
+  Address2 TEXT COLLATE NOCASE,
+  Address3 TEXT COLLATE NOCASE,
+  TelCode1 TEXT COLLATE NOCASE,
+  Telephone1 TEXT COLLATE NOCASE,
+  FaxCode TEXT COLLATE NOCASE,
+  Fax TEXT COLLATE NOCASE,
+  EMail TEXT COLLATE NOCASE,
+  TelCode2 TEXT COLLATE NOCASE,
+  Telephone2 TEXT COLLATE NOCASE,
+  TelCode3 TEXT COLLATE NOCASE,
+  Telephone3 TEXT COLLATE NOCASE,
+  PersalPayPoint TEXT COLLATE NOCASE,
+  PersalComponent TEXT COLLATE NOCASE,
+  DoubleShifts TEXT COLLATE NOCASE,
+  HostSchool TEXT COLLATE NOCASE,
+  EmisHostSchool TEXT COLLATE NOCASE,
+  HostTime TEXT COLLATE NOCASE,
+  Specialisation TEXT COLLATE NOCASE,
+  Multigrade TEXT COLLATE NOCASE,
+  ExamAuthority TEXT COLLATE NOCASE,
+  ExamCentre TEXT COLLATE NOCASE,
+  ExamCentreNumber TEXT COLLATE NOCASE,
+  Ownership TEXT COLLATE NOCASE,
+  LandOwnership TEXT COLLATE NOCASE,
+  OwnerBuildings TEXT COLLATE NOCASE,
+  SGBStatus TEXT COLLATE NOCASE,
+  MaintainProperty YESNO,
+  ExtraMural YESNO,
+  Textbooks YESNO,
+  Services YESNO,
+  Abet YESNO,
+  OtherFunctions YESNO,
+  TSSchoolStatus INTEGER,
+  TSIncludesANA INTEGER,
+  TSTransactionCategory INTEGER,
+  TSStatusFlag INTEGER,
+  TSReasonCode INTEGER,
+  TSSentFileName TEXT COLLATE NOCASE,
+  TSDateLastUpdate DATETIME,
+  TSLastUpdatedBy TEXT COLLATE NOCASE
+);
+
+CREATE TABLE CycleInfo (
+  LowestGrade INTEGER,
+  HighestGrade INTEGER
+);
+
+CREATE TABLE LuritsDatabaseDeployment (
+  DeploymentId INTEGER PRIMARY KEY AUTOINCREMENT,
+  DeploymentCode TEXT COLLATE NOCASE,
+  DeploymentDate DATETIME
+);
+
+-- Learners (export Tx04/07/09/11, feedback, import 19).
+CREATE TABLE Learner_Info (
+  ID INTEGER PRIMARY KEY AUTOINCREMENT,
+  AccessionNo TEXT COLLATE NOCASE,
+  LuritsNumber TEXT COLLATE NOCASE,
+  LURITSStatus TEXT COLLATE NOCASE,
+  Status TEXT COLLATE NOCASE,
+  DateLeft TEXT COLLATE NOCASE,
+  Reason TEXT COLLATE NOCASE,
+  Class INTEGER,
+  HseID INTEGER,
+  TheDate TEXT COLLATE NOCASE,
+  SName TEXT COLLATE NOCASE,
+  PrevSName TEXT COLLATE NOCASE,
+  FName TEXT COLLATE NOCASE,
+  SecondName TEXT COLLATE NOCASE,
+  ThirdName TEXT COLLATE NOCASE,
+  Citizenship TEXT COLLATE NOCASE,
+  IDNo TEXT COLLATE NOCASE,
+  ReasonForNoIDNo INTEGER,
+  ForeignID TEXT COLLATE NOCASE,
+  NameDiacritics TEXT COLLATE NOCASE,
+  BirthDate TEXT COLLATE NOCASE,
+  Race TEXT COLLATE NOCASE,
+  Gender TEXT COLLATE NOCASE,
+  DeceasedParent INTEGER,
+  PreviousSchool TEXT COLLATE NOCASE,
+  SchoolAddress1 TEXT COLLATE NOCASE,
+  SchoolAddress2 TEXT COLLATE NOCASE,
+  SchoolAddress3 TEXT COLLATE NOCASE,
+  SchoolCode TEXT COLLATE NOCASE,
+  Grade INTEGER,
+  GradeYears INTEGER,
+  PreviousPlacementofSchool INTEGER,
+  PreviousSchoolProvince TEXT COLLATE NOCASE,
+  Address1 TEXT COLLATE NOCASE,
+  Address2 TEXT COLLATE NOCASE,
+  Address3 TEXT COLLATE NOCASE,
+  AddressCode TEXT COLLATE NOCASE,
+  CountryResidence TEXT COLLATE NOCASE,
+  FirstProvince INTEGER,
+  Boarder INTEGER,
+  BoarderNumber TEXT COLLATE NOCASE,
+  BoarderHostel TEXT COLLATE NOCASE,
+  SGRegister INTEGER,
+  SGReceive INTEGER,
+  PSNP INTEGER,
+  Transport INTEGER,
+  LSENDisabilities INTEGER,
+  LSENStatus INTEGER,
+  HomeLanguage INTEGER,
+  OtherHomeLanguage TEXT COLLATE NOCASE,
+  OtherHomeLanguag TEXT COLLATE NOCASE, -- (sic) written only by the learner import; the export reads OtherHomeLanguage
+  InstructionLanguage INTEGER,
+  OtherTeachingLanguage TEXT COLLATE NOCASE,
+  PreferredLanguage INTEGER,
+  OtherPreferredLanguage TEXT COLLATE NOCASE,
+  OtherLanguage TEXT COLLATE NOCASE,
+  Grant4Reg INTEGER,
+  Grant4No TEXT COLLATE NOCASE,
+  Grant4Receive INTEGER,
+  Grant5Reg INTEGER,
+  Grant5No TEXT COLLATE NOCASE,
+  Grant5Receive INTEGER,
+  Grant9Reg INTEGER,
+  Grant9No TEXT COLLATE NOCASE,
+  Grant9Receive INTEGER,
+  GrantCReg INTEGER,
+  GrantCNo TEXT COLLATE NOCASE,
+  GrantCReceive INTEGER,
+  Tel1Code TEXT COLLATE NOCASE,
+  Tel1 TEXT COLLATE NOCASE,
+  Tel2Code TEXT COLLATE NOCASE,
+  Tel2 TEXT COLLATE NOCASE,
+  Tel3Code TEXT COLLATE NOCASE,
+  Tel3 TEXT COLLATE NOCASE,
+  email TEXT COLLATE NOCASE,
+  TSTransactionCategory INTEGER,
+  TSStatusFlag INTEGER,
+  TSReasonCode INTEGER,
+  TSSentFileName TEXT COLLATE NOCASE,
+  TSDateLastUpdate DATETIME,
+  TSLastUpdatedBy TEXT COLLATE NOCASE
+);
+
+CREATE TABLE Classes (
+  ClassId INTEGER PRIMARY KEY AUTOINCREMENT,
+  ClassName TEXT COLLATE NOCASE,
+  Type INTEGER
+);
+
+CREATE TABLE ExtraMuralsHouses (
+  HseID INTEGER PRIMARY KEY AUTOINCREMENT,
+  HseName TEXT COLLATE NOCASE
+);
+
+CREATE TABLE ExtraMurals (
+  ExId INTEGER PRIMARY KEY AUTOINCREMENT,
+  ExName TEXT COLLATE NOCASE
+);
+
+CREATE TABLE ExtraMuralsLearners (
+  ExId INTEGER,
+  LearnerID INTEGER,
+  TermNo INTEGER,
+  DataYear TEXT COLLATE NOCASE
+);
+
+CREATE TABLE Parent_Info (
+  ParentID INTEGER PRIMARY KEY AUTOINCREMENT,
+  Title TEXT COLLATE NOCASE,
+  FName TEXT COLLATE NOCASE,
+  SName TEXT COLLATE NOCASE,
+  Initials TEXT COLLATE NOCASE,
+  Gender TEXT COLLATE NOCASE,
+  Race TEXT COLLATE NOCASE,
+  Homelanguage TEXT COLLATE NOCASE,
+  IDNumber TEXT COLLATE NOCASE,
+  RelShip TEXT COLLATE NOCASE,
+  maritalstatus TEXT COLLATE NOCASE,
+  Tel1Code TEXT COLLATE NOCASE,
+  Tel1 TEXT COLLATE NOCASE,
+  Tel2Code TEXT COLLATE NOCASE,
+  Tel2 TEXT COLLATE NOCASE,
+  Tel3Code TEXT COLLATE NOCASE,
+  Tel3 TEXT COLLATE NOCASE,
+  StreetAddress1 TEXT COLLATE NOCASE,
+  StreetAddress2 TEXT COLLATE NOCASE,
+  StreetAddress3 TEXT COLLATE NOCASE,
+  StreetCode TEXT COLLATE NOCASE,
+  PostalAddress1 TEXT COLLATE NOCASE,
+  PostalAddress2 TEXT COLLATE NOCASE,
+  PostalAddress3 TEXT COLLATE NOCASE,
+  PostalCode TEXT COLLATE NOCASE,
+  Email TEXT COLLATE NOCASE
+);
+
+CREATE TABLE Parent_Child (
+  ParentID INTEGER,
+  ChildId INTEGER
+);
+
+CREATE TABLE LearnerMovement (
+  AccessionNo TEXT COLLATE NOCASE,
+  DateArrived DATETIME,
+  DateLeft DATETIME,
+  Reason TEXT COLLATE NOCASE,
+  GradeLeft INTEGER,
+  GradeEntered INTEGER
+);
+
+CREATE TABLE Subjects (
+  Id INTEGER PRIMARY KEY AUTOINCREMENT,
+  LuritsCode TEXT COLLATE NOCASE
+);
+
+CREATE TABLE LearnerSubjects (
+  LearnerID INTEGER,
+  SubjectId INTEGER
+);
+
+CREATE TABLE ReportCycles (
+  CycleId INTEGER PRIMARY KEY AUTOINCREMENT,
+  CycleNo INTEGER,
+  Term INTEGER
+);
+
+CREATE TABLE ReportMarks (
+  LearnerID INTEGER,
+  SubjectID INTEGER,
+  ReportId INTEGER,
+  Datayear TEXT COLLATE NOCASE,
+  Mark TEXT COLLATE NOCASE,
+  Symbol TEXT COLLATE NOCASE,
+  ExamMark TEXT COLLATE NOCASE,
+  CASS TEXT COLLATE NOCASE
+);
+
+CREATE TABLE LearnerProgression (
+  LearnerID INTEGER,
+  AccessionNo TEXT COLLATE NOCASE,
+  AcademicYear TEXT COLLATE NOCASE,
+  ProgressionStatus TEXT COLLATE NOCASE
+);
+
+CREATE TABLE LearnerPromotion (
+  LearnerId INTEGER,
+  ReportId INTEGER,
+  PromotionDecision INTEGER,
+  DataYear TEXT COLLATE NOCASE,
+  ReportComment TEXT COLLATE NOCASE,
+  Comment TEXT COLLATE NOCASE
+);
+
+CREATE TABLE PromotionDescriptions (
+  PromotionId INTEGER PRIMARY KEY AUTOINCREMENT,
+  ReportCode TEXT COLLATE NOCASE
+);
+
+CREATE TABLE DisciplinaryRecords (
+  LearnerID INTEGER,
+  dataYear TEXT COLLATE NOCASE,
+  "Date" DATETIME,
+  ExpulsionDate DATETIME,
+  LevelMisconduct TEXT COLLATE NOCASE,
+  Demerit TEXT COLLATE NOCASE,
+  MisconductCode TEXT COLLATE NOCASE,
+  ActionLevel TEXT COLLATE NOCASE,
+  Comment TEXT COLLATE NOCASE,
+  ActionCode TEXT COLLATE NOCASE,
+  DisciplinedBy TEXT COLLATE NOCASE,
+  AuthorisedBy TEXT COLLATE NOCASE,
+  Agency TEXT COLLATE NOCASE,
+  Suspension TEXT COLLATE NOCASE,
+  "Option" TEXT COLLATE NOCASE
+);
+
+CREATE TABLE Absentees (
+  LearnerID INTEGER,
+  WeekId INTEGER,
+  DateAbsent DATETIME
+);
+
+CREATE TABLE AbsentReason (
+  LearnerID INTEGER,
+  WeekId INTEGER,
+  DateAbsent DATETIME,
+  Reason TEXT COLLATE NOCASE
+);
+
+CREATE TABLE MultipleDisabilities (
+  Learnerid INTEGER,
+  DisabilityID INTEGER
+);
+
+-- Shared by learners (Category 'Learner', Individualid = AccessionNo) and personnel (Category 'Educators' / 'Staff', Linkid = EdID / StaffID).
+CREATE TABLE Mortality (
+  Individualid TEXT COLLATE NOCASE,
+  Linkid INTEGER,
+  Category TEXT COLLATE NOCASE,
+  "Date" DATETIME,
+  Incident TEXT COLLATE NOCASE,
+  Mortality TEXT COLLATE NOCASE,
+  PregLeaveFrom DATETIME,
+  PregLeaveTo DATETIME
+);
+
+-- ANA marks: only the feedback update (category 30) reaches this table.
+CREATE TABLE Ana2012FinalMarks (
+  LearnerID INTEGER,
+  TSTransactionCategory INTEGER,
+  TSStatusFlag INTEGER,
+  TSReasonCode INTEGER,
+  DateLastUpdate DATETIME,
+  TSLastUpdatedBy TEXT COLLATE NOCASE
+);
+
+-- Personnel (export Tx13-17, feedback, import 20).
+CREATE TABLE Educators (
+  EdID INTEGER PRIMARY KEY AUTOINCREMENT,
+  LuritsNumber INTEGER,
+  LURITSStatus TEXT COLLATE NOCASE,
+  Status TEXT COLLATE NOCASE,
+  Title TEXT COLLATE NOCASE,
+  FName TEXT COLLATE NOCASE,
+  SName TEXT COLLATE NOCASE,
+  PrevSName TEXT COLLATE NOCASE,
+  Initials TEXT COLLATE NOCASE,
+  IDNumber TEXT COLLATE NOCASE,
+  SACitizen INTEGER,
+  Country TEXT COLLATE NOCASE,
+  WorkPermit TEXT COLLATE NOCASE,
+  WorkPermitNo TEXT COLLATE NOCASE,
+  WorkPermitDate TEXT COLLATE NOCASE,
+  PersalNumber TEXT COLLATE NOCASE,
+  DepCode TEXT COLLATE NOCASE,
+  SACE TEXT COLLATE NOCASE,
+  Gender TEXT COLLATE NOCASE,
+  Race TEXT COLLATE NOCASE,
+  BirthDate TEXT COLLATE NOCASE,
+  MaritalStatus TEXT COLLATE NOCASE,
+  Homelanguage TEXT COLLATE NOCASE,
+  "2ndlanguage" TEXT COLLATE NOCASE,
+  InstructionLanguage TEXT COLLATE NOCASE,
+  Address1 TEXT COLLATE NOCASE,
+  Address2 TEXT COLLATE NOCASE,
+  Address3 TEXT COLLATE NOCASE,
+  Code TEXT COLLATE NOCASE,
+  Tel1Code TEXT COLLATE NOCASE,
+  Tel1 TEXT COLLATE NOCASE,
+  Tel2Code TEXT COLLATE NOCASE,
+  Tel2 TEXT COLLATE NOCASE,
+  EmailAddress TEXT COLLATE NOCASE,
+  KinFName TEXT COLLATE NOCASE,
+  KinSName TEXT COLLATE NOCASE,
+  Enumber TEXT COLLATE NOCASE,
+  Subsidies TEXT COLLATE NOCASE,
+  MedName TEXT COLLATE NOCASE,
+  MedNo TEXT COLLATE NOCASE,
+  Licenses TEXT COLLATE NOCASE,
+  Spouse TEXT COLLATE NOCASE,
+  TaxNo TEXT COLLATE NOCASE,
+  Academic TEXT COLLATE NOCASE,
+  Institution TEXT COLLATE NOCASE,
+  Skills TEXT COLLATE NOCASE,
+  DateJoined TEXT COLLATE NOCASE,
+  ManagementPosition TEXT COLLATE NOCASE,
+  PostLevel TEXT COLLATE NOCASE,
+  YearsExperience INTEGER,
+  UnionName TEXT COLLATE NOCASE,
+  UnionNo TEXT COLLATE NOCASE,
+  Professional TEXT COLLATE NOCASE,
+  RegisterClass TEXT COLLATE NOCASE,
+  EducatorType TEXT COLLATE NOCASE,
+  DisabilityStatus TEXT COLLATE NOCASE,
+  Actual TEXT COLLATE NOCASE,
+  Acting TEXT COLLATE NOCASE,
+  NatureofApointment TEXT COLLATE NOCASE,
+  Remuneration TEXT COLLATE NOCASE,
+  emuneration TEXT COLLATE NOCASE, -- (sic) written only by the educator import; the export reads Remuneration
+  "Time" TEXT COLLATE NOCASE,
+  Qualification TEXT COLLATE NOCASE,
+  QualificationType TEXT COLLATE NOCASE,
+  AcademicDegree TEXT COLLATE NOCASE,
+  ProfessionalDegree TEXT COLLATE NOCASE,
+  TechnicalCerDip TEXT COLLATE NOCASE,
+  ProfessionalDiploma TEXT COLLATE NOCASE,
+  PreGradeR TEXT COLLATE NOCASE,
+  GradeR TEXT COLLATE NOCASE,
+  "Primary" TEXT COLLATE NOCASE,
+  "Intermediate" TEXT COLLATE NOCASE,
+  "Secondary" TEXT COLLATE NOCASE,
+  LSEN TEXT COLLATE NOCASE,
+  ICTSkill TEXT COLLATE NOCASE,
+  ICTUsage TEXT COLLATE NOCASE,
+  CompUsage TEXT COLLATE NOCASE,
+  TSTransactionCategory INTEGER,
+  TSStatusFlag INTEGER,
+  TSReasonCode INTEGER,
+  TSSentFileName TEXT COLLATE NOCASE,
+  TSDateLastUpdate DATETIME,
+  TSLastUpdatedBy TEXT COLLATE NOCASE
+);
+
+CREATE TABLE StaffMembers (
+  StaffID INTEGER PRIMARY KEY AUTOINCREMENT,
+  LuritsNumber INTEGER,
+  LURITSStatus TEXT COLLATE NOCASE,
+  Status TEXT COLLATE NOCASE,
+  Title TEXT COLLATE NOCASE,
+  FName TEXT COLLATE NOCASE,
+  SName TEXT COLLATE NOCASE,
+  Initials TEXT COLLATE NOCASE,
+  IDNumber TEXT COLLATE NOCASE,
+  PersalNumber TEXT COLLATE NOCASE,
+  Gender TEXT COLLATE NOCASE,
+  Race TEXT COLLATE NOCASE,
+  BirthDate TEXT COLLATE NOCASE,
+  Homelanguage TEXT COLLATE NOCASE,
+  Address1 TEXT COLLATE NOCASE,
+  Address2 TEXT COLLATE NOCASE,
+  Address3 TEXT COLLATE NOCASE,
+  Code TEXT COLLATE NOCASE,
+  Tel1Code TEXT COLLATE NOCASE,
+  Tel1 TEXT COLLATE NOCASE,
+  Tel2Code TEXT COLLATE NOCASE,
+  Tel2 TEXT COLLATE NOCASE,
+  EmailAddress TEXT COLLATE NOCASE,
+  ENumber TEXT COLLATE NOCASE,
+  Subsidies TEXT COLLATE NOCASE,
+  MedName TEXT COLLATE NOCASE,
+  MedNo TEXT COLLATE NOCASE,
+  Spouse TEXT COLLATE NOCASE,
+  TaxNo TEXT COLLATE NOCASE,
+  Academic TEXT COLLATE NOCASE,
+  Institution TEXT COLLATE NOCASE,
+  Skills TEXT COLLATE NOCASE,
+  DateJoined TEXT COLLATE NOCASE,
+  ManagementPosition TEXT COLLATE NOCASE,
+  UnionName TEXT COLLATE NOCASE,
+  UnionNo TEXT COLLATE NOCASE,
+  Professional TEXT COLLATE NOCASE,
+  Remuneration TEXT COLLATE NOCASE,
+  "Time" TEXT COLLATE NOCASE,
+  "Intermediate" TEXT COLLATE NOCASE,
+  ICTSkill TEXT COLLATE NOCASE,
+  TSTransactionCategory INTEGER,
+  TSStatusFlag INTEGER,
+  TSReasonCode INTEGER,
+  TSSentFileName TEXT COLLATE NOCASE,
+  TSDateLastUpdate DATETIME,
+  TSLastUpdatedBy TEXT COLLATE NOCASE
+);
+
+CREATE TABLE EducatorSubjectsTaught (
+  EducatorId INTEGER,
+  SubjectId INTEGER,
+  SubjectCode TEXT COLLATE NOCASE,
+  datayear TEXT COLLATE NOCASE,
+  Examinable TEXT COLLATE NOCASE,
+  Teachingyrs INTEGER,
+  Trainingyrs INTEGER,
+  Grade INTEGER,
+  Hours INTEGER,
+  Minutes INTEGER,
+  ConfidenceLevel TEXT COLLATE NOCASE,
+  QtyLearners INTEGER
+);
+
+CREATE TABLE Staffleave (
+  LinkId INTEGER,
+  PersonnelCategory TEXT COLLATE NOCASE,
+  "Year" TEXT COLLATE NOCASE,
+  DateStart DATETIME,
+  DateEnd DATETIME,
+  "Type" TEXT COLLATE NOCASE,
+  Days INTEGER,
+  Comment TEXT COLLATE NOCASE
+);
+
+-- Governing body (export Tx31).
+CREATE TABLE GovMembers (
+  MemberID INTEGER PRIMARY KEY AUTOINCREMENT,
+  TypeOfMember TEXT COLLATE NOCASE,
+  LinkID INTEGER,
+  Title TEXT COLLATE NOCASE,
+  Initials TEXT COLLATE NOCASE,
+  Fname TEXT COLLATE NOCASE,
+  Sname TEXT COLLATE NOCASE,
+  Gender TEXT COLLATE NOCASE,
+  Race TEXT COLLATE NOCASE,
+  LangHome TEXT COLLATE NOCASE,
+  Lang2nd TEXT COLLATE NOCASE,
+  TelCode TEXT COLLATE NOCASE,
+  TelNumber TEXT COLLATE NOCASE,
+  CellPhone TEXT COLLATE NOCASE,
+  FaxCode TEXT COLLATE NOCASE,
+  FaxNumber TEXT COLLATE NOCASE,
+  Email TEXT COLLATE NOCASE,
+  pAddress1 TEXT COLLATE NOCASE,
+  pAddress2 TEXT COLLATE NOCASE,
+  pAddress3 TEXT COLLATE NOCASE,
+  pAddressCode TEXT COLLATE NOCASE,
+  PoliceStationName TEXT COLLATE NOCASE,
+  PoliceStationNo TEXT COLLATE NOCASE,
+  PoliceStationTelCode TEXT COLLATE NOCASE,
+  PoliceStationTelNumber TEXT COLLATE NOCASE,
+  PoliceStationAddress1 TEXT COLLATE NOCASE,
+  PoliceStationAddress2 TEXT COLLATE NOCASE,
+  PoliceStationAddress3 TEXT COLLATE NOCASE,
+  PoliceStationAddressCode TEXT COLLATE NOCASE,
+  PoliceCommanderInitials TEXT COLLATE NOCASE,
+  PoliceCommanderSname TEXT COLLATE NOCASE,
+  PoliceCommanderRank TEXT COLLATE NOCASE,
+  PoliceCommanderTelCode TEXT COLLATE NOCASE,
+  PoliceCommanderTelNumber TEXT COLLATE NOCASE,
+  PoliceMemberRank TEXT COLLATE NOCASE
+);
+
+CREATE TABLE GovMemberShips (
+  ID INTEGER PRIMARY KEY AUTOINCREMENT,
+  MemberID INTEGER,
+  GovType TEXT COLLATE NOCASE,
+  Status TEXT COLLATE NOCASE,
+  Capacity TEXT COLLATE NOCASE,
+  DateElected DATETIME,
+  TermEnds DATETIME,
+  DateResigned DATETIME,
+  EdLevel TEXT COLLATE NOCASE
+);
+
+-- Serious misconduct (export Tx33). CompType / PerpType: 1 learner, 2 parent, 3 educator, 4 staff member.
+CREATE TABLE Seriousincidents (
+  ID INTEGER PRIMARY KEY AUTOINCREMENT,
+  datayear TEXT COLLATE NOCASE,
+  IncDate DATETIME,
+  IncType INTEGER,
+  CompType INTEGER,
+  CompLinkID INTEGER,
+  CompName TEXT COLLATE NOCASE,
+  CompGrade INTEGER,
+  PerpType INTEGER,
+  PerpLinkID INTEGER,
+  PerpName TEXT COLLATE NOCASE,
+  PerpGrade INTEGER,
+  RepToPDE YESNO,
+  RepToSACE YESNO,
+  RepToSAP YESNO,
+  RepSAPStation TEXT COLLATE NOCASE,
+  RepSAPCaseNo TEXT COLLATE NOCASE,
+  StatusHearing YESNO,
+  StatusSuspension YESNO,
+  StatusWithdrawn YESNO,
+  Comments TEXT COLLATE NOCASE
+);
