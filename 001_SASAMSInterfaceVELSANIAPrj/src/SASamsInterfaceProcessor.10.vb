@@ -30,13 +30,13 @@ Partial Public Class SASamsInterfaceProcessor
         da.InsertCommand = New OleDbCommand("" _
            & "insert into Learner_Info " _
            & "(LuritsNumber,SName,FName,SecondName,ThirdName,Citizenship,IDNo,NameDiacritics,BirthDate,Race,Gender" _
-           & ",Address1,Address2,Address3,AddressCode,DeceasedParent,PreviousPlacementofSchool,PreviousSchoolProvince,CountryResidence,FirstProvince,PreviousPlacementofSchool" _
-           & ",Boarder,SGRegister,SGReceive,PSNP,LSENDisabilities,HomeLanguage,OtherHomeLanguag,InstructionLanguage,OtherTeachingLanguage" _
+           & ",Address1,Address2,Address3,AddressCode,DeceasedParent,PreviousPlacementofSchool,PreviousSchoolProvince,CountryResidence,FirstProvince" _
+           & ",Boarder,SGRegister,SGReceive,PSNP,LSENDisabilities,HomeLanguage,OtherHomeLanguage,InstructionLanguage,OtherTeachingLanguage" _
            & ",PreferredLanguage,OtherPreferredLanguage,TheDate,AccessionNo,Grade,LSENStatus,OtherLanguage" _
            & ",TSSentFileName,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@LearnerNumber" _
            & ",@LearnerSurname,@LearnerName1,@LearnerName2,@LearnerName3,@ImmigrantID,@NationalIDNo,@NameDiacriticsID,@BirthDate,@PopulationGroupID,@GenderID" _
            & ",@Address1,@Suburb,@TownCityID,@PostalCode,@OrphanID,@AtSchoolLastYearID,@PreviousProvinceID,@OtherCountryID,@FirstProvinceID" _
-           & ",@PrePrimaryProgrammeID,@BoarderID,@SocialGrantRegisterID,@SocialGrantReceiveID,@NutritionProgrammeID,@BarriersToLearningID,@HomeLanguageID" _
+           & ",@BoarderID,@SocialGrantRegisterID,@SocialGrantReceiveID,@NutritionProgrammeID,@BarriersToLearningID,@HomeLanguageID" _
            & ",@OtherHomeLanguage,@LanguageTeachingLearningID,@OtherTeachingLanguage,@PreferredLanguageID,@OtherPreferredLanguage,@DateRegistered" _
            & ",@AccessionNo,@GradeID,@SNEStatusID,@OtherLanguage" _
            & ",@TSSentFileName,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)" _
@@ -161,7 +161,7 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = Convert.DBNull
             End Select
             da.InsertCommand.Parameters.Add("@PreviousProvinceID", OleDbType.VarChar).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherCountryID", "./OtherCountryID", MyType2Record, OleDb.OleDbType.Date)
+            AddNodeAsParam(da.InsertCommand, "@OtherCountryID", "./OtherCountryID", MyType2Record, OleDb.OleDbType.VarChar)
 
             ' The flag is inverted, so "1" becomes "0" and "0" becomes "1". A missing or unknown
             ' value becomes "1".
@@ -175,21 +175,6 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = "1" 'Defaults to yes.
             End Select
             da.InsertCommand.Parameters.Add("@FirstProvinceID", OleDbType.VarChar).Value = tmp
-
-            ' The scale is reversed, so 3 becomes 1 and 1 becomes 3, while 2 stays 2. Anything
-            ' else is stored as null.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./PrePrimaryProgrammeID", MyType2Record)
-            Select Case tmp
-                Case "3"
-                    tmp = "1"
-                Case "2"
-                    tmp = "2"
-                Case "1"
-                    tmp = "3"
-                Case Else
-                    tmp = Convert.DBNull
-            End Select
-            da.InsertCommand.Parameters.Add("@PrePrimaryProgrammeID", OleDbType.VarChar).Value = tmp
 
             ' Only "1" gives a boarder. "3" and all other values give "0".
             tmp = xmlp.getAnyNodeValueInNodeSet("./BoarderID", MyType2Record)
@@ -424,8 +409,7 @@ Partial Public Class SASamsInterfaceProcessor
                 ' The new learner's key is taken as the highest ID straight after the insert. This
                 ' depends on IDs increasing and on no other insert into Learner_Info happening in
                 ' between.
-                getRows("select max(ID) from learner_info")
-                tmp = ds.Tables(0).Rows(0).Item(0).ToString
+                tmp = New OleDbCommand("select max(ID) from learner_info", dbConnection).ExecuteScalar().ToString
                 If OldTableExists() Then
                     ' The parameters below are added in placeholder order. Their position in the
                     ' collection is what the activity ID indexes into, so the order must not
@@ -473,6 +457,7 @@ Partial Public Class SASamsInterfaceProcessor
                     Next
 
                 End If
+                dbConnection.Open()
             End If
 
         Next

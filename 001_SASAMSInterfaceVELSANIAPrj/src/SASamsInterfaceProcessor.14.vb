@@ -21,14 +21,14 @@ Partial Public Class SASamsInterfaceProcessor
                                ByRef node As XmlElement, DBType As OleDbType)
 
         ' For Date and Integer parameters, an empty or missing value becomes DBNull. Any other
-        ' type gets the value exactly as read.
+        ' type gets an empty string for an empty or missing value, and otherwise the value as read.
         Dim nodeValue As String = xmlp.getAnyNodeValueInNodeSet(xPath, node)
         Dim dbVal As Object = Nothing
         If nodeValue Is Nothing Or nodeValue = "" Then
             If DBType = OleDbType.Date Or DBType = OleDbType.Integer Then
                 dbVal = DBNull.Value
             Else
-                dbVal = nodeValue
+                dbVal = ""
             End If
         Else
             dbVal = nodeValue
@@ -51,9 +51,9 @@ Partial Public Class SASamsInterfaceProcessor
         Dim TimeStampNow As DateTime = DateTime.Now
         ' OLE DB binds these placeholders by position, not by name, so each record's parameters
         ' are bound in the order they are added below.
-        da.InsertCommand = New OleDbCommand("insert into Educators (IDNumber,LuritsNumber,Title,FName,SName,PersalNumber,DepCode,Gender,Race,BirthDate,Tel1Code,Tel1,Tel2Code,Tel2,HomeLanguage,DisabilityStatus,DateJoined,PostLevel,YearsExperience,Actual,Acting,NatureofApointment,emuneration,Time,PreGradeR,GradeR,Primary,Intermediate,Secondary,LSEN,QualificationType,Qualification,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@EducatorNumber,@luritsEducatorID,@TitleID,@EducatorFirstName,@EducatorSurname,@PersalNumber,@SACENumber,@GenderID,@PopulationGroupID,@BirthDate,@EducatorTelephoneCode,@EducatorTelephone,@EducatorCellphoneCode,@EducatorCellphone,@HomeLanguageID,@DisabilityStatusID,@DateRegistered,@PostLevelID,@YearsExperience,@ActualPositionID,@ActingPositionID,@NatureAppointmentID,@RemunerationID,@DurationID,@PreGradeR,@GradeR,@Primary,@Intermediate,@Secondary,@LSEN,@QualificationID,@REQVQualificationID,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)", dbConnection)
+        da.InsertCommand = New OleDbCommand("insert into Educators (IDNumber,LuritsNumber,Title,FName,SName,PersalNumber,DepCode,Gender,Race,BirthDate,Tel1Code,Tel1,Tel2Code,Tel2,HomeLanguage,DisabilityStatus,DateJoined,PostLevel,YearsExperience,Actual,Acting,NatureofApointment,Remuneration,Time,PreGradeR,GradeR,Primary,Intermediate,Secondary,LSEN,QualificationType,Qualification,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@EducatorNumber,@luritsEducatorID,@TitleID,@EducatorFirstName,@EducatorSurname,@PersalNumber,@SACENumber,@GenderID,@PopulationGroupID,@BirthDate,@EducatorTelephoneCode,@EducatorTelephone,@EducatorCellphoneCode,@EducatorCellphone,@HomeLanguageID,@DisabilityStatusID,@DateRegistered,@PostLevelID,@YearsExperience,@ActualPositionID,@ActingPositionID,@NatureAppointmentID,@RemunerationID,@DurationID,@PreGradeR,@GradeR,@Primary,@Intermediate,@Secondary,@LSEN,@QualificationID,@REQVQualificationID,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)", dbConnection)
 
-        Dim nodeSet As XmlNodeList = xmlp.getAnyNodeSet("//Record")
+        Dim nodeSet As XmlNodeList = xmlp.getAnyNodeSet("//Record[@type=""2""]")
         ' When the record lookup returns Nothing, the file goes to the errors folder and nothing
         ' is inserted. The path is expected to contain \receiving\. Replace swaps every
         ' occurrence, and MoveFile overwrites any file of the same name already in errors.
@@ -66,8 +66,8 @@ Partial Public Class SASamsInterfaceProcessor
         ' emptied at the end of each pass.
         For Each n As XmlElement In nodeSet
             '05 Mar 2016
-            AddNodeAsParam(da.InsertCommand, "@luritsEducatorID", "./luritsEducatorID", n, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@educatorNumber", "./educatorNumber", n, OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@luritsEducatorID", "./luritsEducatorID", n, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@TitleID", "./TitleID", n, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@EducatorFirstName", "./EducatorFirstName", n, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@EducatorSurname", "./EducatorSurname", n, OleDbType.VarChar)
@@ -468,7 +468,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             'new code to insert records from the xml file into the death table in the lurits table
 
-            Dim MortalityCmd1 As New OleDbCommand("insert into Mortality(Linkid,IncidentMortality)values((select max(EId) from Educatiors),@ReasonLeftID,@CauseOfDeathID)", dbConnection)
+            Dim MortalityCmd1 As New OleDbCommand("insert into Mortality(Linkid,Incident,Mortality,Category)values((select max(EdID) from Educators),@ReasonLeftID,@CauseOfDeathID,@Category)", dbConnection)
 
 
             ' The departure reason and cause of death are stored in Mortality, not in Educators.
@@ -529,10 +529,13 @@ Partial Public Class SASamsInterfaceProcessor
             End Select
 
             MortalityCmd1.Parameters.Add("@CauseOfDeathID", OleDbType.VarChar).Value = childnodedata
+            MortalityCmd1.Parameters.Add("@Category", OleDbType.VarChar).Value = "Educators"
 
-            ' This insert is not inside a Try. If it fails, the whole import stops, and rows
-            ' already inserted for earlier records remain.
-            MortalityCmd1.ExecuteNonQuery()
+            ' Like the Educators insert, a failed insert is dropped and the loop carries on.
+            Try
+                MortalityCmd1.ExecuteNonQuery()
+            Catch ex As Exception
+            End Try
 
             MortalityCmd1.Parameters.Clear()
             ' A new Mortality command is created and disposed for each record.

@@ -600,18 +600,21 @@ Partial Public Class SASamsInterfaceProcessor
     End Function
 
     ''' <summary>
-    ''' The system connection step uses the instance fields environment and configBase, so they must
-    ''' already hold the right values on this instance.
+    ''' processingEnvironment is stored in the instance field environment. The system connection
+    ''' step also uses configBase, so it must already hold the right value on this instance.
     ''' </summary>
     Public Function ImportFeedbackFiles(ByVal databasePath As String, ByVal databaseUserId As String, ByVal databasePassword As String, ByVal filePath As String, ByVal processingEnvironment As String) As String
         Dim transactionCategoryIdNode As String
         Dim transactionCategoryId As String
         Dim foundFile As String
 
+        environment = processingEnvironment
         If environment = "s" Then
             requestSystemConnection(configBase + "\SASAMSInterfaceControlSchool.mdb", "Admin", "<system-database-password>")
         End If
         requestConnection(databasePath, databaseUserId, databasePassword)
+        dbConnection.Open()
+        da = New System.Data.OleDb.OleDbDataAdapter()
 
         If filePath.Length > 0 Then
             While filePath.Contains("\\")

@@ -17,7 +17,7 @@ Partial Public Class SASamsInterfaceProcessor
         ' TSDateLastUpdate.
         Dim ModifiedDate As DateTime = DateTime.Now
         'add command object field by field to fil
-        da.InsertCommand = New OleDbCommand("insert into general_Info (ProvincialDep,EmisCode,PostAddress1,PostAddress2,PostCode,Address1,Address2,Address3,PostCode,TelCode1,Telephone1,FaxCode,Fax,EMail,TelCode2,Telephone2,TelCode3,Telephone3,PersalPayPoint,PersalComponent,DoubleShifts,HostSchool,EmisHostSchool,HostTime,Specialisation,Multigrade,ExamAuthority,ExamCentre,ExamCentreNumber,Ownership,LandOwnership,OwnerBuildings,SGBStatus,MaintainProperty,ExtraMural,Textbooks,Services,Abet,OtherFunctions,TSSchoolStatus,TSTransactionCategory,TSSentFileName,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@ProvinceID,@EmisNumber,@BoxPrivateBag,@PostOffice,@BoxBagPostalCode,@Address1,@Suburb,@TownCityID,@PostalCode,@TelephoneCode,@Telephone,@FacsimileCode,@Facsimile,@Email,@PrincipalTelephoneCode,@PrincipalTelephone,@CellphoneCode,@Cellphone,@PersalPayPointNumber,@PersalComponentNumber,@DoubleShiftSchool,@PlatoonHost,@EmisHostSchool,@HostTime,@Specialisation,@Multigrade,@ExamAuthority,@ExamCentre,@ExamNumber,@InstitutionOwnership,@OwnershipLand,@OwnerBuildings,@Section21ID,@MaintainPropertyID,@ExtraMuralID,@TextbooksID,@ServicesID,@AbetID,@OtherFunctionsID,@TSSchoolStatus,@TSTransactionCategory,@TSSentFileName,@TSStatusFlag,@TSDateLastUpdate,TSLastUpdatedBy)", dbConnection)
+        da.InsertCommand = New OleDbCommand("insert into general_Info (ProvincialDep,EmisCode,PostAddress1,PostAddress2,PostCode,Address1,Address2,Address3,TelCode1,Telephone1,FaxCode,Fax,EMail,TelCode2,Telephone2,TelCode3,Telephone3,PersalPayPoint,PersalComponent,DoubleShifts,HostSchool,EmisHostSchool,HostTime,Specialisation,Multigrade,ExamAuthority,ExamCentre,ExamCentreNumber,Ownership,LandOwnership,OwnerBuildings,SGBStatus,MaintainProperty,ExtraMural,Textbooks,Services,Abet,OtherFunctions,TSSchoolStatus,TSTransactionCategory,TSSentFileName,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@ProvinceID,@EmisNumber,@BoxPrivateBag,@PostOffice,@BoxBagPostalCode,@Address1,@Suburb,@TownCityID,@TelephoneCode,@Telephone,@FacsimileCode,@Facsimile,@Email,@PrincipalTelephoneCode,@PrincipalTelephone,@CellphoneCode,@Cellphone,@PersalPayPointNumber,@PersalComponentNumber,@DoubleShiftSchool,@PlatoonHost,@EmisHostSchool,@HostTime,@Specialisation,@Multigrade,@ExamAuthority,@ExamCentre,@ExamNumber,@InstitutionOwnership,@OwnershipLand,@OwnerBuildings,@Section21ID,@MaintainPropertyID,@ExtraMuralID,@TextbooksID,@ServicesID,@AbetID,@OtherFunctionsID,@TSSchoolStatus,@TSTransactionCategory,@TSSentFileName,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)", dbConnection)
 
         'get infoLists
         Dim schoolInfoNodeList As XmlNodeList = xmlp.getAnyNodeSet("//SchoolInformation/Record")
@@ -31,9 +31,9 @@ Partial Public Class SASamsInterfaceProcessor
             Exit Sub
         End If
         For Each schoolInfoNode In schoolInfoNodeList
-            ' This path begins with / instead of ./, so it is read from the header rather than
+            ' This path begins with // instead of ./, so it is read from the header rather than
             ' from the current record. Every record in one file gets the same province.
-            nodeVal = xmlp.getAnyNodeValueInNodeSet("/Header/Record/ProvinceID", schoolInfoNode)
+            nodeVal = xmlp.getAnyNodeValueInNodeSet("//Header/Record/ProvinceID", schoolInfoNode)
             Select Case nodeVal
                 Case "1"
                     nodeVal = "Western Cape"
@@ -73,7 +73,6 @@ Partial Public Class SASamsInterfaceProcessor
             da.InsertCommand.Parameters.Add("@Address1", OleDbType.VarChar).Value = nodeVal
             AddNodeAsParam(da.InsertCommand, "@Suburb", "./Suburb", schoolInfoNode, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@TownCityID", "./TownCityID", schoolInfoNode, OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@PostalCode", "./PostalCode", schoolInfoNode, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@TelephoneCode", "./TelephoneCode", schoolInfoNode, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@Telephone", "./Telephone", schoolInfoNode, OleDbType.VarChar)
             AddNodeAsParam(da.InsertCommand, "@FacsimileCode", "./FacsimileCode", schoolInfoNode, OleDbType.VarChar)
@@ -363,7 +362,6 @@ Partial Public Class SASamsInterfaceProcessor
         Next
 
         da.InsertCommand.Dispose()
-        ds.Dispose()
 
     End Sub
 
