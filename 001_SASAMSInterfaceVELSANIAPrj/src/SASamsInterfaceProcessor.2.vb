@@ -637,6 +637,7 @@ Partial Public Class SASamsInterfaceProcessor
 
         'for all files in the receiving directory
         For Each foundFile In My.Computer.FileSystem.GetFiles(filePath)
+            foundFile = foundFile.Replace("/", "\")
 
             'create the XML document
             xmlp = New SASamsInterfaceXMLProcessor

@@ -115,7 +115,6 @@ CREATE TABLE Learner_Info (
   LSENStatus INTEGER,
   HomeLanguage INTEGER,
   OtherHomeLanguage TEXT COLLATE NOCASE,
-  OtherHomeLanguag TEXT COLLATE NOCASE, -- (sic) written only by the learner import; the export reads OtherHomeLanguage
   InstructionLanguage INTEGER,
   OtherTeachingLanguage TEXT COLLATE NOCASE,
   PreferredLanguage INTEGER,
@@ -382,7 +381,6 @@ CREATE TABLE Educators (
   Acting TEXT COLLATE NOCASE,
   NatureofApointment TEXT COLLATE NOCASE,
   Remuneration TEXT COLLATE NOCASE,
-  emuneration TEXT COLLATE NOCASE, -- (sic) written only by the educator import; the export reads Remuneration
   "Time" TEXT COLLATE NOCASE,
   Qualification TEXT COLLATE NOCASE,
   QualificationType TEXT COLLATE NOCASE,
