@@ -29,6 +29,24 @@ Module TestSupport
         Return folder
     End Function
 
+    ' Makes a database file from the scripts, as the README says: sqlite3 file < script.
+    Sub MakeDatabase(ByVal databasePath As String, ByVal ParamArray scripts As String())
+        Dim sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", """" & databasePath & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
+        For Each script As String In scripts
+            sqlite.StandardInput.WriteLine(If(script.EndsWith(".sql"), File.ReadAllText(Path.Combine(RepositoryRoot(), script)), script))
+        Next
+        sqlite.StandardInput.Close()
+        sqlite.WaitForExit()
+        Assert.Equal(0, sqlite.ExitCode)
+    End Sub
+
+    Function QueryDatabase(ByVal databasePath As String, ByVal sql As String) As String
+        Dim sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", """" & databasePath & """ """ & sql & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim result As String = sqlite.StandardOutput.ReadToEnd().Trim()
+        sqlite.WaitForExit()
+        Return result
+    End Function
+
     Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()

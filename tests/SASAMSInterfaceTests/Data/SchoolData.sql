@@ -5,26 +5,26 @@ INSERT INTO LuritsDatabaseDeployment (DeploymentCode, DeploymentDate) VALUES ('D
 INSERT INTO Classes (ClassName, Type) VALUES ('7A', 1);
 
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, ReasonForNoIDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, Citizenship, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A001', '', 'C', 1, '2020/01/15', 'Mokoena', 'Thabo', '1301015009087', NULL, '2013/01/01', 'African', 'Male', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 5, 2);
+  VALUES ('A001', '', 'C', 1, '2020/01/15', 'Mokoena', 'Thabo', '1301015009087', NULL, '20130101', 'African', 'Male', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 5, 2);
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, ReasonForNoIDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, Citizenship, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A002', '123456789', 'C', 1, '2019/01/15', 'Naidoo', 'Priya', '1205050012083', NULL, '2012/05/05', 'Indian', 'Female', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 7, 2);
+  VALUES ('A002', '123456789', 'C', 1, '2019/01/15', 'Naidoo', 'Priya', '1205050012083', NULL, '20120505', 'Indian', 'Female', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 7, 2);
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, ReasonForNoIDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, Citizenship, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A003', '', 'C', 1, '2020/01/15', 'Smith', 'Anna', '1302025009088', NULL, '2013/02/02', 'White', 'Female', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 5, 0);
+  VALUES ('A003', '', 'C', 1, '2020/01/15', 'Smith', 'Anna', '1302025009088', NULL, '20130202', 'White', 'Female', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 5, 0);
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, ReasonForNoIDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, Citizenship, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A004', '', 'C', 1, '2020/01/15', 'Dlamini', 'Sipho', '1303035009089', NULL, '2013/03/03', 'African', 'Male', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 6, 2);
+  VALUES ('A004', '', 'C', 1, '2020/01/15', 'Dlamini', 'Sipho', '1303035009089', NULL, '20130303', 'African', 'Male', 0, 7, 1, 2, 2, 2, 0, 'South Africa', 6, 2);
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, DateLeft, Reason, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A005', '223456789', 'A', 1, '2018/01/15', 'Botha', 'Karel', '1104045009080', '2011/04/04', 'White', 'Male', 0, 7, 1, 1, 1, 1, 0, strftime('%Y', 'now') || '/03/01', 'Moved', 9, 2);
+  VALUES ('A005', '223456789', 'A', 1, '2018/01/15', 'Botha', 'Karel', '1104045009080', '20110404', 'White', 'Male', 0, 7, 1, 1, 1, 1, 0, strftime('%Y', 'now') || '/03/01', 'Moved', 9, 2);
 INSERT INTO Learner_Info (AccessionNo, LuritsNumber, Status, Class, TheDate, SName, FName, IDNo, BirthDate, Race, Gender, DeceasedParent, Grade, PreviousPlacementofSchool, HomeLanguage, InstructionLanguage, PreferredLanguage, LSENStatus, DateLeft, Reason, TSTransactionCategory, TSStatusFlag)
-  VALUES ('A006', '323456789', 'A', 1, '2018/01/15', 'Zulu', 'Nomsa', '1106065009081', '2011/06/06', 'African', 'Female', 0, 7, 1, 10, 10, 10, 0, strftime('%Y', 'now') || '/04/01', 'Deceased', 11, 2);
+  VALUES ('A006', '323456789', 'A', 1, '2018/01/15', 'Zulu', 'Nomsa', '1106065009081', '20110606', 'African', 'Female', 0, 7, 1, 10, 10, 10, 0, strftime('%Y', 'now') || '/04/01', 'Deceased', 11, 2);
 
 INSERT INTO Educators (LuritsNumber, Status, Title, FName, SName, Initials, IDNumber, PersalNumber, SACE, Gender, Race, BirthDate, Homelanguage, DateJoined, TSTransactionCategory, TSStatusFlag)
-  VALUES (0, 'C', 'Mr', 'Johan', 'Pretorius', 'J', '7501015009082', '12345678', '1234567', 'Male', 'White', '1975/01/01', 'Afrikaans', '2005/01/10', 13, 2);
+  VALUES (0, 'C', 'Mr', 'Johan', 'Pretorius', 'J', '7501015009082', '12345678', '1234567', 'Male', 'White', '19750101', 'Afrikaans', '2005/01/10', 13, 2);
 INSERT INTO Educators (LuritsNumber, Status, Title, FName, SName, Initials, IDNumber, PersalNumber, SACE, Gender, Race, BirthDate, Homelanguage, DateJoined, TSTransactionCategory, TSStatusFlag)
-  VALUES (423456789, 'C', 'Ms', 'Lerato', 'Khumalo', 'L', '8002020012084', '22345678', '2234567', 'Female', 'African', '1980/02/02', 'IsiZulu', '2010/01/10', 14, 2);
+  VALUES (423456789, 'C', 'Ms', 'Lerato', 'Khumalo', 'L', '8002020012084', '22345678', '2234567', 'Female', 'African', '19800202', 'IsiZulu', '2010/01/10', 14, 2);
 INSERT INTO Educators (LuritsNumber, Status, Title, FName, SName, Initials, IDNumber, PersalNumber, SACE, Gender, Race, BirthDate, Homelanguage, DateJoined, TSTransactionCategory, TSStatusFlag)
-  VALUES (523456789, 'A', 'Mr', 'Peter', 'Jacobs', 'P', '7003035009085', '32345678', '3234567', 'Male', 'Coloured', '1970/03/03', 'English', '2000/01/10', 15, 2);
+  VALUES (523456789, 'A', 'Mr', 'Peter', 'Jacobs', 'P', '7003035009085', '32345678', '3234567', 'Male', 'Coloured', '19700303', 'English', '2000/01/10', 15, 2);
 INSERT INTO StaffMembers (LuritsNumber, Status, Title, FName, SName, Initials, IDNumber, PersalNumber, Gender, Race, BirthDate, Homelanguage, DateJoined, TSTransactionCategory, TSStatusFlag)
-  VALUES (623456789, 'A', 'Mrs', 'Grace', 'Mahlangu', 'G', '6504040012086', '42345678', 'Female', 'African', '1965/04/04', 'IsiNdebele', '1999/01/10', 16, 2);
+  VALUES (623456789, 'A', 'Mrs', 'Grace', 'Mahlangu', 'G', '6504040012086', '42345678', 'Female', 'African', '19650404', 'IsiNdebele', '1999/01/10', 16, 2);
 INSERT INTO Staffleave (LinkId, PersonnelCategory, "Year", DateStart, DateEnd, "Type", Days, Comment)
   VALUES (2, 'Educator', strftime('%Y', 'now'), '2026-02-01 00:00:00', '2026-02-05 00:00:00', 'Sick', 5, 'Flu');
 
