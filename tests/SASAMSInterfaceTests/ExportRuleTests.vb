@@ -1,0 +1,65 @@
+Imports System.IO
+Imports SASAMSInterfaceVELSANIAPrj
+Imports Xunit
+
+' The rules the export rests on, through createInterfaceFiles as the program calls it.
+Public Class ExportRuleTests
+
+    Private ReadOnly folder As String = NewFolder()
+    Private ReadOnly school As String = Path.Combine(folder, "school.mdb")
+    Private ReadOnly control As String = Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb")
+    Private ReadOnly interfacePath As String = Path.Combine(folder, "interface")
+
+    Public Sub New()
+        MakeDatabase(school, "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
+        MakeDatabase(control, "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
+    End Sub
+
+    ' Runs the export and gives the transaction categories of the files it wrote.
+    Function Export() As String()
+        If Directory.Exists(Path.Combine(interfacePath, "sending")) Then Directory.Delete(Path.Combine(interfacePath, "sending"), True)
+        Assert.Equal("", New SASamsInterfaceProcessor().createInterfaceFiles(folder, school, "Admin", "", interfacePath.Replace("/", "\"), "s"))
+        Return Directory.GetFiles(Path.Combine(interfacePath, "sending")).Select(Function(f) Path.GetFileName(f).Substring(28, 2)).OrderBy(Function(c) c).ToArray()
+    End Function
+
+    Sub Redeploy()
+        MakeDatabase(school, "update LuritsDatabaseDeployment set DeploymentDate = datetime('now', 'localtime', '-1 minute');")
+    End Sub
+
+    Function SequenceNumbers() As String
+        Return QueryDatabase(control, "select group_concat(TransactionFileCode || '=' || TransactionFileSeqNo, ' ') from (select * from TransactionFiles order by TransactionFileID)")
+    End Function
+
+    <Fact>
+    Public Sub ANewDeploymentSendsEachCategoryUnderItsNextSequenceNumber()
+        Export()
+        Assert.Equal("3=1 4=1 7=1 9=1 11=1 13=1 14=1 15=1 16=1 31=1 33=1", SequenceNumbers())
+
+        ' Outside recovery mode the school row, marked sent, stays back; the other categories take
+        ' their sent rows again, each under its own next sequence number.
+        Redeploy()
+        MakeDatabase(school, "update Learner_Info set TSStatusFlag = 2 where AccessionNo = 'A003';")
+        Assert.Equal({"04", "07", "09", "11", "13", "14", "15", "16", "31", "33"}, Export())
+        Assert.Equal("3=1 4=2 7=2 9=2 11=2 13=2 14=2 15=2 16=2 31=2 33=2", SequenceNumbers())
+        Assert.Equal("3", QueryDatabase(school, "select TSStatusFlag from Learner_Info where AccessionNo = 'A003'"))
+    End Sub
+
+    <Fact>
+    Public Sub RecoveryModeSendsTheProcessedSchoolAgain()
+        Export()
+        Redeploy()
+        MakeDatabase(control, "update SchoolDatabases set SchoolDatabaseRecoveryMode1 = 1;")
+        Assert.Contains("03", Export())
+    End Sub
+
+    <Fact>
+    Public Sub ARejectedLearnerIsReportedAndLeftUnmarked()
+        MakeDatabase(school, "update Learner_Info set Gender = 'Unknown' where AccessionNo = 'A002';")
+        Export()
+        Assert.Equal("2", QueryDatabase(school, "select TSStatusFlag from Learner_Info where AccessionNo = 'A002'"))
+        Assert.Equal("3", QueryDatabase(school, "select TSStatusFlag from Learner_Info where AccessionNo = 'A001'"))
+        Dim report As String = File.ReadAllText(Directory.GetFiles(Path.Combine(interfacePath, "errors"), "*Learner_Rejected_Report*").Single())
+        Assert.Contains("AccessionNo: A002", report)
+    End Sub
+
+End Class
