@@ -205,6 +205,8 @@ Partial Public Class SASamsInterfaceProcessor
                 "' WERE DETECTED FOR CORRECTION AS THE DATABASE WAS DEPLOYED ON " & Format(deploymentDate, "dd/MM/yyyy, HH:mm,") &
                 " AND PROCESSED ON " & Format(schoolDatabaseDeploymentDate, "dd/MM/yyyy, HH:mm"))
             writestream.Close()
+            ' Cleared so the feedback pass, which writes only to an open report, skips its notes.
+            writestream = Nothing
         End If
         ' These flags can only switch processing off, never back on.
         If schoolDatabaseExtractionFlag = False Then

@@ -1,5 +1,6 @@
 Imports System.Diagnostics
 Imports System.IO
+Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
 Imports Xunit
@@ -76,5 +77,58 @@ Module TestSupport
         If Not server.HasExited Then server.Kill()
         server.WaitForExit()
     End Sub
+
+    ' The program's system folder under Mono's CommonApplicationData, and its control folder.
+    Friend ReadOnly SystemFolder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "BralaRel", "SASAMSInterface", "SASAMSInterfaceSchool")
+    Friend ReadOnly ControlFolder As String = Path.Combine(SystemFolder, "ControlSchoolInterface")
+
+    Sub ClearSystemFolder()
+        If Directory.Exists(SystemFolder) Then Directory.Delete(SystemFolder, True)
+        Directory.CreateDirectory(ControlFolder)
+    End Sub
+
+    Sub WriteCompressed(ByVal filePath As String, ByVal xml As String)
+        Using fileStream As New FileStream(filePath, FileMode.Create), gzip As New GZipStream(fileStream, CompressionMode.Compress)
+            Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(xml)
+            gzip.Write(bytes, 0, bytes.Length)
+        End Using
+    End Sub
+
+    ' A windows-style path, as the configuration files hold them.
+    Function ConfigurationPath(ByVal filePath As String) As String
+        Return filePath.Replace("/", "\")
+    End Function
+
+    Function SchoolConfiguration(ByVal databasePath As String, ByVal interfacePath As String) As String
+        Return "<SchoolConfiguration><DatabasePath>" & databasePath & "</DatabasePath><DatabaseUsername>Admin</DatabaseUsername><DatabasePassword /><InterfaceFilesPath>" & interfacePath &
+            "</InterfaceFilesPath><TransmissionMedium>WCF</TransmissionMedium><TransmissionHostURL>127.0.0.1</TransmissionHostURL><TransmissionPort>8731</TransmissionPort>" &
+            "<TransmissionFTPDirectory /><TransmissionUsername>school</TransmissionUsername><TransmissionPassword>secret</TransmissionPassword></SchoolConfiguration>"
+    End Function
+
+    ' Lays out the (cleared) system folder for one school database in folder made from the test data, with a first
+    ' configuration whose database path is empty; returns the school's interface files path.
+    Function SetUpSchool(ByVal folder As String) As String
+        Dim configurations As String = Path.Combine(folder, "configurations")
+        Directory.CreateDirectory(configurations)
+        WriteCompressed(Path.Combine(ControlFolder, "SASAMSInterfaceConfiguration.xml"), "<SASAMSInterfaceConfiguration><ConfigurationPath>" & ConfigurationPath(configurations) & "</ConfigurationPath></SASAMSInterfaceConfiguration>")
+        MakeDatabase(Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
+        MakeDatabase(Path.Combine(folder, "school.mdb"), "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
+        WriteCompressed(Path.Combine(configurations, "a-empty.xml"), SchoolConfiguration("", ConfigurationPath(Path.Combine(folder, "other"))))
+        WriteCompressed(Path.Combine(configurations, "b-school.xml"), SchoolConfiguration(ConfigurationPath(Path.Combine(folder, "school.mdb")), ConfigurationPath(Path.Combine(folder, "interface"))))
+        Return Path.Combine(folder, "interface")
+    End Function
+
+    ' Runs SASAMSInterfaceCMD.exe as users start it and answers its closing key press.
+    Function RunProgram() As String
+        Dim configuration As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
+        Dim program As String = Path.Combine(RepositoryRoot(), "002_SASAMSInterfacePrj", "src", "bin", configuration, "net48", "SASAMSInterfaceCMD.exe")
+        Dim start As New ProcessStartInfo("mono", """" & program & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        start.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim run As Process = Process.Start(start)
+        run.StandardInput.WriteLine()
+        Dim output As String = run.StandardOutput.ReadToEnd()
+        Assert.True(run.WaitForExit(120000))
+        Return output
+    End Function
 
 End Module
