@@ -472,7 +472,7 @@ Partial Public Class SASamsInterfaceProcessor
 
 
             ' The departure reason and cause of death are stored in Mortality, not in Educators.
-            ' The row's link comes from the highest EId at the moment of the insert.
+            ' The row's link comes from the highest EdID at the moment of the insert.
             childnodedata = xmlp.getAnyNodeValueInNodeSet("./ReasonLeftID", n)
 
             ' Unlisted or empty reason codes are stored as null.
