@@ -51,7 +51,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim TimeStampNow As DateTime = DateTime.Now
         ' OLE DB binds these placeholders by position, not by name, so each record's parameters
         ' are bound in the order they are added below.
-        da.InsertCommand = New OleDbCommand("insert into Educators (IDNumber,LuritsNumber,Title,FName,SName,PersalNumber,DepCode,Gender,Race,BirthDate,Tel1Code,Tel1,Tel2Code,Tel2,HomeLanguage,DisabilityStatus,DateJoined,PostLevel,YearsExperience,Actual,Acting,NatureofApointment,Remuneration,Time,PreGradeR,GradeR,Primary,Intermediate,Secondary,LSEN,QualificationType,Qualification,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@EducatorNumber,@luritsEducatorID,@TitleID,@EducatorFirstName,@EducatorSurname,@PersalNumber,@SACENumber,@GenderID,@PopulationGroupID,@BirthDate,@EducatorTelephoneCode,@EducatorTelephone,@EducatorCellphoneCode,@EducatorCellphone,@HomeLanguageID,@DisabilityStatusID,@DateRegistered,@PostLevelID,@YearsExperience,@ActualPositionID,@ActingPositionID,@NatureAppointmentID,@RemunerationID,@DurationID,@PreGradeR,@GradeR,@Primary,@Intermediate,@Secondary,@LSEN,@QualificationID,@REQVQualificationID,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)", dbConnection)
+        da.InsertCommand = New OleDbCommand("insert into Educators (IDNumber,LuritsNumber,Title,FName,SName,PersalNumber,DepCode,Gender,Race,BirthDate,Tel1Code,Tel1,Tel2Code,Tel2,HomeLanguage,DisabilityStatus,DateJoined,PostLevel,YearsExperience,Actual,Acting,NatureofApointment,Remuneration,[Time],PreGradeR,GradeR,[Primary],Intermediate,Secondary,LSEN,QualificationType,Qualification,TSStatusFlag,TSDateLastUpdate,TSLastUpdatedBy)VALUES(@EducatorNumber,@luritsEducatorID,@TitleID,@EducatorFirstName,@EducatorSurname,@PersalNumber,@SACENumber,@GenderID,@PopulationGroupID,@BirthDate,@EducatorTelephoneCode,@EducatorTelephone,@EducatorCellphoneCode,@EducatorCellphone,@HomeLanguageID,@DisabilityStatusID,@DateRegistered,@PostLevelID,@YearsExperience,@ActualPositionID,@ActingPositionID,@NatureAppointmentID,@RemunerationID,@DurationID,@PreGradeR,@GradeR,@Primary,@Intermediate,@Secondary,@LSEN,@QualificationID,@REQVQualificationID,@TSStatusFlag,@TSDateLastUpdate,@TSLastUpdatedBy)", dbConnection)
 
         Dim nodeSet As XmlNodeList = xmlp.getAnyNodeSet("//Record[@type=""2""]")
         ' When the record lookup returns Nothing, the file goes to the errors folder and nothing
@@ -472,7 +472,7 @@ Partial Public Class SASamsInterfaceProcessor
 
 
             ' The departure reason and cause of death are stored in Mortality, not in Educators.
-            ' The row's link comes from the highest EId at the moment of the insert.
+            ' The row's link comes from the highest EdID at the moment of the insert.
             childnodedata = xmlp.getAnyNodeValueInNodeSet("./ReasonLeftID", n)
 
             ' Unlisted or empty reason codes are stored as null.
