@@ -18,7 +18,7 @@ Public Class ExportRuleTests
     ' Runs the export and gives the transaction categories of the files it wrote.
     Function Export() As String()
         If Directory.Exists(Path.Combine(interfacePath, "sending")) Then Directory.Delete(Path.Combine(interfacePath, "sending"), True)
-        Assert.Equal("", New SASamsInterfaceProcessor().createInterfaceFiles(folder, school, "Admin", "", interfacePath.Replace("/", "\"), "s"))
+        Assert.Equal("", New SASamsInterfaceProcessor().createInterfaceFiles(folder, school, "Admin", "", WindowsPath(interfacePath), "s"))
         Return Directory.GetFiles(Path.Combine(interfacePath, "sending")).Select(Function(f) Path.GetFileName(f).Substring(28, 2)).OrderBy(Function(c) c).ToArray()
     End Function
 
@@ -29,6 +29,17 @@ Public Class ExportRuleTests
     Function SequenceNumbers() As String
         Return QueryDatabase(control, "select group_concat(TransactionFileCode || '=' || TransactionFileSeqNo, ' ') from (select * from TransactionFiles order by TransactionFileID)")
     End Function
+
+    <Fact>
+    Public Sub FirstRunAddsTheSchoolDatabasesRowAndTheSecondKeepsIt()
+        Export()
+        Dim firstRun As String = QueryDatabase(control, "select SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate, SchoolDatabaseExtractionFlag, SchoolDatabaseExtractionDate is not null from SchoolDatabases")
+        Assert.Equal("500123456|D1|2026-01-10 08:00:00|1|1", firstRun)
+
+        Export()
+        Assert.Equal("1", QueryDatabase(control, "select count(*) from SchoolDatabases"))
+        Assert.StartsWith("500123456|D1|2026-01-10 08:00:00", QueryDatabase(control, "select SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate from SchoolDatabases"))
+    End Sub
 
     <Fact>
     Public Sub ANewDeploymentSendsEachCategoryUnderItsNextSequenceNumber()

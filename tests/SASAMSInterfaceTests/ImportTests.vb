@@ -10,11 +10,6 @@ Public Class ImportTests
     Private ReadOnly folder As String = NewFolder()
     Private ReadOnly receiving As String = Path.Combine(folder, "import", "receiving")
 
-    ' A windows-style path, as the configuration files hold them.
-    Shared Function WindowsPath(ByVal ParamArray parts As String()) As String
-        Return Path.Combine(parts).Replace("/", "\")
-    End Function
-
     ' Writes a gzip file as the service sends it: a header record (type 1), the records (each given
     ' as name, value, name, value ...) under the wrapper elements, and the totals.
     Shared Sub WriteFile(ByVal filePath As String, ByVal provinceId As String, ByVal emisNumber As String, ByVal category As String,

@@ -95,8 +95,8 @@ Module TestSupport
     End Sub
 
     ' A windows-style path, as the configuration files hold them.
-    Function ConfigurationPath(ByVal filePath As String) As String
-        Return filePath.Replace("/", "\")
+    Function WindowsPath(ByVal ParamArray parts As String()) As String
+        Return Path.Combine(parts).Replace("/", "\")
     End Function
 
     Function SchoolConfiguration(ByVal databasePath As String, ByVal interfacePath As String) As String
@@ -110,11 +110,11 @@ Module TestSupport
     Function SetUpSchool(ByVal folder As String) As String
         Dim configurations As String = Path.Combine(folder, "configurations")
         Directory.CreateDirectory(configurations)
-        WriteCompressed(Path.Combine(ControlFolder, "SASAMSInterfaceConfiguration.xml"), "<SASAMSInterfaceConfiguration><ConfigurationPath>" & ConfigurationPath(configurations) & "</ConfigurationPath></SASAMSInterfaceConfiguration>")
+        WriteCompressed(Path.Combine(ControlFolder, "SASAMSInterfaceConfiguration.xml"), "<SASAMSInterfaceConfiguration><ConfigurationPath>" & WindowsPath(configurations) & "</ConfigurationPath></SASAMSInterfaceConfiguration>")
         MakeDatabase(Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
         MakeDatabase(Path.Combine(folder, "school.mdb"), "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
-        WriteCompressed(Path.Combine(configurations, "a-empty.xml"), SchoolConfiguration("", ConfigurationPath(Path.Combine(folder, "other"))))
-        WriteCompressed(Path.Combine(configurations, "b-school.xml"), SchoolConfiguration(ConfigurationPath(Path.Combine(folder, "school.mdb")), ConfigurationPath(Path.Combine(folder, "interface"))))
+        WriteCompressed(Path.Combine(configurations, "a-empty.xml"), SchoolConfiguration("", WindowsPath(folder, "other")))
+        WriteCompressed(Path.Combine(configurations, "b-school.xml"), SchoolConfiguration(WindowsPath(folder, "school.mdb"), WindowsPath(folder, "interface")))
         Return Path.Combine(folder, "interface")
     End Function
 
