@@ -34,7 +34,7 @@ Public Class SASAMSInterfaceFTPProcessor
     ''' here, a missing one makes UploadFile throw.
     ''' </summary>
     Public Function Login() As Boolean
-        Dim host As String = baseURL.Remove(baseURL.IndexOf("/", "ftp://".Length) + 1)
+        Dim host As String = baseURL.Substring(0, baseURL.IndexOf("/", "ftp://".Length) + 1)
         Try
             Dim response As FtpWebResponse = newRequest(host, WebRequestMethods.Ftp.PrintWorkingDirectory).GetResponse()
             response.Close()

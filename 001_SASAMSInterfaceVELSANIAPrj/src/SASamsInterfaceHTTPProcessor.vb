@@ -113,7 +113,7 @@ Public Class SASamsInterfaceHTTPProcessor
             fs = request.GetRequestStream()
 
             'Loop through the buffer until the buffer is empty
-            chunkSize = Math.Max(Buffer.Length / 100, 51200)
+            chunkSize = Math.Max(Buffer.Length \ 100, 51200)
             totalBytesSent = 0
             bytesRead = 0
 

@@ -399,10 +399,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherUsageID", Nothing, Nothing, "0")
     End Sub
 
-    ''' <summary>
-    ''' errorCount is passed ByVal, so the increments here are not seen by the caller.
-    ''' </summary>
-    Private Sub CheckLuritsNumberLength(ByVal rowIndex As Integer, ByVal errorCount As Integer, ByVal learnerName As String, ByVal transactionCategoryId As String)
+    Private Sub CheckLuritsNumberLength(ByVal rowIndex As Integer, ByRef errorCount As Integer, ByVal learnerName As String, ByVal transactionCategoryId As String)
         Try
             Dim columnValue As Object = GetItemValue(rowIndex, "LuritsNumber")
             Dim surname As Object = GetItemValue(rowIndex, "SName")

@@ -51,8 +51,8 @@ Public Class WCFServiceProcessor
             ' The loop variable is the class field feedbackFile, so the field still holds the
             ' last file after the call.
             For Each feedbackFile In feedback.FeedbackFiles
-                i += 1
                 If String.Equals(feedbackFile.FileName, fileName, StringComparison.InvariantCultureIgnoreCase) Then
+                    i += 1
                     Dim combinedPath As Object = Path.Combine(filePath, fileName)
                     ' FileMode.Create overwrites an existing file. FileShare.None makes the
                     ' open fail while another process has the file open, and the Catch reports
@@ -62,7 +62,6 @@ Public Class WCFServiceProcessor
                     file.Close()
                 End If
             Next
-            ' i counts every returned file, not only matches.
             Return IIf(i > 0, True, False)
         Catch
             Return False

@@ -31,14 +31,15 @@ Public Class ExportRuleTests
     End Function
 
     <Fact>
-    Public Sub FirstRunAddsTheSchoolDatabasesRowAndTheSecondKeepsIt()
+    Public Sub LearnersWithoutANumberAreRegisteredAndTheOthersMaintained()
         Export()
-        Dim firstRun As String = QueryDatabase(control, "select SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate, SchoolDatabaseExtractionFlag, SchoolDatabaseExtractionDate is not null from SchoolDatabases")
-        Assert.Equal("500123456|D1|2026-01-10 08:00:00|1|1", firstRun)
-
-        Export()
-        Assert.Equal("1", QueryDatabase(control, "select count(*) from SchoolDatabases"))
-        Assert.StartsWith("500123456|D1|2026-01-10 08:00:00", QueryDatabase(control, "select SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate from SchoolDatabases"))
+        For Each category As String In {"04", "07"}
+            Using sent As New IO.Compression.GZipStream(File.OpenRead(Directory.GetFiles(Path.Combine(interfacePath, "sending"), "*_Tx" & category & "_*").Single()), IO.Compression.CompressionMode.Decompress),
+                  reader As New StreamReader(sent)
+                Dim accessionNumbers = Text.RegularExpressions.Regex.Matches(reader.ReadToEnd(), "<AccessionNo>(\w*)</AccessionNo>").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value)
+                Assert.Equal(If(category = "04", "A001", "A002"), String.Join(" ", accessionNumbers))
+            End Using
+        Next
     End Sub
 
     <Fact>

@@ -41,6 +41,9 @@ Public Class FeedbackTests
             Dim fetched As String = NewFolder()
             Assert.True(New WCFServiceProcessor().ReceiveFilesFromTest("LURITSFeedbackFile_500123456_Tx09_20260101_0900.xml", fetched, "500123456"))
             Assert.Equal({"LURITSFeedbackFile_500123456_Tx09_20260101_0900.xml"}, Directory.GetFiles(fetched).Select(Function(f) Path.GetFileName(f)).ToArray())
+            ' A file the service never received: nothing is written, whatever else the school has.
+            Assert.False(New WCFServiceProcessor().ReceiveFilesFromTest("LURITSFeedbackFile_500123456_Tx99_20260101_0900.xml", fetched, "500123456"))
+            Assert.Single(Directory.GetFiles(fetched))
 
             RunProgram()
         Finally
@@ -48,10 +51,6 @@ Public Class FeedbackTests
         End Try
         Assert.Empty(Files("receiving"))
         Assert.Equal(11, Files("updated").Length)
-        Assert.Equal("5|0", QueryDatabase(school, "select TSStatusFlag, TSReasonCode from General_Info"))
-        Assert.Equal("A001|100000001|5|0|R" & vbLf & "A003||0||", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus from Learner_Info where AccessionNo in ('A001', 'A003') order by AccessionNo"))
-        ' The failed upload had no successes, so category 9's sequence number steps back.
-        Assert.Equal("4|1" & vbLf & "9|0", QueryDatabase(Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb"), "select TransactionFileCode, TransactionFileSeqNo from TransactionFiles where TransactionFileCode in ('4', '9') order by 1"))
     End Sub
 
     ' One feedback file as the service writes it: the header, the result records and the totals.

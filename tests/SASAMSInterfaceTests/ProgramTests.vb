@@ -27,6 +27,8 @@ Public Class ProgramTests
         Assert.Equal("3|3", QueryDatabase(school, "select (select TSStatusFlag from General_Info), (select min(TSStatusFlag) from Educators)"))
         Dim control As String = Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb")
         Assert.Equal("11|1", QueryDatabase(control, "select count(*), max(TransactionFileSeqNo) from TransactionFiles where TransactionFileEmisCode = '500123456'"))
+        Dim schoolDatabases As String = "select count(*), SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate, SchoolDatabaseExtractionFlag, SchoolDatabaseExtractionDate is not null from SchoolDatabases"
+        Assert.Equal("1|500123456|D1|2026-01-10 08:00:00|1|1", QueryDatabase(control, schoolDatabases))
         Assert.True(File.Exists(Path.Combine(SystemFolder, "backup", "SASAMSInterfaceControlSchool.mdb")))
         Assert.Contains("Processing terminated normally for 1 school(s)", SystemLog())
         Assert.Contains("Processing terminated abnormally for 1 school(s)", SystemLog())
@@ -35,6 +37,7 @@ Public Class ProgramTests
         Directory.Delete(Path.Combine(interfacePath, "sending"), True)
         RunProgram()
         Assert.Empty(Directory.GetFiles(Path.Combine(interfacePath, "sending")))
+        Assert.Equal("1|500123456|D1|2026-01-10 08:00:00|1|1", QueryDatabase(control, schoolDatabases))
         Assert.Contains("WERE DETECTED FOR CORRECTION AS THE DATABASE WAS DEPLOYED ON 10/01/2026, 08:00, AND PROCESSED ON 10/01/2026, 08:00",
                         String.Join("", Directory.GetFiles(Path.Combine(interfacePath, "errors"), "*Correction_Report*").Select(Function(f) File.ReadAllText(f))))
     End Sub

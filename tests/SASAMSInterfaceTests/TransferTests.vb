@@ -15,7 +15,8 @@ Public Class TransferTests
             Dim firstFile As String = Path.Combine(local, "SASAMSInterface_500123456_Tx03_20261215_1000.xml")
             Dim secondFile As String = Path.Combine(local, "SASAMSInterface_500123456_Tx04_20261215_1000.xml")
             File.WriteAllBytes(firstFile, New Byte() {31, 139, 8, 0, 13, 10, 45, 45, 0, 255})
-            File.WriteAllText(secondFile, "<Learners />")
+            ' Over 5,120,000 bytes and no multiple of 100, so the body is sent in rounded chunks.
+            File.WriteAllBytes(secondFile, Enumerable.Range(0, 5300001).Select(Function(i) CByte(i Mod 251)).ToArray())
             For Each sentFile As String In {firstFile, secondFile}
                 Dim sender As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port & "/", "UpdateFileSystemAction")
                 sender.sendFile("school", "secret", Path.GetFileName(sentFile), sentFile, "500123456")
@@ -25,6 +26,7 @@ Public Class TransferTests
             Dim receiver As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port, "DownloadFileSystemAction")
             Assert.True(receiver.receiveFile("school", "secret", Path.GetFileName(firstFile), target, "sending", "500123456"))
             Assert.Equal(File.ReadAllBytes(firstFile), File.ReadAllBytes(Path.Combine(target, Path.GetFileName(firstFile))))
+            Assert.Equal(File.ReadAllBytes(secondFile), File.ReadAllBytes(Directory.GetFiles(storage, Path.GetFileName(secondFile), SearchOption.AllDirectories).Single()))
 
             Dim missing As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port, "DownloadFileSystemAction")
             Assert.False(missing.receiveFile("school", "secret", "LURITSFeedbackFile_500123456_Tx03_20261215_1000.xml", target, "sending", "500123456"))
@@ -37,7 +39,6 @@ Public Class TransferTests
     Public Sub FTPLoginAndUpload()
         Dim port As Integer = FreePort()
         Dim home As String = NewFolder()
-        Directory.CreateDirectory(Path.Combine(home, "incoming"))
         Dim script As String = "import sys;from pyftpdlib.authorizers import DummyAuthorizer;from pyftpdlib.handlers import FTPHandler;from pyftpdlib.servers import FTPServer;" &
             "a=DummyAuthorizer();a.add_user('school','secret',sys.argv[1],perm='elradfmw');FTPHandler.authorizer=a;FTPServer(('127.0.0.1',int(sys.argv[2])),FTPHandler).serve_forever()"
         Dim server = StartServer("/usr/bin/python3", "-c """ & script & """ " & home & " " & port, port)
@@ -45,12 +46,13 @@ Public Class TransferTests
             Dim localFile As String = Path.Combine(NewFolder(), "SASAMSInterface_500123456_Tx03_20261215_1000.xml")
             File.WriteAllText(localFile, "<School />")
 
-            Dim ftp As New SASAMSInterfaceFTPProcessor("127.0.0.1", "incoming", "school", "secret", port)
+            ' The sample configuration's FTP folder is empty: the files go into the login folder.
+            Dim ftp As New SASAMSInterfaceFTPProcessor("127.0.0.1", "", "school", "secret", port)
             Assert.True(ftp.Login())
             ftp.UploadFile(localFile)
-            Assert.Equal("<School />", File.ReadAllText(Path.Combine(home, "incoming", Path.GetFileName(localFile))))
+            Assert.Equal("<School />", File.ReadAllText(Path.Combine(home, Path.GetFileName(localFile))))
 
-            Assert.False(New SASAMSInterfaceFTPProcessor("127.0.0.1", "incoming", "school", "wrong", port).Login())
+            Assert.False(New SASAMSInterfaceFTPProcessor("127.0.0.1", "", "school", "wrong", port).Login())
             Dim missingFolder As New SASAMSInterfaceFTPProcessor("127.0.0.1", "missing", "school", "secret", port)
             Assert.ThrowsAny(Of Exception)(Sub() missingFolder.UploadFile(localFile))
         Finally
