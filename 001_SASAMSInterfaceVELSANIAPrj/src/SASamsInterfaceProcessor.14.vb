@@ -531,11 +531,9 @@ Partial Public Class SASamsInterfaceProcessor
             MortalityCmd1.Parameters.Add("@CauseOfDeathID", OleDbType.VarChar).Value = childnodedata
             MortalityCmd1.Parameters.Add("@Category", OleDbType.VarChar).Value = "Educators"
 
-            ' Like the Educators insert, a failed insert is dropped and the loop carries on.
-            Try
-                MortalityCmd1.ExecuteNonQuery()
-            Catch ex As Exception
-            End Try
+            ' This insert is not inside a Try. If it fails, the whole import stops, and rows
+            ' already inserted for earlier records remain.
+            MortalityCmd1.ExecuteNonQuery()
 
             MortalityCmd1.Parameters.Clear()
             ' A new Mortality command is created and disposed for each record.

@@ -362,6 +362,7 @@ Partial Public Class SASamsInterfaceProcessor
         Next
 
         da.InsertCommand.Dispose()
+        ds.Dispose()
 
     End Sub
 

@@ -83,30 +83,18 @@ Public Class ImportTests
         Return target
     End Function
 
-    Function ImportThreeCategories() As String
-        Return Import(Sub()
-                          WriteSchoolFile("7", "500123456")
-                          WriteLearnerFile("7", "500123456")
-                          WriteEducatorFile("7", "500123456")
-                      End Sub)
-    End Function
-
     <Fact>
     Public Sub SchoolLearnerAndEducatorFilesAreImported()
-        Dim target As String = ImportThreeCategories()
-        Assert.Equal("500123456|1|18" & vbLf & "500123457|1|18", QueryDatabase(target, "select EmisCode, TSStatusFlag, TSTransactionCategory from General_Info order by SchoolID"))
-        Assert.Equal("2", QueryDatabase(target, "select count(*) from CycleInfo"))
+        Dim target As String = Import(Sub()
+                                          WriteSchoolFile("7", "500123456")
+                                          WriteLearnerFile("7", "500123456")
+                                          WriteEducatorFile("7", "500123456")
+                                      End Sub)
         Assert.Equal("111111111|Mokoena|Thabo|L1|3" & vbLf & "222222222|Smith|Anna|L2|3", QueryDatabase(target, "select LuritsNumber, SName, FName, AccessionNo, TSStatusFlag from Learner_Info order by ID"))
         Assert.Equal("1|7501015009082|423456789|Pretorius|1" & vbLf & "2|8002020012084||Khumalo|1", QueryDatabase(target, "select EdID, IDNumber, LuritsNumber, SName, TSStatusFlag from Educators order by EdID"))
-        Assert.Equal("1|Educators" & vbLf & "2|Educators", QueryDatabase(target, "select Linkid, Category from Mortality order by rowid"))
-    End Sub
-
-    <Fact>
-    Public Sub CodesAreStoredAsTheSchoolDatabaseText()
-        Dim target As String = ImportThreeCategories()
         ' School: the header's province, joined street, ownership and flags; grades are the code minus 2.
-        Assert.Equal("Gauteng|1 School Street|Church|Y|Private/Independent|21|1" & vbLf & "Gauteng| ||N|Public|Non21|0",
-                     QueryDatabase(target, "select ProvincialDep, Address1, Specialisation, DoubleShifts, Ownership, SGBStatus, Textbooks from General_Info order by SchoolID"))
+        Assert.Equal("500123456|1|18|Gauteng|1 School Street|Church|Y|Private/Independent|21|1" & vbLf & "500123457|1|18|Gauteng| ||N|Public|Non21|0",
+                     QueryDatabase(target, "select EmisCode, TSStatusFlag, TSTransactionCategory, ProvincialDep, Address1, Specialisation, DoubleShifts, Ownership, SGBStatus, Textbooks from General_Info order by SchoolID"))
         Assert.Equal("1|7" & vbLf & "-1|12", QueryDatabase(target, "select LowestGrade, HighestGrade from CycleInfo order by rowid"))
         ' Learners: population group, gender, renumbered languages (unknown = 13), grade, swapped SNE status, province.
         Assert.Equal("African/Black|Male|4|2|8|7|2|12 Main Rd|Gauteng|Immigrant" & vbLf & "White|Female|11|5|13|0|3| ||SA Citizen",
@@ -115,7 +103,7 @@ Public Class ImportTests
         Assert.Equal("White|Afrikaans|03|Principal|Other|No|Yes|No|Yes|REQV 14 (Matric + *4 years training)|None" & vbLf &
                      "African/Black|IsiZulu||||No|No|No|No|Without|Physical",
                      QueryDatabase(target, "select Race, Homelanguage, PostLevel, Actual, Acting, GradeR, [Primary], Intermediate, [Secondary], Qualification, DisabilityStatus from Educators order by EdID"))
-        Assert.Equal("Death|Illness" & vbLf & "|", QueryDatabase(target, "select Incident, Mortality from Mortality order by rowid"))
+        Assert.Equal("1|Educators|Death|Illness" & vbLf & "2|Educators||", QueryDatabase(target, "select Linkid, Category, Incident, Mortality from Mortality order by rowid"))
     End Sub
 
     <Fact>
