@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.IO.Compression
+Imports System.Text.RegularExpressions
 Imports SASAMSInterfaceVELSANIAPrj
 Imports Xunit
 
@@ -33,14 +35,17 @@ Public Class ExportRuleTests
     <Fact>
     Public Sub LearnersWithoutANumberAreRegisteredAndTheOthersMaintained()
         Export()
-        For Each category As String In {"04", "07"}
-            Using sent As New IO.Compression.GZipStream(File.OpenRead(Directory.GetFiles(Path.Combine(interfacePath, "sending"), "*_Tx" & category & "_*").Single()), IO.Compression.CompressionMode.Decompress),
-                  reader As New StreamReader(sent)
-                Dim accessionNumbers = Text.RegularExpressions.Regex.Matches(reader.ReadToEnd(), "<AccessionNo>(\w*)</AccessionNo>").Cast(Of Text.RegularExpressions.Match)().Select(Function(m) m.Groups(1).Value)
-                Assert.Equal(If(category = "04", "A001", "A002"), String.Join(" ", accessionNumbers))
-            End Using
-        Next
+        Assert.Equal("A001", SentAccessionNumbers("04"))
+        Assert.Equal("A002", SentAccessionNumbers("07"))
     End Sub
+
+    ' The AccessionNo values in the sent file of a category, read from its gzip XML (the learner fields are not encrypted).
+    Function SentAccessionNumbers(ByVal category As String) As String
+        Using sent As New GZipStream(File.OpenRead(Directory.GetFiles(Path.Combine(interfacePath, "sending"), "*_Tx" & category & "_*").Single()), CompressionMode.Decompress),
+              reader As New StreamReader(sent)
+            Return String.Join(" ", Regex.Matches(reader.ReadToEnd(), "<AccessionNo>(\w*)</AccessionNo>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+        End Using
+    End Function
 
     <Fact>
     Public Sub ANewDeploymentSendsEachCategoryUnderItsNextSequenceNumber()

@@ -26,7 +26,7 @@ Public Class TransferTests
             Dim receiver As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port, "DownloadFileSystemAction")
             Assert.True(receiver.receiveFile("school", "secret", Path.GetFileName(firstFile), target, "sending", "500123456"))
             Assert.Equal(File.ReadAllBytes(firstFile), File.ReadAllBytes(Path.Combine(target, Path.GetFileName(firstFile))))
-            Assert.Equal(File.ReadAllBytes(secondFile), File.ReadAllBytes(Directory.GetFiles(storage, Path.GetFileName(secondFile), SearchOption.AllDirectories).Single()))
+            Assert.Equal(File.ReadAllBytes(secondFile), File.ReadAllBytes(Path.Combine(storage, "500123456", Path.GetFileName(secondFile))))
 
             Dim missing As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port, "DownloadFileSystemAction")
             Assert.False(missing.receiveFile("school", "secret", "LURITSFeedbackFile_500123456_Tx03_20261215_1000.xml", target, "sending", "500123456"))
