@@ -185,16 +185,15 @@ Partial Public Class SASamsInterfaceProcessor
         da.UpdateCommand.Parameters.Add("@TSLastUpdatedBy", OleDbType.VarChar).Value = "Learner Maintenance"
         da.UpdateCommand.Parameters.Add("@ID", OleDbType.Integer).Value = tempId
         Try
-            ' A failed update is not passed to the caller; the parameters are still cleared and
-            ' the command disposed below.
+            ' A failed update is passed to the caller; the parameters are still cleared and the
+            ' command disposed in Finally.
             da.Update(ds)
-        Catch ex As Exception
-            tempId = tempId
+        Finally
+            ' Each call builds a new UpdateCommand, so the old one is emptied and disposed here
+            ' rather than reused.
+            da.UpdateCommand.Parameters.Clear()
+            da.UpdateCommand.Dispose()
         End Try
-        ' Each call builds a new UpdateCommand, so the old one is emptied and disposed here rather
-        ' than reused.
-        da.UpdateCommand.Parameters.Clear()
-        da.UpdateCommand.Dispose()
 
     End Sub
 

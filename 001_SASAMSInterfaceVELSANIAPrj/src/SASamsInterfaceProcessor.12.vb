@@ -254,13 +254,13 @@ Partial Public Class SASamsInterfaceProcessor
                         temp = ""
                     End If
                     temp = temp.ToString().Trim()
-                    ' After trimming, the name is split at its first space. The second name keeps
-                    ' that leading space, so "Anna Marie Louise" sends "Anna" and " Marie Louise".
+                    ' After trimming, the name is split at its first space, so "Anna Marie Louise"
+                    ' sends "Anna" and "Marie Louise".
                     ' A single word sends an empty second name.
                     If temp.ToString().IndexOf(" ") > 0 Then
                         fullName = temp.ToString()
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, fullName.Substring(0, fullName.IndexOf(" ")))
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, fullName.Substring(fullName.IndexOf(" ")))
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, fullName.Substring(fullName.IndexOf(" ") + 1))
                     Else
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, temp)
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, "")

@@ -64,10 +64,7 @@ Partial Public Class SASamsInterfaceProcessor
                 sql = sql + " and Status = 'A'"
         End Select
 
-        Try
-            getRows(sql)
-        Catch ex As Exception
-        End Try
+        getRows(sql)
 
         ' An empty result means no file for this category.
         If ds.Tables(0).Rows.Count <= 0 Then
@@ -299,12 +296,11 @@ Partial Public Class SASamsInterfaceProcessor
                     End If
                     dataObject = dataObject.ToString.Trim
                     ' The trimmed first-name field is split at its first space. For example, "A B
-                    ' C" gives "A" and " B C", and the second part keeps the space at the split. A
-                    ' field with no space sends an empty second name.
+                    ' C" gives "A" and "B C". A field with no space sends an empty second name.
                     If dataObject.ToString.IndexOf(" ") > 0 Then
                         Dim stringTemp As String = dataObject.ToString
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, stringTemp.Substring(0, stringTemp.IndexOf(" ")))
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, stringTemp.Substring(stringTemp.IndexOf(" ")))
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, stringTemp.Substring(stringTemp.IndexOf(" ") + 1))
                     Else
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, dataObject)
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, "")

@@ -324,20 +324,20 @@ Partial Public Class SASamsInterfaceProcessor
         If SGBMemberDetailList.Count > 0 Then
             For Each memberDetail In SGBMemberDetailList
                 If indicator = 1 Then
-                    ' LinkID is converted with CDbl before comparison, so a LinkID that is not
-                    ' numeric throws here.
-                    If String.Equals(memberDetail.TypeOfMember, "Learner Representative", StringComparison.CurrentCultureIgnoreCase) And CDbl(memberDetail.LinkID) = linkIdentifier Then
+                    ' LinkID is converted with CDbl before comparison, so a representative's LinkID
+                    ' that is not numeric throws here.
+                    If String.Equals(memberDetail.TypeOfMember, "Learner Representative", StringComparison.CurrentCultureIgnoreCase) AndAlso CDbl(memberDetail.LinkID) = linkIdentifier Then
                         CreateSGBElements(memberDetail)
                         Return
                     End If
                 ElseIf indicator = 2 Then
                     If personnelType.Equals("E", StringComparison.CurrentCultureIgnoreCase) Then
-                        If (String.Equals(memberDetail.TypeOfMember, "CS Educator", StringComparison.CurrentCultureIgnoreCase) Or String.Equals(memberDetail.TypeOfMember, "Principal", StringComparison.CurrentCultureIgnoreCase)) And CDbl(memberDetail.LinkID) = linkIdentifier Then
+                        If (String.Equals(memberDetail.TypeOfMember, "CS Educator", StringComparison.CurrentCultureIgnoreCase) Or String.Equals(memberDetail.TypeOfMember, "Principal", StringComparison.CurrentCultureIgnoreCase)) AndAlso CDbl(memberDetail.LinkID) = linkIdentifier Then
                             CreateSGBElements(memberDetail)
                             Return
                         End If
                     ElseIf personnelType.Equals("S", StringComparison.CurrentCultureIgnoreCase) Then
-                        If String.Equals(memberDetail.TypeOfMember, "Other Staff", StringComparison.CurrentCultureIgnoreCase) And CDbl(memberDetail.LinkID) = linkIdentifier Then
+                        If String.Equals(memberDetail.TypeOfMember, "Other Staff", StringComparison.CurrentCultureIgnoreCase) AndAlso CDbl(memberDetail.LinkID) = linkIdentifier Then
                             CreateSGBElements(memberDetail)
                             Return
                         End If
@@ -361,8 +361,7 @@ Partial Public Class SASamsInterfaceProcessor
         dsPrevious = ds
         Try
             Dim monthCheck As Integer
-            ' If MonthCheck is missing or not an integer, Parse throws. The empty Catch then
-            ' leaves the list empty, so the next call tries the load again.
+            ' If MonthCheck is missing or not an integer, Parse throws to the caller.
             monthCheck = Integer.Parse(ConfigurationManager.AppSettings.Get("MonthCheck"))
             ' The previous year is used only when LoadForPreviousYear is "true" and the
             ' current month is before MonthCheck. For example, with MonthCheck 3, a run in
@@ -378,7 +377,6 @@ Partial Public Class SASamsInterfaceProcessor
                 extraMural = New LearnerExtraMurals(GetItemValue(index, "ExName"), GetItemValue(index, "LearnerID"), GetItemValue(index, "TermNo"), GetItemValue(index, "DataYear"))
                 ExtraMuralList.Add(extraMural)
             Next
-        Catch ex As Exception
         Finally
             ds = dsPrevious
         End Try

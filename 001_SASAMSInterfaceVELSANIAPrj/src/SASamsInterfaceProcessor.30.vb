@@ -16,8 +16,7 @@ Partial Public Class SASamsInterfaceProcessor
         If (GeneralParentDetailsList.Count > 0) Then Return
 
         dsPrevious = ds
-        ' Any exception is swallowed. Rows added before the failure stay in the list, and because
-        ' the list is then non-empty the load is not retried.
+        ' Any exception reaches the caller.
         Try
 
             sql = "select pc.ChildId, p.fname, p.Title,p.SName,p.Initials,p.Gender,p.Race,p.Homelanguage,p.IDNumber,p.RelShip,p.Tel3Code,p.Tel3, "
@@ -63,7 +62,6 @@ Partial Public Class SASamsInterfaceProcessor
                 GeneralParentDetailsList.Add(objParent)
             Next
 
-        Catch ex As Exception
         Finally
             ' Runs even when the query or a row fails, so the caller always gets back the dataset
             ' it had before the call.
@@ -133,8 +131,7 @@ Partial Public Class SASamsInterfaceProcessor
         Try
 
             Dim monthCheck As Integer
-            ' Integer.Parse throws when MonthCheck is missing or not a whole number. The Catch
-            ' below swallows that, and the list stays empty.
+            ' Integer.Parse throws to the caller when MonthCheck is missing or not a whole number.
             monthCheck = Integer.Parse(System.Configuration.ConfigurationManager.AppSettings.Get("MonthCheck"))
 
             ' Uses the previous year only when LoadForPreviousYear is "true" in any casing and the
@@ -159,7 +156,6 @@ Partial Public Class SASamsInterfaceProcessor
                 objLearnerSBAMarks = New LearnerSBAMarks(GetItemValue(i, "LearnerID"), GetItemValue(i, "LuritsCode"), GetItemValue(i, "Symbol"), GetItemValue(i, "Mark"), GetItemValue(i, "ExamMark"), GetItemValue(i, "CASS"), GetItemValue(i, "CycleNo"))
                 SBAMarksList.Add(objLearnerSBAMarks)
             Next
-        Catch ex As Exception
         Finally
             ds = dsPrevious
         End Try

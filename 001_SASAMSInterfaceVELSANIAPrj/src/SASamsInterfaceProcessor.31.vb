@@ -177,8 +177,6 @@ Partial Public Class SASamsInterfaceProcessor
                 oLearnerDetails = New LearnerDetails(GetItemValue(rowCount, "id"), GetItemValue(rowCount, "accessionNo"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "idno"), GetItemValue(rowCount, "grade"), GetItemValue(rowCount, "LearnerType"))
                 LearnerDetailList.Add(oLearnerDetails)
             Next
-        Catch ex As Exception
-
         Finally
             ds = dsPrevious
         End Try
@@ -211,8 +209,6 @@ Partial Public Class SASamsInterfaceProcessor
                 oPersonnelDetails = New PersonnelDetails(GetItemValue(rowCount, "PersonnelID"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "persalNumber"), GetItemValue(rowCount, "IDNumber"), GetItemValue(rowCount, "personneltype"), GetItemValue(rowCount, "incidenttype"))
                 PersonnelDetailList.Add(oPersonnelDetails)
             Next
-        Catch ex As Exception
-
         Finally
             ds = dsPrevious
         End Try
@@ -237,8 +233,6 @@ Partial Public Class SASamsInterfaceProcessor
                 oParentDetails = New ParentDetails(GetItemValue(rowCount, "ParentId"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "IDNumber"), GetItemValue(rowCount, "incidenttype"))
                 ParentDetailsList.Add(oParentDetails)
             Next
-        Catch ex As Exception
-
         Finally
             ds = dsPrevious
         End Try

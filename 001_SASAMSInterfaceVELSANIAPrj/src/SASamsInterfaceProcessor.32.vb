@@ -89,6 +89,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, whoType & "Name", Nothing, Nothing, defaultName)
         ' Surname is always blank for this kind of party.
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, whoType & "Surname", Nothing, Nothing, "")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, whoType & "GradeID", Nothing, Nothing, gradeID)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, whoType & "NationalIDNo", Nothing, Nothing, idNumber)
         xmlp.encryptXML(whoType & "NationalIDNo", "YOUR_ENCRYPTION_PASSWORD")
     End Sub

@@ -81,7 +81,7 @@ Partial Public Class SASamsInterfaceProcessor
                 If (dateString.IndexOf("/", 0, StringComparison.Ordinal) = 4 Or dateString.IndexOf("-", 0, StringComparison.Ordinal) = 4) And
                 (dateString.IndexOf("/", 5, StringComparison.Ordinal) = 7 Or dateString.IndexOf("-", 5, StringComparison.Ordinal) = 7) And
                 (dateString.LastIndexOf("/", StringComparison.Ordinal) = 7 Or dateString.LastIndexOf("-", StringComparison.Ordinal) = 7) Then
-                    ds.Tables(0).Rows(rowIndex)("TheDate") = dateString
+                    ds.Tables(0).Rows(rowIndex)("TheDate") = dateString.Replace("-", "/")
                     If dateString.IndexOf("-", StringComparison.Ordinal) <> -1 Then
                         writestream.WriteLine("ADJUSTED FOR UPLOAD The learner registration date '" & itemValue & "' is invalid: Replace -s with /s (learner name = " & errRecord & ")")
                     End If

@@ -39,9 +39,9 @@ Partial Public Class SASamsInterfaceProcessor
         If Not tempDate.Equals("") Then
             ' Only the layout is checked, not the digits. "2015/01/20" passes, but "20/01/2015"
             ' fails because its first slash is at index 2.
-            If tempDate.Length = 10 And
-         tempDate.IndexOf("/", 0) = 4 And
-         tempDate.IndexOf("/", 5) = 7 And
+            If tempDate.Length = 10 AndAlso
+         tempDate.IndexOf("/", 0) = 4 AndAlso
+         tempDate.IndexOf("/", 5) = 7 AndAlso
          tempDate.LastIndexOf("/") = 7 Then
                 ds.Tables(0).Rows(rowIndex).Item("DateJoined") = tempDate
             Else

@@ -20,6 +20,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim createdBy As String = "SASAMSInterfaceProcessor"
         Dim deploymentFound As Boolean
         Dim dataFound As Boolean = False
+        Dim recordCount As Integer = 0
 
         deploymentFound = True
         extractInterfaceFiles = False                 ' Default file processing actions is to disable file processing
@@ -261,6 +262,7 @@ Partial Public Class SASamsInterfaceProcessor
                 '
                 dataFound = True
                 _dataFoundForExport = True
+                recordCount = recordCount + 1
                 ' One SchoolInformation element is added per exported row. Child elements appear
                 ' in call order, so reordering these calls reorders the XML.
                 topLayoutNode0 = xmlp.addChildOfChild(rootNode, "SchoolInformation")
@@ -616,78 +618,83 @@ Partial Public Class SASamsInterfaceProcessor
                     CK = ds.Tables(0).Rows(r)("LowestGrade")        ' retrieves the numeric grade on SA-SAMS
                     If CK Is Nothing Or CK Is System.DBNull.Value Then
                         CK = ""
+                    Else
+                        ' map the SA-SAMS numeric grade value to the LURITS grade value
+                        Select Case CK
+                            ' The SA-SAMS grade n maps to n + 2 for -1 through 12. For example, 7
+                            ' becomes "9". Values outside that range become empty.
+                            Case -1
+                                CK = "1"
+                            Case 0
+                                CK = "2"
+                            Case 1
+                                CK = "3"
+                            Case 2
+                                CK = "4"
+                            Case 3
+                                CK = "5"
+                            Case 4
+                                CK = "6"
+                            Case 5
+                                CK = "7"
+                            Case 6
+                                CK = "8"
+                            Case 7
+                                CK = "9"
+                            Case 8
+                                CK = "10"
+                            Case 9
+                                CK = "11"
+                            Case 10
+                                CK = "12"
+                            Case 11
+                                CK = "13"
+                            Case 12
+                                CK = "14"
+                            Case Else
+                                CK = ""
+                        End Select
                     End If
-                    ' map the SA-SAMS numeric grade value to the LURITS grade value
-                    Select Case CK
-                        ' The SA-SAMS grade n maps to n + 2 for -1 through 12. For example, 7
-                        ' becomes "9". Values outside that range become empty.
-                        Case -1
-                            CK = "1"
-                        Case 0
-                            CK = "2"
-                        Case 1
-                            CK = "3"
-                        Case 2
-                            CK = "4"
-                        Case 3
-                            CK = "5"
-                        Case 4
-                            CK = "6"
-                        Case 5
-                            CK = "7"
-                        Case 6
-                            CK = "8"
-                        Case 7
-                            CK = "9"
-                        Case 8
-                            CK = "10"
-                        Case 9
-                            CK = "11"
-                        Case 10
-                            CK = "12"
-                        Case 11
-                            CK = "13"
-                        Case 12
-                            CK = "14"
-                        Case Else
-                            CK = ""
-                    End Select
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LowestGrade", , , CK)
 
                     CK = ds.Tables(0).Rows(r)("HighestGrade")        ' retrieves the numeric grade on SA-SAMS
-                    ' map the SA-SAMS numeric grade value to the LURITS grade value
-                    Select Case CK
-                        Case -1
-                            CK = "1"
-                        Case 0
-                            CK = "2"
-                        Case 1
-                            CK = "3"
-                        Case 2
-                            CK = "4"
-                        Case 3
-                            CK = "5"
-                        Case 4
-                            CK = "6"
-                        Case 5
-                            CK = "7"
-                        Case 6
-                            CK = "8"
-                        Case 7
-                            CK = "9"
-                        Case 8
-                            CK = "10"
-                        Case 9
-                            CK = "11"
-                        Case 10
-                            CK = "12"
-                        Case 11
-                            CK = "13"
-                        Case 12
-                            CK = "14"
-                        Case Else
-                            CK = ""
-                    End Select
+                    If CK Is Nothing Or CK Is System.DBNull.Value Then
+                        CK = ""
+                    Else
+                        ' map the SA-SAMS numeric grade value to the LURITS grade value
+                        Select Case CK
+                            Case -1
+                                CK = "1"
+                            Case 0
+                                CK = "2"
+                            Case 1
+                                CK = "3"
+                            Case 2
+                                CK = "4"
+                            Case 3
+                                CK = "5"
+                            Case 4
+                                CK = "6"
+                            Case 5
+                                CK = "7"
+                            Case 6
+                                CK = "8"
+                            Case 7
+                                CK = "9"
+                            Case 8
+                                CK = "10"
+                            Case 9
+                                CK = "11"
+                            Case 10
+                                CK = "12"
+                            Case 11
+                                CK = "13"
+                            Case 12
+                                CK = "14"
+                            Case Else
+                                CK = ""
+                        End Select
+                    End If
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HighestGrade", , , CK)
                 Else
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LowestGrade", , , "")
@@ -872,7 +879,7 @@ Partial Public Class SASamsInterfaceProcessor
             trailerNode = xmlp.addChildOfChild(rootNode, "Trailer")
             topTrailerNode = xmlp.addChildOfChild(trailerNode, "Record", "type", "9")
             nextTrailerChildNode = xmlp.addChildOfChild(topTrailerNode, "FileName", , , fileName)
-            Dim sC As String = row.ToString
+            Dim sC As String = recordCount.ToString
             nextTrailerChildNode = xmlp.addChildOfChild(topTrailerNode, "NumberOfRecords", , , sC)
 
         End If

@@ -39,13 +39,33 @@ Public Class ExportRuleTests
         Assert.Equal("A002", SentAccessionNumbers("07"))
     End Sub
 
-    ' The AccessionNo values in the sent file of a category, read from its gzip XML (the learner fields are not encrypted).
+    ' The AccessionNo values in the sent file of a category (the learner fields are not encrypted).
     Function SentAccessionNumbers(ByVal category As String) As String
+        Return String.Join(" ", Regex.Matches(SentXml(category), "<AccessionNo>(\w*)</AccessionNo>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+    End Function
+
+    ' The sent file of a category, read from its gzip XML.
+    Function SentXml(ByVal category As String) As String
         Using sent As New GZipStream(File.OpenRead(Directory.GetFiles(Path.Combine(interfacePath, "sending"), "*_Tx" & category & "_*").Single()), CompressionMode.Decompress),
               reader As New StreamReader(sent)
-            Return String.Join(" ", Regex.Matches(reader.ReadToEnd(), "<AccessionNo>(\w*)</AccessionNo>").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+            Return reader.ReadToEnd()
         End Using
     End Function
+
+    <Fact>
+    Public Sub BlankGradesAndAnOtherPartyAreExportedAndAFailedMarksQueryIsReported()
+        MakeDatabase(school, "insert into CycleInfo (LowestGrade, HighestGrade) values (NULL, NULL);",
+                     "insert into Seriousincidents (datayear, IncDate, IncType, CompType, CompName, CompGrade, PerpType, PerpLinkID, PerpName) values (strftime('%Y', 'now'), '2026-05-06 00:00:00', 1, 5, 'Visitor:8001015009087', 7, 3, 1, '');")
+        Export()
+        Assert.Matches("<LowestGrade\s*/>\s*<HighestGrade\s*/>", SentXml("03"))
+        Assert.Equal(2, Regex.Matches(SentXml("33"), "<ComplainantGradeID").Count)
+
+        ' A school database without the marks table is reported, not exported without marks.
+        Redeploy()
+        MakeDatabase(school, "drop table ReportMarks;")
+        Assert.StartsWith("During interface processing: Learner interface processing:",
+                          New SASamsInterfaceProcessor().createInterfaceFiles(folder, school, "Admin", "", WindowsPath(interfacePath), "s"))
+    End Sub
 
     <Fact>
     Public Sub ANewDeploymentSendsEachCategoryUnderItsNextSequenceNumber()
