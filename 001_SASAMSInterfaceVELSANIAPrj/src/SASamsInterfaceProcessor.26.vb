@@ -253,8 +253,8 @@ Partial Public Class SASamsInterfaceProcessor
     End Function
 
     ''' <summary>
-    ''' Splits at the first space only, and the second part keeps that space: "Mary Anne Jo" gives
-    ''' "Mary" and " Anne Jo". A name with no inner space still writes an empty PersonnelSecondName
+    ''' Splits at the first space only: "Mary Anne Jo" gives "Mary" and "Anne Jo".
+    ''' A name with no inner space still writes an empty PersonnelSecondName
     ''' node. The value must not be Nothing, because ToString is called on it; DBNull turns into an
     ''' empty first name.
     ''' </summary>
@@ -265,7 +265,7 @@ Partial Public Class SASamsInterfaceProcessor
             nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1,
                         "PersonnelFirstName", Nothing, Nothing, splitName.Substring(0, splitName.IndexOf(" ")))
             nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1,
-                        "PersonnelSecondName", Nothing, Nothing, splitName.Substring(splitName.IndexOf(" ")))
+                        "PersonnelSecondName", Nothing, Nothing, splitName.Substring(splitName.IndexOf(" ") + 1))
         Else
             nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1,
                  "PersonnelFirstName", Nothing, Nothing, columnValue)
