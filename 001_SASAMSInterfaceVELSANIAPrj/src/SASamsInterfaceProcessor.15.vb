@@ -140,7 +140,7 @@ Partial Public Class SASamsInterfaceProcessor
         requestConnection(databasePath, databaseUserId, databasePassword)
         If filePath.Length > 0 Then
             If filePath.EndsWith("\") Then
-                filePath.Remove(filePath.LastIndexOf("\"), 1)
+                filePath = filePath.Remove(filePath.LastIndexOf("\"), 1)
             End If
         Else
             ' The connection was opened above, so release it before returning early.
@@ -164,13 +164,20 @@ Partial Public Class SASamsInterfaceProcessor
             xmlp = New SASamsInterfaceXMLProcessor()
             xmlp.createDocument()
             xmlp.getDocument(feedbackFilePath, "sasams")
-            ' The status update runs whatever this check returns.
-            isValidFeedbackFile(feedbackFilePath)
-            updateFeedbackRecordStatus(feedbackFilePath)
+            ' A rejected file is already in errors and updates nothing.
+            If isValidFeedbackFile(feedbackFilePath) Then
+                updateFeedbackRecordStatus(feedbackFilePath)
+            End If
 
 
         Catch ex As Exception
             Return ex.Message
+        Finally
+            releaseSystemConnection()
+            releaseConnection()
+            If Not writestream Is Nothing Then
+                writestream.Close()
+            End If
         End Try
         Return "Done"
     End Function

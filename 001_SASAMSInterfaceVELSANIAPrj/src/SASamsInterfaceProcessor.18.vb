@@ -57,6 +57,7 @@ Partial Public Class SASamsInterfaceProcessor
 
         Catch ex As Exception
             ds = dsPrevious
+            Throw
         End Try
 
 
@@ -228,11 +229,11 @@ Partial Public Class SASamsInterfaceProcessor
 
             da.UpdateCommand.ExecuteNonQuery()
 
-        Catch ex As Exception
+        Finally
+            ' This runs whether or not the update succeeded; a failure goes on to the caller.
+            da.UpdateCommand.Connection.Close()
+            da.UpdateCommand.Dispose()
         End Try
-        ' This runs whether or not the update succeeded. A failed update leaves no trace.
-        da.UpdateCommand.Connection.Close()
-        da.UpdateCommand.Dispose()
 
 
     End Sub
@@ -266,10 +267,10 @@ Partial Public Class SASamsInterfaceProcessor
 
             da.UpdateCommand.ExecuteNonQuery()
 
-        Catch ex As Exception
+        Finally
+            da.UpdateCommand.Connection.Close()
+            da.UpdateCommand.Dispose()
         End Try
-        da.UpdateCommand.Connection.Close()
-        da.UpdateCommand.Dispose()
     End Sub
 
 #End Region
@@ -488,7 +489,10 @@ Partial Public Class SASamsInterfaceProcessor
         ' Works only for paths containing "\receiving\", and the match is case-sensitive:
         ' C:\x\receiving\f.xml becomes C:\x\errors\f.xml. Overwrite is True, so a file of the same
         ' name already in errors is replaced.
-        My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
+        ' A header problem moves the file on its first record, so a later record finds it gone.
+        If My.Computer.FileSystem.FileExists(foundFile) Then
+            My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
+        End If
 
     End Sub
 
@@ -498,10 +502,11 @@ Partial Public Class SASamsInterfaceProcessor
         Dim inputErrorId As String
 
         If problemHeaderType.Equals("") Then
-            ' An empty ReasonCodeID becomes "0". A missing node is returned as Nothing.
+            ' An empty or missing ReasonCodeID becomes "0".
             inputErrorId = xmlp.getAnyNodeValueInNodeSet("./ReasonCodeID ", node)
             If inputErrorId Is Nothing Then
                 ' Node ReasonCodeID is not found in the xml file.
+                inputErrorId = "0"
             Else
                 ' Store the values of ReasonCodeID in a variable and return it. 
                 If inputErrorId = "" Then
@@ -601,15 +606,17 @@ Partial Public Class SASamsInterfaceProcessor
             getRows(" SELECT * " & _
                     "FROM Ana2012FinalMarks" & _
                     " WHERE LearnerID = " & id)
-            If ds.Tables(0).Rows.Count < 0 Then
-                Exit Sub
+            If ds.Tables(0).Rows.Count = 0 Then
+                Exit Try
             End If
 
-            ds.Tables(0).Rows(rowIndex).Item("TSTransactionCategory") = 7
-            ds.Tables(0).Rows(rowIndex).Item("TSStatusFlag") = statusFlag
-            ds.Tables(0).Rows(rowIndex).Item("TSReasonCode") = reasonCode
-            ds.Tables(0).Rows(rowIndex).Item("DateLastUpdate") = DateTime.Now
-            ds.Tables(0).Rows(rowIndex).Item("TSLastUpdatedBy") = "ANA marks feedback program"
+            ' rowIndex counts learners, not mark rows. The update below is keyed by LearnerID, so
+            ' one changed mark row makes da.Update write all of this learner's rows.
+            ds.Tables(0).Rows(0).Item("TSTransactionCategory") = 7
+            ds.Tables(0).Rows(0).Item("TSStatusFlag") = statusFlag
+            ds.Tables(0).Rows(0).Item("TSReasonCode") = reasonCode
+            ds.Tables(0).Rows(0).Item("DateLastUpdate") = DateTime.Now
+            ds.Tables(0).Rows(0).Item("TSLastUpdatedBy") = "ANA marks feedback program"
 
 
             ' The parameters are bound by position. The names need not match (@DateLastUpdate is
@@ -634,6 +641,7 @@ Partial Public Class SASamsInterfaceProcessor
         Catch ex As Exception
             ds = dsPrevious
             da.UpdateCommand.Dispose()
+            Throw
         End Try
         ' Puts the Learner_Info rows back into ds, so the caller's loop keeps indexing learner
         ' rows by learnerCtr after this method has replaced ds with mark rows.

@@ -76,9 +76,9 @@ Public Class FeedbackTests
     End Function
 
     ' Applies feedback files, named Tx01, Tx02... in order, through createInterfaceFiles on the test data, whose deployment the
-    ' control database has already processed (so nothing is exported) and whose category 7 sequence number is 2.
+    ' control database has already processed (so nothing is exported) and whose category 7 sequence number is 2; A002 has one ANA mark row.
     Private Sub ApplyFeedback(ByVal ParamArray feedbackFiles As String())
-        MakeDatabase(school, "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
+        MakeDatabase(school, "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql", "insert into Ana2012FinalMarks (LearnerID, TSTransactionCategory, TSStatusFlag) values (2, 30, 3);")
         MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql",
                      "insert into SchoolDatabases (SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate, SchoolDatabaseExtractionFlag, SchoolDatabaseFeedbackFlag) values ('500123456', 'D1', '2026-01-10 08:00:00', 1, 1);" &
                      "insert into TransactionFiles (TransactionFileEmisCode, TransactionFileCode, TransactionFileName, TransactionFileSeqNo) values ('500123456', '7', 'SASAMSInterface_500123456_Tx07_20260101_0900.xml', 2);")
@@ -92,9 +92,13 @@ Public Class FeedbackTests
 
     <Fact>
     Public Sub FirstRegistrationResultsNumberTheLearners()
-        ApplyFeedback(Feedback("4", 1, Learner("A001", "100000007", 5, 0) & Learner("A004", "", 4, 1)))
+        ' Then ANA marks results: A002 is the second learner but has one mark row; A005's record has no ReasonCodeID.
+        ApplyFeedback(Feedback("4", 1, Learner("A001", "100000007", 5, 0) & Learner("A004", "", 4, 1)),
+                      Feedback("30", 1, Learner("A002", "123456789", 4, 2) & Learner("A005", "223456789", 5, 0).Replace("<ReasonCodeID>0</ReasonCodeID>", "")))
         Assert.Equal("A001|100000007|5|0|R|7" & vbLf & "A004||4|1|N|6", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus, TSTransactionCategory from Learner_Info where AccessionNo in ('A001', 'A004') order by AccessionNo"))
-        Assert.Equal({"LURITSFeedbackFile_500123456_Tx01_20260101_0900.xml"}, Files("updated"))
+        Assert.Equal({"LURITSFeedbackFile_500123456_Tx01_20260101_0900.xml", "LURITSFeedbackFile_500123456_Tx02_20260101_0900.xml"}, Files("updated"))
+        Assert.Equal("A002|4|2|P" & vbLf & "A005|5|0|R", QueryDatabase(school, "select AccessionNo, TSStatusFlag, TSReasonCode, LURITSStatus from Learner_Info where AccessionNo in ('A002', 'A005') order by AccessionNo"))
+        Assert.Equal("7|4|2|ANA marks feedback program", QueryDatabase(school, "select TSTransactionCategory, TSStatusFlag, TSReasonCode, TSLastUpdatedBy from Ana2012FinalMarks"))
     End Sub
 
     <Fact>

@@ -131,6 +131,11 @@ Public Class ImportTests
         Assert.Equal("5|0|School maintenance feedback program", QueryDatabase(database, "select TSStatusFlag, TSReasonCode, TSLastUpdatedBy from General_Info"))
         Assert.True(File.Exists(Path.Combine(feedback, "updated", "school.xml")))
         Assert.False(File.Exists(feedbackFile))
+        ' Another school's file goes to errors and changes nothing.
+        WriteFile(feedbackFile, "2", "200100099", "3", "3", "SchoolInformation", New String() {"EmisNumber", "200100027", "StatusID", "4", "ReasonCodeID", "3"})
+        Assert.Equal("Done", processor.testFeedbackProcessor(WindowsPath(database), "Admin", "", WindowsPath(feedback), WindowsPath(feedbackFile), "s"))
+        Assert.Equal("5|0", QueryDatabase(database, "select TSStatusFlag, TSReasonCode from General_Info"))
+        Assert.True(File.Exists(Path.Combine(feedback, "errors", "school.xml")))
 
         Assert.Equal("Invalid file path", New SASamsInterfaceProcessor().testFeedbackProcessor(WindowsPath(database), "Admin", "", "", WindowsPath(feedbackFile), "s"))
     End Sub
