@@ -52,6 +52,7 @@ Partial Public Class SASamsInterfaceProcessor
             ' an invalid file issue here  - move this one to the error folder and abort this file
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             ' This leaves before any insert, so nothing from an invalid file reaches the database.
+            da.InsertCommand.Dispose()
             Exit Sub
         End If
         ' OleDb ignores parameter names and binds by position. Each Parameters.Add below must stay
@@ -403,8 +404,8 @@ Partial Public Class SASamsInterfaceProcessor
 
             Dim curElem As XmlElement
             ' no external fields needed for the extra mural stuff
-            ' but we do need the ID of the new person
-            nodeLst = MyType2Record.SelectNodes("../../LearnerActivity/Record/ExtraCurricularActivitiesID")
+            ' but we do need the ID of the new person, and only this learner's activity records
+            nodeLst = MyType2Record.SelectNodes("../../LearnerActivity/Record[LearnerNumber='" & xmlp.getAnyNodeValueInNodeSet("./LearnerNumber", MyType2Record) & "']/ExtraCurricularActivitiesID")
             If nodeLst.Count > 0 Then
                 ' The new learner's key is taken as the highest ID straight after the insert. This
                 ' depends on IDs increasing and on no other insert into Learner_Info happening in
@@ -414,7 +415,7 @@ Partial Public Class SASamsInterfaceProcessor
                     ' The parameters below are added in placeholder order. Their position in the
                     ' collection is what the activity ID indexes into, so the order must not
                     ' change.
-                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,,Boxing,,Chess,,Cricket,,Dance,,DebatingSociety,,Drama,,DrumMajorettes,,Hockey,,Karate,,Music,,Netball,,Rugby,,Soccer,,Softball,,Tennis,,VisualArt,,Volleyball,,WaterSports,,@Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
+                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,Boxing,Chess,Cricket,Dance,DebatingSociety,Drama,DrumMajorettes,Hockey,Karate,Music,Netball,Rugby,Soccer,Softball,Tennis,VisualArt,Volleyball,WaterSports,Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
                     ' Every activity starts as "No", and only the IDs found in the file are
                     ' switched on.
                     extracurriculars.Parameters.AddWithValue("@Athletics", "No")
@@ -455,6 +456,10 @@ Partial Public Class SASamsInterfaceProcessor
 
                         extracurriculars.Parameters.Item(recCount).Value = "yes"
                     Next
+                    ' OldTableExists closed the connection.
+                    dbConnection.Open()
+                    extracurriculars.ExecuteNonQuery()
+                    dbConnection.Close()
 
                 End If
                 dbConnection.Open()

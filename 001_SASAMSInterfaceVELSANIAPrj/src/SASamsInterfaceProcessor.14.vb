@@ -59,6 +59,7 @@ Partial Public Class SASamsInterfaceProcessor
         ' occurrence, and MoveFile overwrites any file of the same name already in errors.
         If nodeSet Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
+            da.InsertCommand.Dispose()
             Exit Sub
         End If
 
@@ -455,10 +456,12 @@ Partial Public Class SASamsInterfaceProcessor
 
 
             ' A failed insert does not stop the import. The exception is dropped and the loop
-            ' carries on with the next record.
+            ' carries on with the next record, without a Mortality row for this one.
             Try
                 da.InsertCommand.ExecuteNonQuery()
             Catch ex As Exception
+                da.InsertCommand.Parameters.Clear()
+                Continue For
             End Try
 
             ' Without this, the next record's parameters would be appended after this record's.
@@ -531,13 +534,18 @@ Partial Public Class SASamsInterfaceProcessor
             MortalityCmd1.Parameters.Add("@CauseOfDeathID", OleDbType.VarChar).Value = childnodedata
             MortalityCmd1.Parameters.Add("@Category", OleDbType.VarChar).Value = "Educators"
 
-            ' This insert is not inside a Try. If it fails, the whole import stops, and rows
-            ' already inserted for earlier records remain.
-            MortalityCmd1.ExecuteNonQuery()
-
-            MortalityCmd1.Parameters.Clear()
-            ' A new Mortality command is created and disposed for each record.
-            MortalityCmd1.Dispose()
+            ' If this insert fails, the whole import stops, and rows already inserted for earlier
+            ' records remain.
+            Try
+                MortalityCmd1.ExecuteNonQuery()
+            Catch
+                da.InsertCommand.Dispose()
+                Throw
+            Finally
+                MortalityCmd1.Parameters.Clear()
+                ' A new Mortality command is created and disposed for each record.
+                MortalityCmd1.Dispose()
+            End Try
 
 
             'new code to insert records from the xml file into the death table in the lurits table ends here

@@ -298,14 +298,14 @@ ProcessNextLearnerFeedbackRecord:
                             i = i + 1
                         Else
                             ' Learner link delete: category 4 with status 5, or status 4 with
-                            ' reason code 4 or 5. The row takes the feedback LearnerNumber and
-                            ' moves to transaction category 7. It gets LURITSStatus P for status 4
+                            ' reason code 4 or 5. The row takes the feedback LearnerNumber (null when
+                            ' it is empty) and moves to transaction category 7. It gets LURITSStatus P for status 4
                             ' and R for status 5.
                             If transaction_category_id = "4" And ((feed_back_status_id = "5") Or
                                            ((feed_back_status_id = "4") And
                                                ((school_reason_code = "4") Or (school_reason_code = "5")))) Then 'Learner Link Delete
 
-                                ds.Tables(0).Rows(i)("LuritsNumber") = Integer.Parse(luritsNumber)
+                                ds.Tables(0).Rows(i)("LuritsNumber") = If(luritsNumber = "", DBNull.Value, Integer.Parse(luritsNumber))
                                 ds.Tables(0).Rows(i)("TSTransactionCategory") = 7
                                 ds.Tables(0).Rows(i)("TSStatusFlag") = feed_back_status_id
                                 ds.Tables(0).Rows(i)("TSReasonCode") = school_reason_code
@@ -324,7 +324,7 @@ ProcessNextLearnerFeedbackRecord:
                                 da.UpdateCommand.CommandText &= ", TSTransactionCategory = @TSTransactionCategory " &
                                 "where ID = @ID"
                                 da.UpdateCommand.Connection = dbConnection
-                                da.UpdateCommand.Parameters.Add("@LuritsNumber", OleDbType.Integer).Value = Integer.Parse(luritsNumber)
+                                da.UpdateCommand.Parameters.Add("@LuritsNumber", OleDbType.Integer).Value = If(luritsNumber = "", DBNull.Value, Integer.Parse(luritsNumber))
                                 da.UpdateCommand.Parameters.Add("@TSStatusFlag", OleDbType.Integer).Value = feed_back_status_id
                                 da.UpdateCommand.Parameters.Add("@TSReasonCode", OleDbType.Integer).Value = school_reason_code
                                 da.UpdateCommand.Parameters.Add("@TSDateLastUpdate", OleDbType.Date).Value = current_date_time_obj

@@ -92,8 +92,8 @@ Public Class FeedbackTests
 
     <Fact>
     Public Sub FirstRegistrationResultsNumberTheLearners()
-        ApplyFeedback(Feedback("4", 1, Learner("A001", "100000007", 5, 0) & Learner("A004", "", 4, 1)))
-        Assert.Equal("A001|100000007|5|0|R|7" & vbLf & "A004||4|1|N|6", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus, TSTransactionCategory from Learner_Info where AccessionNo in ('A001', 'A004') order by AccessionNo"))
+        ApplyFeedback(Feedback("4", 2, Learner("A001", "100000007", 5, 0) & Learner("A006", "", 5, 0) & Learner("A004", "", 4, 1)))
+        Assert.Equal("A001|100000007|5|0|R|7" & vbLf & "A004||4|1|N|6" & vbLf & "A006||5|0|R|7", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus, TSTransactionCategory from Learner_Info where AccessionNo in ('A001', 'A004', 'A006') order by AccessionNo"))
         Assert.Equal({"LURITSFeedbackFile_500123456_Tx01_20260101_0900.xml"}, Files("updated"))
     End Sub
 

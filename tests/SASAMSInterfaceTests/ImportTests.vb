@@ -38,7 +38,7 @@ Public Class ImportTests
         xmlp.saveDocument(filePath)
     End Sub
 
-    ' Import files of the three categories, two records each, with codes to map.
+    ' Import files of the three categories, two records each (the educators a third), with codes to map.
     Sub WriteSchoolFile(ByVal provinceId As String, ByVal emisNumber As String)
         WriteFile(Path.Combine(receiving, "school.xml"), provinceId, emisNumber, "18", "2", "SchoolInformation",
                   New String() {"EmisNumber", "500123456", "StreetNumber", "1", "StreetName", "School Street", "Specialisation", "2", "DoubleShiftSchool", "1",
@@ -54,6 +54,16 @@ Public Class ImportTests
                   New String() {"LearnerNumber", "222222222", "LearnerSurname", "Smith", "LearnerName1", "Anna", "AccessionNo", "L2", "BirthDate", "2012-02-02",
                                 "PopulationGroupID", "4", "GenderID", "2", "HomeLanguageID", "6", "LanguageTeachingLearningID", "9", "PreferredLanguageID", "99",
                                 "GradeID", "2", "SNEStatusID", "2", "PreviousProvinceID", "0", "ImmigrantID", "0"})
+        ' Activity records beside the learners: 1 and 3 for the first learner, 5 for the second.
+        Dim xmlp As New SASamsInterfaceXMLProcessor()
+        xmlp.createDocument()
+        xmlp.getDocument(Path.Combine(receiving, "learners.xml"), "sasams")
+        For Each activity As String() In {New String() {"111111111", "1"}, New String() {"111111111", "3"}, New String() {"222222222", "5"}}
+            Dim record = xmlp.addChildOfChild(xmlp.addChildOfChild(xmlp.getAnyNodeSet("//LearnerInformation")(0), "LearnerActivity"), "Record", "type", "3")
+            xmlp.addChildOfChild(record, "LearnerNumber", Nothing, Nothing, activity(0))
+            xmlp.addChildOfChild(record, "ExtraCurricularActivitiesID", Nothing, Nothing, activity(1))
+        Next
+        xmlp.saveDocument(Path.Combine(receiving, "learners.xml"))
     End Sub
 
     Sub WriteEducatorFile(ByVal provinceId As String, ByVal emisNumber As String)
@@ -62,18 +72,19 @@ Public Class ImportTests
                                 "HomeLanguageID", "1", "PostLevelID", "3", "ActualPositionID", "1", "ActingPositionID", "9", "TeachingLevelID1", "3",
                                 "TeachingLevelID2", "5", "REQVQualificationID", "14", "ReasonLeftID", "2", "CauseOfDeathID", "1"},
                   New String() {"educatorNumber", "8002020012084", "EducatorSurname", "Khumalo", "PopulationGroupID", "1", "HomeLanguageID", "10",
-                                "DisabilityStatusID", "3", "REQVQualificationID", "99"})
+                                "DisabilityStatusID", "3", "REQVQualificationID", "99"},
+                  New String() {"educatorNumber", "7501015009082", "EducatorSurname", "Pretorius", "ReasonLeftID", "5"})
     End Sub
 
     ' Runs the export on the test data, as a caller does first so that the instance knows its
     ' school (500123456, Gauteng = 7), then writes the files into a receiving folder and imports
     ' them into an empty school database.
-    Function Import(ByVal writeFiles As Action) As String
+    Function Import(ByVal writeFiles As Action, Optional ByVal targetSql As String = "") As String
         Dim school As String = Path.Combine(folder, "school.mdb")
         MakeDatabase(school, SchoolSchema, "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
         MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
         Dim target As String = Path.Combine(folder, "import.mdb")
-        MakeDatabase(target, SchoolSchema)
+        MakeDatabase(target, SchoolSchema, targetSql)
         Dim processor As New SASamsInterfaceProcessor()
         processor.createInterfaceFiles(WindowsPath(folder), WindowsPath(school), "Admin", "", WindowsPath(folder, "interface"), "s")
 
@@ -89,7 +100,9 @@ Public Class ImportTests
                                           WriteSchoolFile("7", "500123456")
                                           WriteLearnerFile("7", "500123456")
                                           WriteEducatorFile("7", "500123456")
-                                      End Sub)
+                                      End Sub, "create table ExtraMural (Learnerid INTEGER, Athletics TEXT, Boxing TEXT, Chess TEXT, Cricket TEXT, Dance TEXT, DebatingSociety TEXT, Drama TEXT, " &
+                                               "DrumMajorettes TEXT, Hockey TEXT, Karate TEXT, Music TEXT, Netball TEXT, Rugby TEXT, Soccer TEXT, Softball TEXT, Tennis TEXT, VisualArt TEXT, " &
+                                               "Volleyball TEXT, WaterSports TEXT, Other TEXT); create unique index EducatorIDNumber on Educators (IDNumber);")
         Assert.Equal("111111111|Mokoena|Thabo|L1|3" & vbLf & "222222222|Smith|Anna|L2|3", QueryDatabase(target, "select LuritsNumber, SName, FName, AccessionNo, TSStatusFlag from Learner_Info order by ID"))
         Assert.Equal("1|7501015009082|423456789|Pretorius|1" & vbLf & "2|8002020012084||Khumalo|1", QueryDatabase(target, "select EdID, IDNumber, LuritsNumber, SName, TSStatusFlag from Educators order by EdID"))
         ' School: the header's province, joined street, ownership and flags; grades are the code minus 2.
@@ -104,6 +117,8 @@ Public Class ImportTests
                      "African/Black|IsiZulu||||No|No|No|No|Without|Physical",
                      QueryDatabase(target, "select Race, Homelanguage, PostLevel, Actual, Acting, GradeR, [Primary], Intermediate, [Secondary], Qualification, DisabilityStatus from Educators order by EdID"))
         Assert.Equal("1|Educators|Death|Illness" & vbLf & "2|Educators||", QueryDatabase(target, "select Linkid, Category, Incident, Mortality from Mortality order by rowid"))
+        ' Each learner's own activities; the third educator repeats the first's ID number, so neither it nor a Mortality row is stored.
+        Assert.Equal("1|yes|yes|No|No" & vbLf & "2|No|No|yes|No", QueryDatabase(target, "select Learnerid, Athletics, Chess, Dance, Other from ExtraMural order by Learnerid"))
     End Sub
 
     <Fact>
