@@ -93,9 +93,9 @@ Public Class FeedbackTests
     <Fact>
     Public Sub FirstRegistrationResultsNumberTheLearners()
         ' Then ANA marks results: A002 is the second learner but has one mark row; A005's record has no ReasonCodeID.
-        ApplyFeedback(Feedback("4", 1, Learner("A001", "100000007", 5, 0) & Learner("A004", "", 4, 1)),
+        ApplyFeedback(Feedback("4", 2, Learner("A001", "100000007", 5, 0) & Learner("A006", "", 5, 0) & Learner("A004", "", 4, 1)),
                       Feedback("30", 1, Learner("A002", "123456789", 4, 2) & Learner("A005", "223456789", 5, 0).Replace("<ReasonCodeID>0</ReasonCodeID>", "")))
-        Assert.Equal("A001|100000007|5|0|R|7" & vbLf & "A004||4|1|N|6", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus, TSTransactionCategory from Learner_Info where AccessionNo in ('A001', 'A004') order by AccessionNo"))
+        Assert.Equal("A001|100000007|5|0|R|7" & vbLf & "A004||4|1|N|6" & vbLf & "A006||5|0|R|7", QueryDatabase(school, "select AccessionNo, LuritsNumber, TSStatusFlag, TSReasonCode, LURITSStatus, TSTransactionCategory from Learner_Info where AccessionNo in ('A001', 'A004', 'A006') order by AccessionNo"))
         Assert.Equal({"LURITSFeedbackFile_500123456_Tx01_20260101_0900.xml", "LURITSFeedbackFile_500123456_Tx02_20260101_0900.xml"}, Files("updated"))
         Assert.Equal("A002|4|2|P" & vbLf & "A005|5|0|R", QueryDatabase(school, "select AccessionNo, TSStatusFlag, TSReasonCode, LURITSStatus from Learner_Info where AccessionNo in ('A002', 'A005') order by AccessionNo"))
         Assert.Equal("7|4|2|ANA marks feedback program", QueryDatabase(school, "select TSTransactionCategory, TSStatusFlag, TSReasonCode, TSLastUpdatedBy from Ana2012FinalMarks"))
