@@ -55,14 +55,16 @@ Partial Public Class SASamsInterfaceProcessor
 
         If runAgainDate Then
             ' On a follow-up run, the file name uses the next minute, so it differs from the file
-            ' just written in the current minute. If that minute equals setSequenceDate's minute,
-            ' setSequenceDate moves one minute on instead. For example, with setSequenceDate at
-            ' 10:16 and the clock at 10:15, the name gets 20xx..._1017.
-            If Format(Date.Now.AddMinutes(1), "HHmm") = Format(setSequenceDate, "HHmm") Then
+            ' just written in the current minute. If that minute is not past setSequenceDate's
+            ' minute, setSequenceDate moves one minute on instead. For example, with setSequenceDate
+            ' at 10:16 and the clock at 10:15, the name gets 20xx..._1017. setSequenceDate keeps the
+            ' minute of the last name, so each further batch gets a later name.
+            If Format(Date.Now.AddMinutes(1), "HHmm") <= Format(setSequenceDate, "HHmm") Then
                 setSequenceDate = setSequenceDate.AddMinutes(1)
                 dailyTime = Format(setSequenceDate, "yyyyMMdd_HHmm")
             Else
-                dailyTime = Format(Date.Now.AddMinutes(1), "yyyyMMdd_HHmm")
+                setSequenceDate = Date.Now.AddMinutes(1)
+                dailyTime = Format(setSequenceDate, "yyyyMMdd_HHmm")
             End If
             runAgainDate = False
         Else
@@ -416,7 +418,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim level = HomeLanguageID
         ' The source codes are not in the same order as the export codes; for example, 4 maps to 5
         ' and 8 maps to 4. Any unmatched value, like 13, gives 13.
-        Select Case level
+        Select Case Val(level)
             Case 1
                 HomeLanguageID = "1"
             Case 2
@@ -451,7 +453,7 @@ Partial Public Class SASamsInterfaceProcessor
     Public Function GetLanguageTeaching(ByVal LanguageTeachingLearningID As String) As String
         Dim level = LanguageTeachingLearningID
         ' This uses the same code table as GethomeLanguage; unmatched values give 13.
-        Select Case level
+        Select Case Val(level)
             Case 1
                 LanguageTeachingLearningID = "1"
             Case 2
@@ -540,14 +542,14 @@ Partial Public Class SASamsInterfaceProcessor
         End If
         ds = dsPrevious
     End Function
-    Public Function GetSNEStatus(ByVal SNEStatusID As String) As String
+    Public Function GetSNEStatus(ByVal SNEStatusID As Object) As String
         If SNEStatusID Is Nothing Or SNEStatusID Is DBNull.Value Then
             SNEStatusID = "1"
         End If
         Dim level = SNEStatusID
         ' Codes 2 and 3 are swapped on export, and 18 and 19 become 24 and 25. Any other value,
         ' and a null, gives 1.
-        Select Case level
+        Select Case Val(level)
             Case 1
                 SNEStatusID = "1"
             Case 2

@@ -368,7 +368,13 @@ Partial Public Class SASamsInterfaceProcessor
                 End If
             End If
 
-            ' No Swimming column is read, so code 16 never comes from this path.
+            columnValue = ds.Tables(0).Rows(rowIndex1)("Swimming")
+            If Not columnValue Is Nothing And columnValue IsNot DBNull.Value Then
+                If String.Equals(columnValue, "Yes", StringComparison.CurrentCultureIgnoreCase) Then
+                    AddLearnerActivity(emisNumber, luritsNumber, yearNow, "16")
+                End If
+            End If
+
             columnValue = ds.Tables(0).Rows(rowIndex1)("Tennis")
             If Not columnValue Is Nothing And columnValue IsNot DBNull.Value Then
                 If String.Equals(columnValue, "Yes", StringComparison.CurrentCultureIgnoreCase) Then

@@ -33,10 +33,10 @@ Partial Public Class SASamsInterfaceProcessor
                 sql = "SELECT l.id, l.Class, l.TheDate, '' AS LuritsNumber, l.SName, l.FName, l.SecondName, l.ThirdName, l.Citizenship, l.IDNo, l.NameDiacritics, l.BirthDate, l.Race, l.Gender, l.DeceasedParent, l.PreviousSchool,l.SchoolAddress1,l.SchoolAddress2,l.SchoolAddress3,l.SchoolCode,l.Grade, l.PreviousPlacementofSchool, l.PreviousSchoolProvince, l.Address1, l.Address2, l.Address3, l.CountryResidence, l.FirstProvince, l.Boarder, l.SGRegister, l.SGReceive, l.PSNP, l.LSENDisabilities, l.HomeLanguage,  l.ReasonForNoIDNo, l.NameDiacritics, l.OtherHomeLanguage, l.InstructionLanguage, l.OtherTeachingLanguage, l.PreferredLanguage, l.TSSentFileName, l.TSStatusFlag, l.TSDateLastUpdate, l.TSLastUpdatedBy, l.AddressCode, l.BoarderNumber, l.BoarderHostel, l.Grant9No,  l.Grant5No,l.Grant5Reg, l.Grant4No, l.GrantCReg, l.Grant4Reg, l.Grant9Reg, l.Transport, l.GradeYears, l.ForeignID, l.Grant9Receive, l.Grant5Receive, l.Grant4Receive, l.GrantCReceive, l.GrantCNo, l.OtherPreferredLanguage, l.AccessionNo, l.LSENStatus, l.OtherLanguage, c.Type, c.ClassName,l.PrevSName,ex.HseName AS SportGroup,l.Tel1Code,l.Tel1,l.Tel2Code,l.Tel2,l.Tel3Code,l.Tel3,l.email FROM  (Learner_Info AS l LEFT JOIN ExtraMuralsHouses AS ex ON l.HseID = ex.HseID) LEFT JOIN Classes AS c ON l.Class = c.ClassId "
                 sql = sql & " where (TSStatusFlag = 2 or TSStatusFlag = 3)  and TSTransactionCategory = " & CStr(Val(transactionCategoryId)) & " and (DateLeft is null or DateLeft = '')"
             Else
-                ' This filter does not use transactionCategoryId, so 5, 7, 10 and 12 each return
-                ' rows from all four categories. Category 4 outside recovery mode gets the same
-                ' filter.
-                sql = sql & " where (TSStatusFlag = 2 or TSStatusFlag = 3)  and TSTransactionCategory  in (5,7,10,12) "
+                ' Apart from category 8, this filter does not use transactionCategoryId, so 5, 7, 10
+                ' and 12 each return rows from all four categories. Category 4 outside recovery mode
+                ' gets the same filter; category 8 gets only its own rows.
+                sql = sql & " where (TSStatusFlag = 2 or TSStatusFlag = 3)  and TSTransactionCategory  in (" & IIf(transactionCategoryId = "8", "8", "5,7,10,12") & ") "
             End If
             ' Category 8 and any other category not listed get no Status filter.
             If transactionCategoryId = "4" Or transactionCategoryId = "5" Or transactionCategoryId = "7" Or transactionCategoryId = "10" Or transactionCategoryId = "12" Then
@@ -155,15 +155,16 @@ Partial Public Class SASamsInterfaceProcessor
     Private Sub CheckIfProcessShouldRunAgain(ByRef dateTimeCreated As String)
         If runAgainDate Then
             ' Only hours and minutes are compared, so the date is ignored. Say the last stamp is
-            ' 10:01 and the clock reads 10:00: now plus one equals it, so the stamp moves to
+            ' 10:01 and the clock reads 10:00: now plus one is not past it, so the stamp moves to
             ' 10:02. Otherwise the name takes now plus one, one minute past a first run in this
-            ' minute.
-            If (Format(DateTime.Now.AddMinutes(1), "HHmm").Equals(Format(setSequenceDate, "HHmm"))) Then
+            ' minute. The stamp keeps the minute of the last name, so each rerun gets a later one.
+            If Format(DateTime.Now.AddMinutes(1), "HHmm") <= Format(setSequenceDate, "HHmm") Then
                 'there can only be one submission each minute
                 setSequenceDate = setSequenceDate.AddMinutes(1)
                 dateTimeCreated = Format(setSequenceDate, "yyyyMMdd_HHmm")
             Else
-                dateTimeCreated = Format(DateTime.Now.AddMinutes(1), "yyyyMMdd_HHmm")
+                setSequenceDate = DateTime.Now.AddMinutes(1)
+                dateTimeCreated = Format(setSequenceDate, "yyyyMMdd_HHmm")
             End If
             ' Clearing the flag means only the next call after the flag is set gets a shifted
             ' stamp; later calls take the current time again.

@@ -34,6 +34,8 @@ Public Class ExportRuleTests
 
     <Fact>
     Public Sub LearnersWithoutANumberAreRegisteredAndTheOthersMaintained()
+        ' A learner with no special-needs status is sent too.
+        MakeDatabase(school, "update Learner_Info set LSENStatus = NULL where AccessionNo = 'A002';")
         Export()
         Assert.Equal("A001", SentAccessionNumbers("04"))
         Assert.Equal("A002", SentAccessionNumbers("07"))
