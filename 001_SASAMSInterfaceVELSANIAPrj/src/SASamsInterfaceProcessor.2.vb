@@ -12,6 +12,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim message As String = ""
         Dim learnerRecordsProcessing As Boolean
         Dim sendingFilesCount As Integer
+        Dim sendingFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
         Dim foundFile As String
         Dim correctionReportPath As String = ""
         Dim learnerAnaMarksProcessing As Boolean
@@ -116,15 +117,14 @@ Partial Public Class SASamsInterfaceProcessor
             ' The arrays start with the files already waiting in sending, and i continues after
             ' them, so files from this run are listed after earlier leftovers. fileNames holds
             ' bare names and filePaths full paths at the same index. With no leftovers the arrays
-            ' are not sized here and the ReDim Preserve calls below create them.
-            sendingFilesCount = My.Computer.FileSystem.GetFiles(filePath + "\sending").Count
-            If sendingFilesCount > 0 Then
-                ReDim fileNames(sendingFilesCount - 1)
-                ReDim filePaths(sendingFilesCount - 1)
-            End If
+            ' start empty and the ReDim Preserve calls below grow them.
+            sendingFiles = My.Computer.FileSystem.GetFiles(filePath + "\sending")
+            sendingFilesCount = sendingFiles.Count
+            ReDim fileNames(sendingFilesCount - 1)
+            ReDim filePaths(sendingFilesCount - 1)
 
             i = 0
-            For Each foundFile In My.Computer.FileSystem.GetFiles(filePath + "\sending")
+            For Each foundFile In sendingFiles
                 foundFile = foundFile.Replace("/", "\")
                 fileNames.SetValue(foundFile.Trim().Substring(foundFile.LastIndexOf("\") + 1), i)
                 filePaths.SetValue(foundFile, i)
@@ -579,7 +579,7 @@ Partial Public Class SASamsInterfaceProcessor
                 If Not My.Computer.FileSystem.DirectoryExists(filePath + "\sending") Then
                     My.Computer.FileSystem.CreateDirectory(filePath + "\sending")
                 End If
-                ReDim filePaths(0)
+                ReDim fileNames(0)
                 ReDim filePaths(0)
 
             End If

@@ -184,6 +184,7 @@ Partial Public Class SASamsInterfaceProcessor
             End If
 
         Catch ex As Exception
+            If Not dbConnection Is Nothing Then releaseConnection()
             Return False
         End Try
     End Function
@@ -229,6 +230,7 @@ Partial Public Class SASamsInterfaceProcessor
             End If
 
         Catch ex As Exception
+            If Not dbConnection Is Nothing Then releaseConnection()
             Return False
         End Try
     End Function
@@ -244,19 +246,18 @@ Partial Public Class SASamsInterfaceProcessor
         Dim countFiles As Integer
         Dim counter As Integer
         Dim pathFile As String
+        Dim sendingFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
 
-        ' The folder is listed twice. The arrays are sized from this first listing, so the loop
-        ' must see the same set of files.
-        countFiles = My.Computer.FileSystem.GetFiles(filePath & "\sending").Count
+        ' The folder is listed once, so the arrays are sized from the same set of files the loop
+        ' sees.
+        sendingFiles = My.Computer.FileSystem.GetFiles(filePath & "\sending")
+        countFiles = sendingFiles.Count
 
-        ' With no files the arrays are not reallocated. They keep their previous contents, or stay
-        ' Nothing on the first call.
-        If countFiles > 0 Then
-            ReDim fileNames(countFiles - 1)
-            ReDim filePaths(countFiles - 1)
-        End If
+        ' With no files the arrays become empty.
+        ReDim fileNames(countFiles - 1)
+        ReDim filePaths(countFiles - 1)
         counter = 0
-        For Each pathFile In My.Computer.FileSystem.GetFiles(filePath & "\sending")
+        For Each pathFile In sendingFiles
             pathFile = pathFile.Replace("/", "\")
             ' Keeps only the part after the last backslash, so "C:\data\sending\a.xml" gives
             ' "a.xml".

@@ -180,14 +180,14 @@ Module SASAMSInterfaceMainCMD
             writestreamSystem.Close()
         Catch ex As Exception
             dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
-            writestreamSystem.WriteLine(dateNow & "  ERROR Processing cannot continue - " & ex.Message & ex.StackTrace)
+            writestreamSystem?.WriteLine(dateNow & "  ERROR Processing cannot continue - " & ex.Message & ex.StackTrace)
             Console.WriteLine(dateNow & "  ERROR Processing cannot continue - " & ex.Message & ex.StackTrace)
 
             dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
-            writestreamSystem.WriteLine(dateNow & "  INFO  Batch processing ended")
+            writestreamSystem?.WriteLine(dateNow & "  INFO  Batch processing ended")
             Console.WriteLine(dateNow & "  INFO  Batch processing ended")
 
-            writestreamSystem.Close()
+            writestreamSystem?.Close()
 
         End Try
 
@@ -329,6 +329,7 @@ Module SASAMSInterfaceMainCMD
     ''' </summary>
     Private Function processSchool(ByVal schoolConfigurationfile As String)
         processingMessage = Nothing
+        schoolStatusId = Nothing
 
         ' xmlArgs(0) is always copied from processingEnvironment, so this validates the module
         ' constant.
@@ -542,7 +543,7 @@ Module SASAMSInterfaceMainCMD
         emisNumber = interfaceProcessor.getEmisNumber
         ' For strings, = Nothing is also True for "", so an empty EMIS number returns here.
         ' processingMessage stays unset, so processSchool goes on to transmission, and
-        ' schoolStatusId keeps its earlier value.
+        ' schoolStatusId stays unset, so nothing is sent or fetched.
         If emisNumber = Nothing Then
             dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
             writestreamSystem.WriteLine(dateNow & "  ERROR Invalid EMIS Number " & emisNumber)
@@ -1126,9 +1127,6 @@ Module SASAMSInterfaceMainCMD
                         End If
                     End If
                 Next
-            Else
-                processingMessage = "The mode of transmission '" & postMode & "' is invalid"
-                Return
             End If
 
             ' BinarySearch in RecieveFeedbackFiles needs the list sorted with the same default

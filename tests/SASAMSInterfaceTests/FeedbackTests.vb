@@ -34,6 +34,8 @@ Public Class FeedbackTests
             Assert.Equal(12, Files("sent", "SASAMSInterface_500123456_Tx*.xml").Length)
             Assert.Contains("bad-name.xml", Files("errors"))
 
+            ' In status 8 the school only fetches and applies feedback.
+            QueryDatabase(school, "update General_Info set TSSchoolStatus = 8")
             RunProgram()
             Assert.Equal(12, Files("receiving", "LURITSFeedbackFile_500123456_Tx*.xml").Length)
             Assert.Equal(12, Files("sent", "SASAMSProcessedFile_500123456_Tx*.xml").Length)

@@ -145,6 +145,13 @@ Public Class ImportTests
         processor.createPOPTransmissionRegister(WindowsPath(folder))
         Assert.Equal({"a.xml", "b.xml", "c.xml"}, processor.getFileNames.OrderBy(Function(f) f))
         Assert.Equal(processor.getFileNames.Select(Function(f) WindowsPath(folder, "sending", f)), processor.getFilePaths)
+        ' Built again after the folder was emptied, the register lists nothing.
+        For Each name As String In {"b.xml", "a.xml", "c.xml"}
+            File.Delete(Path.Combine(folder, "sending", name))
+        Next
+        processor.createPOPTransmissionRegister(WindowsPath(folder))
+        Assert.Empty(processor.getFileNames)
+        Assert.Empty(processor.getFilePaths)
     End Sub
 
 End Class

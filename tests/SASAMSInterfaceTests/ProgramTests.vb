@@ -40,6 +40,14 @@ Public Class ProgramTests
         Assert.Equal("1|500123456|D1|2026-01-10 08:00:00|1|1", QueryDatabase(control, schoolDatabases))
         Assert.Contains("WERE DETECTED FOR CORRECTION AS THE DATABASE WAS DEPLOYED ON 10/01/2026, 08:00, AND PROCESSED ON 10/01/2026, 08:00",
                         String.Join("", Directory.GetFiles(Path.Combine(interfacePath, "errors"), "*Correction_Report*").Select(Function(f) File.ReadAllText(f))))
+
+        ' A school without an EMIS number, processed after that one, doesn't take its status.
+        MakeDatabase(Path.Combine(folder, "no-emis.mdb"), "stubs/Jet/SchoolDatabase.sql", "insert into General_Info (EmisCode, TSSchoolStatus) values ('', 1);")
+        WriteCompressed(Path.Combine(folder, "configurations", "c-no-emis.xml"), SchoolConfiguration(WindowsPath(folder, "no-emis.mdb"), WindowsPath(folder, "no-emis")))
+        RunProgram()
+        Dim noEmisLog As String = File.ReadAllText(Directory.GetFiles(Path.Combine(folder, "no-emis", "logs")).Single())
+        Assert.Contains("ERROR Invalid EMIS Number", noEmisLog)
+        Assert.Contains("EMIS '', school status '', environment 's'", noEmisLog)
     End Sub
 
     <Fact>
@@ -47,6 +55,9 @@ Public Class ProgramTests
         RunProgram()
         Assert.Contains("ERROR Processing cannot continue - missing system configuration path", SystemLog())
         Assert.False(Directory.Exists(Path.Combine(SystemFolder, "backup")))
+        ' Without the system folder the system log can't be opened; the run still ends with its message.
+        Directory.Delete(ControlFolder, True)
+        Assert.Contains("ERROR Processing cannot continue - ", RunProgram())
     End Sub
 
 End Class
