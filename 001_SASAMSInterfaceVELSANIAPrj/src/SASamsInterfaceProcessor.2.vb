@@ -610,6 +610,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim transactionCategoryIdNode As String
         Dim transactionCategoryId As String
         Dim foundFile As String
+        Dim message As String = ""
 
         environment = processingEnvironment
         If environment = "s" Then
@@ -654,8 +655,8 @@ Partial Public Class SASamsInterfaceProcessor
                 Else
                     transactionCategoryId = transactionCategoryIdNode.Trim()
                 End If
-                ' A failure in one file is discarded and the loop moves on to the next. The method
-                ' returns an empty string whatever happened.
+                ' A failure in one file is added to the returned text and the loop moves on to the
+                ' next. The method returns an empty string when every file was imported.
                 Try
                     Select Case transactionCategoryId
                         Case "18"
@@ -666,12 +667,13 @@ Partial Public Class SASamsInterfaceProcessor
                             importEducatorRecords(foundFile)
                     End Select
                 Catch ex As Exception
+                    message = message + foundFile + ": " + ex.Message + vbCrLf
                 End Try
             End If
 
         Next
 
-        Return ""
+        Return message
     End Function
 
     ''' <summary>

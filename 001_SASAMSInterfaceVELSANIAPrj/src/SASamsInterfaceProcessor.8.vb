@@ -362,7 +362,7 @@ Partial Public Class SASamsInterfaceProcessor
         Next
 
         da.InsertCommand.Dispose()
-        ds.Dispose()
+        If Not ds Is Nothing Then ds.Dispose()
 
     End Sub
 
