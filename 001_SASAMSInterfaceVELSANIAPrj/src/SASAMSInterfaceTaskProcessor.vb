@@ -4,9 +4,11 @@ Imports TaskScheduler
 Public Class SASAMSInterfaceTaskProcessor
 
     Public Sub scheduleTask()
+        Dim st As ScheduledTasks = Nothing
+        Dim t As Global.TaskScheduler.Task = Nothing
         Try
-            Dim st As New ScheduledTasks()
-            Dim t As Global.TaskScheduler.Task = st.CreateTask("SASAMS Interface Processor")
+            st = New ScheduledTasks()
+            t = st.CreateTask("SASAMS Interface Processor")
             t.ApplicationName = "SASAMSInterfaceCMD.exe"
             t.WorkingDirectory = "C:\Program Files\Department of Education\SASAMS Interface"
             t.Parameters = ""
@@ -23,7 +25,9 @@ Public Class SASAMSInterfaceTaskProcessor
             t.Close()
             st.Dispose()
         Catch e As Exception
-
+            If Not t Is Nothing Then t.Close()
+            If Not st Is Nothing Then st.Dispose()
+            Throw
         End Try
     End Sub
 

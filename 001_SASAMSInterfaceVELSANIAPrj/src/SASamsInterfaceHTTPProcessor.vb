@@ -101,9 +101,9 @@ Public Class SASamsInterfaceHTTPProcessor
             FileBuffer = binaryReader.ReadBytes(binaryReader.BaseStream.Length)
             binaryReader.Close()
             ' The leading CRLF belongs to the delimiter, so the file content ends at its own last
-            ' byte.
-            tailBuf = utf8.GetBytes(vbCrLf & "--7cf2a327f01ae" & vbCrLf)
-            Buffer = New Byte(bodyBuf.Length + FileBuffer.Length + tailBuf.Length) {}
+            ' byte; the trailing "--" closes the body.
+            tailBuf = utf8.GetBytes(vbCrLf & "--7cf2a327f01ae--" & vbCrLf)
+            Buffer = New Byte(bodyBuf.Length + FileBuffer.Length + tailBuf.Length - 1) {}
             System.Buffer.BlockCopy(bodyBuf, 0, Buffer, 0, bodyBuf.Length)
             System.Buffer.BlockCopy(FileBuffer, 0, Buffer, bodyBuf.Length, FileBuffer.Length)
             System.Buffer.BlockCopy(tailBuf, 0, Buffer, bodyBuf.Length + FileBuffer.Length, tailBuf.Length)

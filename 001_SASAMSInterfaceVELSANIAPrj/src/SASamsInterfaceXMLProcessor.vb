@@ -28,7 +28,7 @@ Public Class SASamsInterfaceXMLProcessor
             xmlChild = xmlDocument.CreateElement(childName)
 
             If (Not attributeName = Nothing) Then
-                If (attributeValue <> Nothing) Then
+                If (Not attributeValue Is Nothing) Then
                     xmlChild.SetAttribute(attributeName, attributeValue)
                 Else
                     xmlChild.SetAttribute(attributeName, "")
@@ -36,7 +36,7 @@ Public Class SASamsInterfaceXMLProcessor
 
             End If
 
-            If (nodeValue <> Nothing) Then
+            If (Not nodeValue Is Nothing) Then
                 xmlChild.InnerText = nodeValue
             End If
 
@@ -55,14 +55,14 @@ Public Class SASamsInterfaceXMLProcessor
             xmlChildOfChild = xmlDocument.CreateElement(childName)
 
             If (Not attributeName = Nothing) Then
-                If (attributeValue <> Nothing) Then
+                If (Not attributeValue Is Nothing) Then
                     xmlChildOfChild.SetAttribute(attributeName, attributeValue)
                 Else
                     xmlChildOfChild.SetAttribute(attributeName, "")
                 End If
             End If
 
-            If (nodeValue <> Nothing) Then
+            If (Not nodeValue Is Nothing) Then
                 xmlChildOfChild.InnerText = nodeValue
             End If
 
@@ -280,7 +280,9 @@ Public Class SASamsInterfaceXMLProcessor
         ' a symmetric key, which is then be embedded in the XML document.
         Using rsaProvidee As New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
 
-            If (keyContainerName = "lurits") Then
+            ' A lurits key stored by updateKeys is public only; a key pair in the container was
+            ' generated here, so the built-in key is used in its place.
+            If (keyContainerName = "lurits") And Not rsaProvidee.PublicOnly Then
                 rsaProvidee.FromXmlString("<RSAKeyValue><Modulus>tMftkYkPiwmTQFHJfxHH9Ta065YYzoh2lQvsP8vlCXr6lXA7LQ9tjiRsE9dwfU+OzrkBvQZs3GUGC3EoVDIVQ/zsLvfvD3CudRJwXdJcpuvs/1osaZ6n0KJ8ioqqucrZmClJVL9/SfEEFCNoHsr2PVaVksMjXBVLO8D5ds7Cwj0=</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>")
             End If
 

@@ -26,6 +26,7 @@ Public Class WCFServiceProcessor
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
         Dim result As Object = wCFServiceClient.UploadTransactionFile(transactionFile)
+        wCFServiceClient.Close()
         Return IIf(String.IsNullOrEmpty(result), "Success", result)
 
     End Function
@@ -33,7 +34,7 @@ Public Class WCFServiceProcessor
     ''' <summary>
     ''' Downloads every feedback file for emisNumber and writes the ones named fileName,
     ''' ignoring case, into the folder filePath. Returns True when the service sent at least one
-    ''' file, whether it matched or not. Returns False on a null reply or any exception.
+    ''' file of that name. Returns False on a null reply or any exception.
     ''' </summary>
     Public Function ReceiveFilesFromTest(ByVal fileName As String, ByVal filePath As String, ByVal emisNumber As String) As Boolean
         Try
@@ -47,6 +48,7 @@ Public Class WCFServiceProcessor
 
 
             Dim feedback As Object = wCFServiceClient.DownloadFeedbackFile(emisNumber)
+            wCFServiceClient.Close()
             If feedback Is Nothing Or feedback Is DBNull.Value Then Return False
             ' The loop variable is the class field feedbackFile, so the field still holds the
             ' last file after the call.
@@ -57,9 +59,9 @@ Public Class WCFServiceProcessor
                     ' FileMode.Create overwrites an existing file. FileShare.None makes the
                     ' open fail while another process has the file open, and the Catch reports
                     ' that as False.
-                    Dim file As Object = New FileStream(filePath & "\" & fileName, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
-                    file.Write(feedbackFile.Content, 0, feedbackFile.Content.Length)
-                    file.Close()
+                    Using file As New FileStream(filePath & "\" & fileName, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+                        file.Write(feedbackFile.Content, 0, feedbackFile.Content.Length)
+                    End Using
                 End If
             Next
             Return IIf(i > 0, True, False)
@@ -83,6 +85,7 @@ Public Class WCFServiceProcessor
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
             Dim feedback As Object = wCFServiceClient.DownloadFeedbackFile(emisNumber)
+            wCFServiceClient.Close()
             result = feedback
         Catch
         End Try

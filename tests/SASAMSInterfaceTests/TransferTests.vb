@@ -30,6 +30,19 @@ Public Class TransferTests
 
             Dim missing As New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & port, "DownloadFileSystemAction")
             Assert.False(missing.receiveFile("school", "secret", "LURITSFeedbackFile_500123456_Tx03_20261215_1000.xml", target, "sending", "500123456"))
+
+            ' The multipart body ends with the closing delimiter.
+            Dim capturePort As Integer = FreePort()
+            Using listener As New Net.HttpListener()
+                listener.Prefixes.Add("http://127.0.0.1:" & capturePort & "/")
+                listener.Start()
+                Dim sending = Threading.Tasks.Task.Run(Sub() Call New SASamsInterfaceHTTPProcessor("http://127.0.0.1:" & capturePort, "UpdateFileSystemAction").sendFile("school", "secret", Path.GetFileName(firstFile), firstFile, "500123456"))
+                Dim context As Net.HttpListenerContext = listener.GetContext()
+                Dim body As String = New StreamReader(context.Request.InputStream, Text.Encoding.ASCII).ReadToEnd()
+                context.Response.Close()
+                sending.Wait()
+                Assert.EndsWith(vbCrLf & "--7cf2a327f01ae--" & vbCrLf, body)
+            End Using
         Finally
             StopServer(server)
         End Try
@@ -69,6 +82,8 @@ Public Class TransferTests
             Assert.Equal("Task does not exist", taskProcessor.updateTask())
 
             taskProcessor.scheduleTask()
+            ' Scheduling again fails, and the caller hears of it.
+            Assert.Throws(Of ArgumentException)(Sub() taskProcessor.scheduleTask())
             Dim shown As New StringWriter()
             Dim console As TextWriter = System.Console.Out
             System.Console.SetOut(shown)
@@ -90,7 +105,8 @@ Public Class TransferTests
     Public Sub UpdatedKeysDecryptUntilDeleted()
         Dim filePath As String = Path.Combine(NewFolder(), "personnel.xml")
         Dim xmlProcessor As New SASamsInterfaceXMLProcessor()
-        Using luritsKey As New RSACryptoServiceProvider(1024), sasamsKey As New RSACryptoServiceProvider(1024)
+        Dim luritsKey As New RSACryptoServiceProvider(1024)
+        Using sasamsKey As New RSACryptoServiceProvider(1024)
             xmlProcessor.updateKeys(luritsKey.ToXmlString(False), sasamsKey.ToXmlString(True))
         End Using
         Try
@@ -104,6 +120,20 @@ Public Class TransferTests
             reader.createDocument()
             reader.getDocument(filePath, "sasams")
             Assert.Equal("8001015009087", reader.getAnyNodeValue("//IDNumber"))
+
+            ' A lurits element is encrypted for the key updateKeys stored; lurits decrypts it with its key pair.
+            xmlProcessor.createDocument()
+            xmlProcessor.addChildOfChild(xmlProcessor.addChildOfRoot("Learner"), "NationalIDNo", Nothing, Nothing, "7501015009082")
+            xmlProcessor.encryptXML("NationalIDNo", "lurits")
+            Dim learnerPath As String = Path.Combine(NewFolder(), "learner.xml")
+            xmlProcessor.saveDocument(learnerPath)
+            xmlProcessor.deleteKey("lurits")
+            Using lurits As New RSACryptoServiceProvider(New CspParameters() With {.KeyContainerName = "lurits"})
+                lurits.ImportParameters(luritsKey.ExportParameters(True))
+                lurits.PersistKeyInCsp = True
+            End Using
+            reader.getDocument(learnerPath, "lurits")
+            Assert.Equal("7501015009082", reader.getAnyNodeValue("//NationalIDNo"))
         Finally
             xmlProcessor.deleteKey("sasams")
             xmlProcessor.deleteKey("lurits")

@@ -14,6 +14,9 @@ Public Class XMLDocumentTests
         Dim header = writer.addChildOfChild(root, "Header")
         writer.addChildOfChild(header, "EmisNumber", Nothing, Nothing, "500123456")
         writer.addChildOfChild(header, "Learner", "Id", "7")
+        ' Zero and False are values, not missing ones.
+        writer.addChildOfChild(header, "SequenceNumber", "type", 0, 0)
+        writer.addChildOfChild(header, "Boarder", Nothing, Nothing, False)
         writer.addChildOfChild(writer.addChildOfChild(root, "Personnel"), "IDNumber", Nothing, Nothing, "8001015009087")
         writer.encryptXML("Personnel", keyContainer)
         writer.saveDocument(filePath)
@@ -23,6 +26,9 @@ Public Class XMLDocumentTests
             reader.getDocument(filePath, keyContainer)
             Assert.Equal("500123456", reader.getAnyNodeValue("//EmisNumber"))
             Assert.Equal("8001015009087", reader.getAnyNodeValue("//IDNumber"))
+            Assert.Equal("0", reader.getAnyNodeValue("//SequenceNumber"))
+            Assert.Equal("0", reader.getAnyNodeSet("//SequenceNumber")(0).Attributes("type").Value)
+            Assert.Equal("False", reader.getAnyNodeValue("//Boarder"))
         Finally
             writer.deleteKey(keyContainer)
             File.Delete(filePath)
