@@ -130,9 +130,8 @@ Module FileServer
 
     ''' <summary>
     ''' Reads a multipart/form-data body into part name and value bytes. A part's value ends where
-    ''' CRLF "--" boundary begins. The client writes no "--boundary--" close; after its last
-    ''' delimiter come only CRLF and one trailing byte, which hold no headers and are dropped. A
-    ''' part that has headers but no delimiter after it runs to the end of the body.
+    ''' CRLF "--" boundary begins, and the "--boundary--" close ends the body. A part that has
+    ''' headers but no delimiter after it runs to the end of the body.
     ''' </summary>
     Function readMultipart(ByVal body As Byte(), ByVal contentType As String) As Dictionary(Of String, Byte())
         Dim fields As New Dictionary(Of String, Byte())
