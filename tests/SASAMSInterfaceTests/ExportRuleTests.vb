@@ -59,7 +59,7 @@ Public Class ExportRuleTests
         MakeDatabase(school, "insert into CycleInfo (LowestGrade, HighestGrade) values (NULL, NULL);",
                      "insert into Seriousincidents (datayear, IncDate, IncType, CompType, CompName, CompGrade, PerpType, PerpLinkID, PerpName) values (strftime('%Y', 'now'), '2026-05-06 00:00:00', 1, 5, 'Visitor:8001015009087', 7, 3, 1, '');")
         Export()
-        Assert.Matches("<LowestGrade\s*/>\s*<HighestGrade\s*/>", SentXml("03"))
+        Assert.Matches("<LowestGrade></LowestGrade>\s*<HighestGrade></HighestGrade>", SentXml("03"))
         Assert.Equal(2, Regex.Matches(SentXml("33"), "<ComplainantGradeID").Count)
 
         ' A school database without the marks table is reported, not exported without marks.
