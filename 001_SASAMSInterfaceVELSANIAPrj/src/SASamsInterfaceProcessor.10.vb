@@ -415,7 +415,7 @@ Partial Public Class SASamsInterfaceProcessor
                     ' The parameters below are added in placeholder order. Their position in the
                     ' collection is what the activity ID indexes into, so the order must not
                     ' change.
-                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,Boxing,Chess,Cricket,Dance,DebatingSociety,Drama,DrumMajorettes,Hockey,Karate,Music,Netball,Rugby,Soccer,Softball,Tennis,VisualArt,Volleyball,WaterSports,Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
+                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,Boxing,Chess,Cricket,Dance,DebatingSociety,Drama,DrumMajorettes,Hockey,Karate,Music,Netball,Rugby,Soccer,Softball,Swimming,Tennis,VisualArt,Volleyball,WaterSports,Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Swimming,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
                     ' Every activity starts as "No", and only the IDs found in the file are
                     ' switched on.
                     extracurriculars.Parameters.AddWithValue("@Athletics", "No")
@@ -433,6 +433,7 @@ Partial Public Class SASamsInterfaceProcessor
                     extracurriculars.Parameters.AddWithValue("@Rugby", "No")
                     extracurriculars.Parameters.AddWithValue("@Soccer", "No")
                     extracurriculars.Parameters.AddWithValue("@Softball", "No")
+                    extracurriculars.Parameters.AddWithValue("@Swimming", "No")
                     extracurriculars.Parameters.AddWithValue("@Tennis", "No")
                     extracurriculars.Parameters.AddWithValue("@VisualArt", "No")
                     extracurriculars.Parameters.AddWithValue("@Volleyball", "No")
@@ -445,7 +446,7 @@ Partial Public Class SASamsInterfaceProcessor
 
                         Try
                             ' Activity IDs are 1-based while parameter positions are 0-based. ID 1
-                            ' selects @Athletics and ID 20 selects @Other.
+                            ' selects @Athletics and ID 21 selects @Other.
                             recCount = Integer.Parse(tmp)
                             recCount -= 1
                         Catch ex As Exception

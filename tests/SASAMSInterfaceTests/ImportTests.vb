@@ -54,11 +54,11 @@ Public Class ImportTests
                   New String() {"LearnerNumber", "222222222", "LearnerSurname", "Smith", "LearnerName1", "Anna", "AccessionNo", "L2", "BirthDate", "2012-02-02",
                                 "PopulationGroupID", "4", "GenderID", "2", "HomeLanguageID", "6", "LanguageTeachingLearningID", "9", "PreferredLanguageID", "99",
                                 "GradeID", "2", "SNEStatusID", "2", "PreviousProvinceID", "0", "ImmigrantID", "0"})
-        ' Activity records beside the learners: 1 and 3 for the first learner, 5 for the second.
+        ' Activity records beside the learners: 1 and 3 for the first learner, 5 and 21 (Other) for the second.
         Dim xmlp As New SASamsInterfaceXMLProcessor()
         xmlp.createDocument()
         xmlp.getDocument(Path.Combine(receiving, "learners.xml"), "sasams")
-        For Each activity As String() In {New String() {"111111111", "1"}, New String() {"111111111", "3"}, New String() {"222222222", "5"}}
+        For Each activity As String() In {New String() {"111111111", "1"}, New String() {"111111111", "3"}, New String() {"222222222", "5"}, New String() {"222222222", "21"}}
             Dim record = xmlp.addChildOfChild(xmlp.addChildOfChild(xmlp.getAnyNodeSet("//LearnerInformation")(0), "LearnerActivity"), "Record", "type", "3")
             xmlp.addChildOfChild(record, "LearnerNumber", Nothing, Nothing, activity(0))
             xmlp.addChildOfChild(record, "ExtraCurricularActivitiesID", Nothing, Nothing, activity(1))
@@ -102,7 +102,7 @@ Public Class ImportTests
                                           WriteLearnerFile("7", "500123456")
                                           WriteEducatorFile("7", "500123456")
                                       End Sub, "create table ExtraMural (Learnerid INTEGER, Athletics TEXT, Boxing TEXT, Chess TEXT, Cricket TEXT, Dance TEXT, DebatingSociety TEXT, Drama TEXT, " &
-                                               "DrumMajorettes TEXT, Hockey TEXT, Karate TEXT, Music TEXT, Netball TEXT, Rugby TEXT, Soccer TEXT, Softball TEXT, Tennis TEXT, VisualArt TEXT, " &
+                                               "DrumMajorettes TEXT, Hockey TEXT, Karate TEXT, Music TEXT, Netball TEXT, Rugby TEXT, Soccer TEXT, Softball TEXT, Swimming TEXT, Tennis TEXT, VisualArt TEXT, " &
                                                "Volleyball TEXT, WaterSports TEXT, Other TEXT); create unique index EducatorIDNumber on Educators (IDNumber);")
         Assert.Equal("111111111|Mokoena|Thabo|L1|3" & vbLf & "222222222|Smith|Anna|L2|3", QueryDatabase(target, "select LuritsNumber, SName, FName, AccessionNo, TSStatusFlag from Learner_Info order by ID"))
         Assert.Equal("1|7501015009082|423456789|Pretorius|1" & vbLf & "2|8002020012084||Khumalo|1", QueryDatabase(target, "select EdID, IDNumber, LuritsNumber, SName, TSStatusFlag from Educators order by EdID"))
@@ -119,7 +119,7 @@ Public Class ImportTests
                      QueryDatabase(target, "select Race, Homelanguage, PostLevel, Actual, Acting, GradeR, [Primary], Intermediate, [Secondary], Qualification, DisabilityStatus from Educators order by EdID"))
         Assert.Equal("1|Educators|Death|Illness" & vbLf & "2|Educators||", QueryDatabase(target, "select Linkid, Category, Incident, Mortality from Mortality order by rowid"))
         ' Each learner's own activities; the third educator repeats the first's ID number, so neither it nor a Mortality row is stored.
-        Assert.Equal("1|yes|yes|No|No" & vbLf & "2|No|No|yes|No", QueryDatabase(target, "select Learnerid, Athletics, Chess, Dance, Other from ExtraMural order by Learnerid"))
+        Assert.Equal("1|yes|yes|No|No" & vbLf & "2|No|No|yes|yes", QueryDatabase(target, "select Learnerid, Athletics, Chess, Dance, Other from ExtraMural order by Learnerid"))
     End Sub
 
     <Fact>
