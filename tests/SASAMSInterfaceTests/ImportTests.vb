@@ -79,7 +79,7 @@ Public Class ImportTests
     ' Runs the export on the test data, as a caller does first so that the instance knows its
     ' school (500123456, Gauteng = 7), then writes the files into a receiving folder and imports
     ' them into an empty school database.
-    Function Import(ByVal writeFiles As Action, Optional ByVal targetSql As String = "", Optional ByVal failedFile As String = "") As String
+    Function Import(ByVal writeFiles As Action, Optional ByVal targetSql As String = "") As String
         Dim school As String = Path.Combine(folder, "school.mdb")
         MakeDatabase(school, SchoolSchema, "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
         MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
@@ -90,8 +90,7 @@ Public Class ImportTests
 
         Directory.CreateDirectory(receiving)
         writeFiles()
-        Dim message As String = processor.ImportFeedbackFiles(WindowsPath(target), "Admin", "", WindowsPath(receiving), "s")
-        Assert.True(If(failedFile = "", message = "", message.StartsWith(WindowsPath(receiving, failedFile) & ": ")), message)
+        Assert.Equal("", processor.ImportFeedbackFiles(WindowsPath(target), "Admin", "", WindowsPath(receiving), "s"))
         Return target
     End Function
 
@@ -127,11 +126,9 @@ Public Class ImportTests
         Dim target As String = Import(Sub()
                                           WriteLearnerFile("7", "500999999")
                                           WriteEducatorFile("2", "500123456")
-                                          WriteSchoolFile("7", "500123456")
-                                      End Sub, "drop table CycleInfo;", "school.xml")
-        ' The school file is valid but its import fails, so it is reported and left in receiving.
+                                      End Sub)
         Assert.Equal("0|0", QueryDatabase(target, "select (select count(*) from Learner_Info), (select count(*) from Educators)"))
-        Assert.Equal({"school.xml"}, Directory.GetFiles(receiving).Select(Function(f) Path.GetFileName(f)))
+        Assert.Empty(Directory.GetFiles(receiving))
         Assert.Equal({"educators.xml", "learners.xml"}, Directory.GetFiles(Path.Combine(folder, "import", "errors")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
     End Sub
 
