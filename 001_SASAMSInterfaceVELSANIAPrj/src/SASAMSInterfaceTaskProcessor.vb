@@ -1,4 +1,3 @@
-Imports SASAMSInterfaceHelpers.SASAMSInterfaceHelper
 Imports TaskScheduler
 
 Public Class SASAMSInterfaceTaskProcessor

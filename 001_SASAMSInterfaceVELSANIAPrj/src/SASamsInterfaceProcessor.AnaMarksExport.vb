@@ -230,7 +230,7 @@ Partial Public Class SASamsInterfaceProcessor
     End Sub
     Private Function CorrectDateOfBirth(ByVal rowIndex As Integer, ByVal learnerName As String) As String
         Dim columnValue As Object = ds.Tables(0).Rows(rowIndex).Item("BirthDate")
-        Dim birthDate, adjustedDate As String
+        Dim birthDate As String
 
         If columnValue Is Nothing Or columnValue Is DBNull.Value Then
             birthDate = ""

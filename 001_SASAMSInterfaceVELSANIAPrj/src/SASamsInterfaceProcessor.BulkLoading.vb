@@ -1,5 +1,4 @@
 Imports System.Xml.Serialization
-Imports SASAMSInterfaceHelpers.XmlHelperUtils
 Partial Public Class SASamsInterfaceProcessor
 
     ''' <summary>

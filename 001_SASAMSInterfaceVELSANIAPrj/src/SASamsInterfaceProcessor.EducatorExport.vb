@@ -1,6 +1,5 @@
 Imports System.Data.OleDb
 
-Imports SASAMSInterfaceHelpersPrj
 
 Partial Public Class SASamsInterfaceProcessor
 

@@ -1,6 +1,5 @@
 Imports System.Data.OleDb
 Imports System.Xml
-Imports SASAMSInterfaceXMLHelper
 Imports SASAMSInterfaceHelpers
 
 Partial Public Class SASamsInterfaceProcessor

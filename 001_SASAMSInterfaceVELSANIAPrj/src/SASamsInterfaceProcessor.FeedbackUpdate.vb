@@ -2,7 +2,6 @@ Imports System.Data.OleDb
 Imports System.IO
 Imports System.IO.Path
 Imports System.Xml
-Imports SASAMSInterfaceHelpers.LogWriter
 Partial Public Class SASamsInterfaceProcessor
     ''' <summary>
     ''' Applies one feedback file, already loaded into xmlp, to the matching database rows according

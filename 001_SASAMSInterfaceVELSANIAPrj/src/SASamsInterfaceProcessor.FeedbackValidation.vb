@@ -1,9 +1,7 @@
 Imports Microsoft.VisualBasic
 Imports System
 Imports System.IO
-Imports SASAMSInterfaceHelpers.DatabaseServices
 Imports SASAMSInterfaceHelpers
-Imports SASAMSInterfaceHelpers.StringUtil
 Partial Public Class SASamsInterfaceProcessor
 
     ''' <summary>

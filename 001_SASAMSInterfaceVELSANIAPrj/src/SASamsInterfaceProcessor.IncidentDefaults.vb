@@ -1,6 +1,4 @@
 Imports System.IO
-Imports SASAMSInterfaceVELSANIAPrj.SASamsInterfaceEnums
-Imports SASAMSInterfaceVELSANIAPrj.SASamsInterfaceProcessorHelpers
 
 
 Partial Public Class SASamsInterfaceProcessor

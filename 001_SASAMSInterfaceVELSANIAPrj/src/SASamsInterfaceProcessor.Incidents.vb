@@ -1,6 +1,4 @@
 Imports System.Xml
-Imports SASAMSInterfaceHelpers.KeyFields
-Imports SASAMSInterfaceHelpers.XMLLayout
 Imports System.Data.OleDb
 Imports System.Globalization
 Imports System.Data.SqlClient

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports SASAMSInterfaceHelpers.SASamsInterfaceHelper
 Imports TaskScheduler
 Imports System.Xml.Serialization
 Imports System.Data.OleDb

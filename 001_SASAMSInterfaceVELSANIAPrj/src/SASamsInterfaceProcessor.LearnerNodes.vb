@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 
 Partial Public Class SASamsInterfaceProcessor
 
-    Private Function CreateLearnerSBAMarks(ByVal learnerID As Integer, ByVal luritsNumber As String, ByVal yearNow As String) As Integer
+    Private Sub CreateLearnerSBAMarks(ByVal learnerID As Integer, ByVal luritsNumber As String, ByVal yearNow As String)
 
         ' Scans the whole list and writes only the entries for this learner. Each match becomes a
         ' type 4 Record under the current topLayoutNode0, so that node must already point at this
@@ -29,7 +29,7 @@ Partial Public Class SASamsInterfaceProcessor
             End If
 
         Next
-    End Function
+    End Sub
 
 
     Private Function CreateSubjectsAndMarks(ByVal learnerID As Integer, ByVal luritsNumber As String, ByVal yearNow As String) As Integer

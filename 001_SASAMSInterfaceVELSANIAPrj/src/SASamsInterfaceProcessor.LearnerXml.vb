@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports SASAMSInterfaceHelpersPrj
 Imports System.IO
 Imports System.Data.SqlClient
 Imports System.Net.Mail

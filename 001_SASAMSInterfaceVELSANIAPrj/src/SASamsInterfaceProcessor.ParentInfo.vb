@@ -2,8 +2,6 @@ Imports System.IO
 Imports System.Xml
 Imports System.Text.RegularExpressions
 Imports System.Data
-Imports SASAMSInterfaceHelpers.MiscCommon
-Imports SASAMSInterfaceVELSANIAPrj.SettingsHelper
 Imports System.Math
 
 Partial Public Class SASamsInterfaceProcessor

@@ -10,7 +10,6 @@ Imports System.Configuration
 
 Imports System.Security.Cryptography.X509Certificates
 Imports SASAMSInterfaceHelpers
-Imports SASAMSInterfaceVELSANIAPrj.HttpAuthenticationUtility
 
 Imports System.IO.Stream
 Imports System.Data.Odbc

@@ -1,8 +1,6 @@
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Xml
-Imports SASAMSInterfaceHelpers.Helpers
-Imports SASAMSInterfaceHelpers.Constants
 Partial Public Class SASamsInterfaceProcessor
 
 #Region "Variable Declaration"

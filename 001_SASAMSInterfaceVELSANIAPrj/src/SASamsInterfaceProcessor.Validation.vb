@@ -1,4 +1,3 @@
-Imports SASAMSInterfaceHelpers.dataHelper
 Imports System.IO
 Imports System.Configuration
 Imports System.Data.SqlClient

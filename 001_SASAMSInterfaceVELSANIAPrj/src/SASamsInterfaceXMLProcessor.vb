@@ -1,5 +1,4 @@
 Imports System.Xml
-Imports SASAMSInterfaceHelpers.SASAMSInterfaceHelper
 Imports System.IO
 
 Public Class SASamsInterfaceXMLProcessor

@@ -1,7 +1,0 @@
-Option Strict On
-Option Explicit On
-
-
-Namespace LURITSWCFServiceTest
-    
-End Namespace
