@@ -8,7 +8,7 @@ Public Class DisciplinaryRecords
     Private _misconductCode As String
     Private _demerit As String
     Private _actionCode As String
-    Private _diciplinedBy As String
+    Private _disciplinedBy As String
     Private _authorisedBy As String
     Private _agency As String
     Private _suspension As String
@@ -56,8 +56,7 @@ Public Class DisciplinaryRecords
         _levelOfMisconduct = levelOfMisconduct
         _demerit = demerit
         _actionCode = actionCode
-        ' The disciplinedBy argument is stored in the DiciplinedBy property.
-        _diciplinedBy = disciplinedBy
+        _disciplinedBy = disciplinedBy
         _authorisedBy = authorisedBy
         _agency = agency
         _suspension = suspension
@@ -108,12 +107,12 @@ Public Class DisciplinaryRecords
             _authorisedBy = value
         End Set
     End Property
-    Public Property DiciplinedBy() As String
+    Public Property DisciplinedBy() As String
         Get
-            Return _diciplinedBy
+            Return _disciplinedBy
         End Get
         Set(value As String)
-            _diciplinedBy = value
+            _disciplinedBy = value
         End Set
     End Property
     Public Property ActionCode() As String

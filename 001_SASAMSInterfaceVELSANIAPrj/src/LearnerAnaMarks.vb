@@ -50,10 +50,7 @@ Public Class LearnerAnaMarks
             _learnerNumber = value
         End Set
     End Property
-    ''' <summary>
-    ''' Callers must use the property name as written. It reads and writes the surname field.
-    ''' </summary>
-    Public Property LearnerSuname() As String
+    Public Property LearnerSurname() As String
         Get
             Return _learnerSurname
         End Get

@@ -16,7 +16,7 @@ Public Class ParentDetails
     Private _homeLanguage As String
     Private _parentIDNumber As String
     Private _relationShip As String
-    Private _maratalStatus As String
+    Private _maritalStatus As String
     Private _firstTelephoneCode As String
     Private _firstTelephoneNumber As String
     Private _secondTelephoneCode As String
@@ -169,15 +169,15 @@ Public Class ParentDetails
     End Property
 
     ''' <summary>
-    ''' The name keeps the spelling its callers use. The value is the marital status as stored
-    ''' in the school database, before it is mapped to an export code.
+    ''' The marital status as stored in the school database, before it is mapped to an export
+    ''' code.
     ''' </summary>
-    Public Property MaratalStatus As String
+    Public Property MaritalStatus As String
         Get
-            Return _maratalStatus
+            Return _maritalStatus
         End Get
         Set(value As String)
-            _maratalStatus = value
+            _maritalStatus = value
         End Set
     End Property
 
@@ -266,11 +266,7 @@ Public Class ParentDetails
         End Set
     End Property
 
-    ''' <summary>
-    ''' The names StreeAddressLineThree and StreeCode keep the spelling their callers use; both
-    ''' belong to the street address, like StreetAddressLineOne and StreetAddressLineTwo.
-    ''' </summary>
-    Public Property StreeAddressLineThree As String
+    Public Property StreetAddressLineThree As String
         Get
             Return _streetAddressLineThree
         End Get
@@ -279,7 +275,7 @@ Public Class ParentDetails
         End Set
     End Property
 
-    Public Property StreeCode As String
+    Public Property StreetCode As String
         Get
             Return _streetCode
         End Get

@@ -45,11 +45,11 @@ Partial Public Class SASamsInterfaceProcessor
                 parent.FirstTelephoneNumber = GetItemValue(i, "Tel1")
                 parent.SecondTelephoneCode = GetItemValue(i, "Tel2Code")
                 parent.SecondTelephoneNumber = GetItemValue(i, "Tel2")
-                parent.MaratalStatus = GetItemValue(i, "maritalstatus")
+                parent.MaritalStatus = GetItemValue(i, "maritalstatus")
                 parent.StreetAddressLineOne = GetItemValue(i, "StreetAddress1")
                 parent.StreetAddressLineTwo = GetItemValue(i, "StreetAddress2")
-                parent.StreeAddressLineThree = GetItemValue(i, "StreetAddress3")
-                parent.StreeCode = GetItemValue(i, "StreetCode")
+                parent.StreetAddressLineThree = GetItemValue(i, "StreetAddress3")
+                parent.StreetCode = GetItemValue(i, "StreetCode")
                 parent.PostalAddressOne = GetItemValue(i, "PostalAddress1")
                 parent.PostalAddressTwo = GetItemValue(i, "PostalAddress2")
                 parent.PostalAddressThree = GetItemValue(i, "PostalAddress3")
@@ -120,7 +120,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' <summary>
     ''' SBA marks for one data year, with the subject's LuritsCode and the report cycle number.
     ''' </summary>
-    Private Sub CreateSchoolSBAMarksInBulk()
+    Private Sub GetSchoolSBAMarksInBulk()
         Dim currentdate As String = Format(DateTime.Now, "yyyy")
         Dim objLearnerSBAMarks As New LearnerSBAMarks
         Dim datayear As String = String.Empty
@@ -301,7 +301,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     ''' <summary>
     ''' Disciplinary records for the data year chosen by the same MonthCheck and LoadForPreviousYear
-    ''' rule as CreateSchoolSBAMarksInBulk.
+    ''' rule as GetSchoolSBAMarksInBulk.
     ''' </summary>
     Private Sub GetSchoolDisciplinaryInBulk()
         Dim currentdate As String = Format(DateTime.Now, "yyyy")
@@ -382,7 +382,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
 
-        If (AbsenteesimList.Count > 0) Then Return
+        If (AbsenteeismList.Count > 0) Then Return
 
         dsPrevious = ds
         Try
@@ -406,7 +406,7 @@ Partial Public Class SASamsInterfaceProcessor
                     alteredDateString = String.Empty
                 End If
                 objAbsent = New LearnerAbsenteeism(GetItemValue(i, "LearnerID"), alteredDateString, GetItemValue(i, "Reason"))
-                AbsenteesimList.Add(objAbsent)
+                AbsenteeismList.Add(objAbsent)
                 i = i + 1
             End While
 
@@ -654,7 +654,7 @@ Partial Public Class SASamsInterfaceProcessor
 
 
 
-                SchooGovernanceMembershipList.Add(objGovernance)
+                SchoolGovernanceMembershipList.Add(objGovernance)
 
             Next
         Catch ex As Exception

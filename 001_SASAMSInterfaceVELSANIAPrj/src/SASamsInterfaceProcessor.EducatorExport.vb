@@ -8,10 +8,9 @@ Partial Public Class SASamsInterfaceProcessor
     ''' delete, 16 leaving, 17 reactivate) from pending Educators rows and marks each exported row
     ''' as sent. When nothing is exported, fileName is left Nothing.
     ''' </summary>
-    Private Sub createEducatorInterface(ByVal transactionCategoryIdTemp As String)
+    Private Sub createEducatorInterface(ByVal transactionCategoryId As String)
         Dim temp As Object
-        Dim fullName As String
-        Dim transactionCategoryId As String = transactionCategoryIdTemp
+        Dim firstNames As String
         Dim rowCount As Integer
         Dim nowDate As DateTime = DateTime.Now
         Dim nowDateString As String = Format(DateTime.Now(), "yyyyMMdd_HHmm")
@@ -19,8 +18,8 @@ Partial Public Class SASamsInterfaceProcessor
         Dim dateCreated As String = Format(DateTime.Now(), "yyyy-MM-dd")
         Dim educatorNumber As String = ""
         Dim numberOfRecords As String
-        Dim previous As String
-        Dim badChars As String
+        Dim educatorId As String
+        Dim reqvPrefix As String
         Dim createdBy As String = "SASAMSInterfaceProcessor"
         Dim dataFoundForExport As Boolean = False
 
@@ -153,8 +152,8 @@ Partial Public Class SASamsInterfaceProcessor
                     ' so the educator set is kept in dsPrevious and put back before this row's
                     ' LURITSEducatorID is read and the row is marked as sent.
                     dsPrevious = ds
-                    previous = ds.Tables(0).Rows(rowCount)("EdID")
-                    sql = "select * from Mortality where Linkid = " & previous & " and Category = 'Educators' order by Date desc"
+                    educatorId = ds.Tables(0).Rows(rowCount)("EdID")
+                    sql = "select * from Mortality where Linkid = " & educatorId & " and Category = 'Educators' order by Date desc"
                     getRows(sql)
                     Dim i As Integer = 0
                     ' Only the newest Mortality row is used, because the query sorts by Date
@@ -257,9 +256,9 @@ Partial Public Class SASamsInterfaceProcessor
                     ' sends "Anna" and "Marie Louise".
                     ' A single word sends an empty second name.
                     If temp.ToString().IndexOf(" ") > 0 Then
-                        fullName = temp.ToString()
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, fullName.Substring(0, fullName.IndexOf(" ")))
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, fullName.Substring(fullName.IndexOf(" ") + 1))
+                        firstNames = temp.ToString()
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, firstNames.Substring(0, firstNames.IndexOf(" ")))
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, firstNames.Substring(firstNames.IndexOf(" ") + 1))
                     Else
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, temp)
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, "")
@@ -713,23 +712,23 @@ Partial Public Class SASamsInterfaceProcessor
 
                     temp = ds.Tables(0).Rows(rowCount)("Qualification")
                     If temp Is Nothing Or temp Is DBNull.Value Then
-                        badChars = ""
+                        reqvPrefix = ""
                     Else
                         If temp = "" Then
-                            badChars = ""
+                            reqvPrefix = ""
                         Else
-                            badChars = temp.ToString().Trim().ToLower()
+                            reqvPrefix = temp.ToString().Trim().ToLower()
                             ' Only the first seven lowercase characters are compared. "REQV 13
                             ' (M+3)" becomes "reqv 13" and sends 13, "Without REQV" becomes
                             ' "without" and sends 99, and anything else, including an empty value,
                             ' sends 98.
-                            If badChars.Length > 7 Then
-                                badChars = badChars.Substring(0, 7)
+                            If reqvPrefix.Length > 7 Then
+                                reqvPrefix = reqvPrefix.Substring(0, 7)
                             End If
                         End If
                     End If
 
-                    Select Case badChars
+                    Select Case reqvPrefix
                         Case "reqv 10"
                             temp = "10"
                         Case "reqv 11"
@@ -768,7 +767,7 @@ Partial Public Class SASamsInterfaceProcessor
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LURITSEducatorID", Nothing, Nothing, temp)
 
                     dsPrevious = ds
-                    previous = ds.Tables(0).Rows(rowCount)("EdID")
+                    educatorId = ds.Tables(0).Rows(rowCount)("EdID")
                     ds = dsPrevious
             End Select
 

@@ -470,7 +470,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             'new code to insert records from the xml file into the death table in the lurits table
 
-            Dim MortalityCmd1 As New OleDbCommand("insert into Mortality(Linkid,Incident,Mortality,Category)values((select max(EdID) from Educators),@ReasonLeftID,@CauseOfDeathID,@Category)", dbConnection)
+            Dim mortalityCmd As New OleDbCommand("insert into Mortality(Linkid,Incident,Mortality,Category)values((select max(EdID) from Educators),@ReasonLeftID,@CauseOfDeathID,@Category)", dbConnection)
 
 
             ' The departure reason and cause of death are stored in Mortality, not in Educators.
@@ -505,7 +505,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             End Select
 
-            MortalityCmd1.Parameters.Add("@ReasonLeftID", OleDbType.VarChar).Value = childnodedata
+            mortalityCmd.Parameters.Add("@ReasonLeftID", OleDbType.VarChar).Value = childnodedata
 
             childnodedata = xmlp.getAnyNodeValueInNodeSet("./CauseOfDeathID", n)
             ' Unlisted or empty cause codes are stored as null.
@@ -530,20 +530,20 @@ Partial Public Class SASamsInterfaceProcessor
 
             End Select
 
-            MortalityCmd1.Parameters.Add("@CauseOfDeathID", OleDbType.VarChar).Value = childnodedata
-            MortalityCmd1.Parameters.Add("@Category", OleDbType.VarChar).Value = "Educators"
+            mortalityCmd.Parameters.Add("@CauseOfDeathID", OleDbType.VarChar).Value = childnodedata
+            mortalityCmd.Parameters.Add("@Category", OleDbType.VarChar).Value = "Educators"
 
             ' If this insert fails, the whole import stops, and rows already inserted for earlier
             ' records remain.
             Try
-                MortalityCmd1.ExecuteNonQuery()
+                mortalityCmd.ExecuteNonQuery()
             Catch
                 da.InsertCommand.Dispose()
                 Throw
             Finally
-                MortalityCmd1.Parameters.Clear()
+                mortalityCmd.Parameters.Clear()
                 ' A new Mortality command is created and disposed for each record.
-                MortalityCmd1.Dispose()
+                mortalityCmd.Dispose()
             End Try
 
 

@@ -73,7 +73,7 @@ Partial Public Class SASamsInterfaceProcessor
     End Function
 
     'pick those that should be the newly registered for the learner and then add them to the xml
-    Private Sub ExtraMurualNewLeaners(learnerid As String, luritsNumber As String, yearNow As String)
+    Private Sub ExtraMuralNewLearners(learnerid As String, luritsNumber As String, yearNow As String)
         ' Scans the whole list for each learner. Every entry whose LearnerID matches adds one
         ' activity record, so duplicate entries give duplicate records.
         Dim extraMuralName As String

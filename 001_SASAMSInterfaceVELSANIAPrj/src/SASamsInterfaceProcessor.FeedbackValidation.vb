@@ -13,48 +13,48 @@ Partial Public Class SASamsInterfaceProcessor
         Dim numberOfRows As Integer
         Dim TransactionCategoryID As Integer, numberOfSuccesses As Integer, numberOfErrors As Integer
         Dim numberOfRecords As Integer
-        Dim myString As String
+        Dim nodeValue As String
 
 
         'validate provinceName
-        myString = xmlp.getAnyNodeValue("//ProvinceID")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//ProvinceID")
+        If nodeValue Is Nothing Then
             ' The errors path swaps the \receiving\ segment, so the file must sit under a
             ' receiving folder. Passing True overwrites a file of the same name already in errors.
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
-        If myString <> provinceId Then
+        If nodeValue <> provinceId Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
 
         'validate emisNumber
-        myString = xmlp.getAnyNodeValue("//EmisNumber")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//EmisNumber")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
-        If myString <> emisNumber Then
+        If nodeValue <> emisNumber Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
 
         'validate fields only if problemHeader is blank
-        myString = xmlp.getAnyNodeValue("//ProblemHeader")
+        nodeValue = xmlp.getAnyNodeValue("//ProblemHeader")
         ' Reset for each file so a type from an earlier file is not kept.
         problemHeaderType = ""
-        If Not myString Is Nothing Then
-            If Not myString.Equals("") Then
+        If Not nodeValue Is Nothing Then
+            If Not nodeValue.Equals("") Then
                 ' A schema-validation header leaves the type blank, so the file is handled as if
                 ' it had no problem header.
-                If Not myString.Contains("The schema structure didn't validate:") Then
+                If Not nodeValue.Contains("The schema structure didn't validate:") Then
                     ' Checks run in order and the first matching phrase sets the type.
-                    If myString.Contains("The EMIS number") Then
+                    If nodeValue.Contains("The EMIS number") Then
                         problemHeaderType = "NoEMISNumber"
-                    ElseIf myString.Contains("The sequence number expected was") Then
+                    ElseIf nodeValue.Contains("The sequence number expected was") Then
                         problemHeaderType = "UnexpectedSequenceNumber"
-                    ElseIf myString.Contains("This school is") Then
+                    ElseIf nodeValue.Contains("This school is") Then
                         problemHeaderType = "InvalidSchoolStatus"
                     Else
                         problemHeaderType = "UnknownError"
@@ -65,35 +65,35 @@ Partial Public Class SASamsInterfaceProcessor
         End If
 
         'validate RecordsMissing is blank
-        myString = xmlp.getAnyNodeValue("//RecordsMissing")
+        nodeValue = xmlp.getAnyNodeValue("//RecordsMissing")
         ' Any value here rejects the file, even an empty string.
-        If Not myString Is Nothing Then
+        If Not nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
 
         'validate SuccessErrorTotals
-        myString = xmlp.getAnyNodeValue("//SuccessErrorTotals")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//SuccessErrorTotals")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
         'validate TransactionCategoryID
-        myString = xmlp.getAnyNodeValue("//TransactionCategoryID")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//TransactionCategoryID")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
         ' CInt throws on text that is not numeric. The file is then not moved, and the exception
         ' goes to the caller.
-        TransactionCategoryID = CInt(myString.Trim)
+        TransactionCategoryID = CInt(nodeValue.Trim)
         'numberOfSuccesses
-        myString = xmlp.getAnyNodeValue("//NumberOfSuccesses")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//NumberOfSuccesses")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
-        numberOfSuccesses = CInt(myString)
+        numberOfSuccesses = CInt(nodeValue)
 
         'check if we need to roll back the Sequence Number if processing have 0 records processed successfully
         If numberOfSuccesses = 0 Then
@@ -102,21 +102,21 @@ Partial Public Class SASamsInterfaceProcessor
             rollBackSequenceNumber(emisNumber, CStr(TransactionCategoryID))
         End If
         'numberOfErrors
-        myString = xmlp.getAnyNodeValue("//NumberOfErrors")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//NumberOfErrors")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
-        numberOfErrors = CInt(myString)
+        numberOfErrors = CInt(nodeValue)
         'numberOfRecords
-        myString = xmlp.getAnyNodeValue("//NumberOfRecords")
-        If myString Is Nothing Then
+        nodeValue = xmlp.getAnyNodeValue("//NumberOfRecords")
+        If nodeValue Is Nothing Then
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             Return False
         End If
         ' Counts are only read when no problem header type was set.
         If problemHeaderType = "" Then
-            numberOfRecords = CInt(myString)
+            numberOfRecords = CInt(nodeValue)
             numberOfRows = numberOfSuccesses + numberOfErrors
 
         End If

@@ -43,8 +43,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     End Sub
 
-    Private Sub createSchoolGovernanceInterface(transactionCategoryIdTemp As String)
-        Dim transactionCategoryId = transactionCategoryIdTemp
+    Private Sub createSchoolGovernanceInterface(transactionCategoryId As String)
 
         '
         '   Create file name for export
@@ -105,8 +104,7 @@ Partial Public Class SASamsInterfaceProcessor
         End If
     End Sub
 
-    Private Sub createSchoolGoverningBodyInterface(transactionCategoryIdTemp As String)
-        Dim transactionCategoryId = transactionCategoryIdTemp
+    Private Sub createSchoolGoverningBodyInterface(transactionCategoryId As String)
 
         '
         '   Create file name for export
@@ -160,8 +158,7 @@ Partial Public Class SASamsInterfaceProcessor
         End If
     End Sub
 
-    Private Sub createSeriousMisconductInterface(transactionCategoryIdTemp As String)
-        Dim transactionCategoryId = transactionCategoryIdTemp
+    Private Sub createSeriousMisconductInterface(transactionCategoryId As String)
 
         '
         '   Create file name for export
@@ -181,7 +178,7 @@ Partial Public Class SASamsInterfaceProcessor
         End If
 
         CreateSeriousMisconductRootNode(transactionCategoryId)    ' create the root node in the XML document
-        GetSchoolIncdentsInfo(transactionCategoryId)           ' Script to get the school incidents
+        GetSchoolIncidentsInfo(transactionCategoryId)           ' Script to get the school incidents
         getRows(sql)                                ' Run the query to get the list of incidents
         If ds.Tables(0).Rows.Count > 0 Then
             ' Learners, personnel and parents are populated only when at least one incident
@@ -236,7 +233,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub GetSGBInfo(transactionCategoryId As String)
         ' One row per membership, because the inner join repeats a member once for each membership
-        ' and drops members with none. The excluded types map in GetMemberID to codes 1, 2, 3, 4
+        ' and drops members with none. The excluded types map in GetTypeOfMemberID to codes 1, 2, 3, 4
         ' and 6, so rows here can only carry 5, 7, 8 or 9. The backslash in 'Parent\Guardian' is
         ' literal in a VB string, so it must match the stored text exactly. IDNumber is a constant
         ' empty string, so the column exists but is always empty.
@@ -298,31 +295,31 @@ Partial Public Class SASamsInterfaceProcessor
     ''' For example, "Co-Opted" gives "7", while "Co Opted" gives "9". Any unlisted type, including
     ''' an empty string, gives "9". columnValue must not be Nothing, since ToString is called on it.
     ''' </summary>
-    Private Function GetMemberID(columnValue) As Object
-        Dim memberID As String
+    Private Function GetTypeOfMemberID(columnValue) As Object
+        Dim typeOfMemberID As String
         Select Case columnValue.ToString().ToLower()
             Case "principal"
-                memberID = "1"
+                typeOfMemberID = "1"
             Case "cs educator"
-                memberID = "2"
+                typeOfMemberID = "2"
             Case "other staff"
-                memberID = "3"
+                typeOfMemberID = "3"
 
             Case "parent\guardian"
-                memberID = "4"
+                typeOfMemberID = "4"
             Case "other parent"
-                memberID = "5"
+                typeOfMemberID = "5"
 
             Case "learner representative"
-                memberID = "6"
+                typeOfMemberID = "6"
             Case "co-opted"
-                memberID = "7"
+                typeOfMemberID = "7"
             Case "police member"
-                memberID = "8"
+                typeOfMemberID = "8"
             Case Else
-                memberID = "9"
+                typeOfMemberID = "9"
         End Select
-        Return (memberID)
+        Return (typeOfMemberID)
     End Function
 
     ''' <summary>
@@ -416,7 +413,7 @@ Partial Public Class SASamsInterfaceProcessor
         CreatePersonnelDisability(rowIndex)
         ' Date education service commenced
         sectionName = ds.Tables(0).Rows(rowIndex)("DateJoined") ' This special one because we only use the date excluding time
-        CreatePerosnnelDateRegisteredAtSchool(sectionName)
+        CreatePersonnelDateRegisteredAtSchool(sectionName)
 
         ' Other bio info
         CreatePersonnelOtherBioInfo(rowIndex, personnelType)
@@ -501,7 +498,7 @@ Partial Public Class SASamsInterfaceProcessor
     End Function
 
     '   Income tax number
-    Private Function CheckIncomeTextLength(columnValue As Object, personnelName As String, personnelType As String) As Object
+    Private Function CheckIncomeTaxLength(columnValue As Object, personnelName As String, personnelType As String) As Object
         ' Uses the "IncomeTaxNo" setting, with a 20-character default. Values of 20 characters or
         ' fewer pass through untouched.
         Dim lenght As Integer = 0

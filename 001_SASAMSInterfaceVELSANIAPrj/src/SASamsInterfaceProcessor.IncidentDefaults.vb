@@ -112,7 +112,7 @@ Partial Public Class SASamsInterfaceProcessor
         ' The year comes from the system clock at export time, not from the membership record.
         Dim year As String = Format(DateTime.Now, "yyyy")
         Dim memberId As String = GetItemValue(rowIndex, "MemberID")
-        For Each memberDetail As SchoolGovernanceMemberDetails In SchooGovernanceMembershipList
+        For Each memberDetail As SchoolGovernanceMemberDetails In SchoolGovernanceMembershipList
             If (memberId <> memberDetail.MemberID) Then
                 Continue For
             End If
@@ -158,11 +158,11 @@ Partial Public Class SASamsInterfaceProcessor
         LearnerSubjectList.Clear()
         LearnerProgressionList.Clear()
         DisciplinaryList.Clear()
-        AbsenteesimList.Clear()
+        AbsenteeismList.Clear()
         SBAMarksList.Clear()
         ParentDetailsList.Clear()
         SGBMemberDetailList.Clear()
-        SchooGovernanceMembershipList.Clear()
+        SchoolGovernanceMembershipList.Clear()
         LearnerDetailList.Clear()
         PersonnelDetailList.Clear()
         GeneralParentDetailsList.Clear()

@@ -19,7 +19,7 @@ Partial Public Class SASamsInterfaceProcessor
 
         Dim typeOfMemberID As String = String.Empty
 
-        sgbElementValue = GetMemberID(sgbMemberDetails.TypeOfMember)
+        sgbElementValue = GetTypeOfMemberID(sgbMemberDetails.TypeOfMember)
         ' Kept as a string so that the type-8 check below compares text.
         typeOfMemberID = CType(sgbElementValue, String)
 
@@ -144,7 +144,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Filters on datayear equal to the current four-digit year, taken from the system clock at run
     ''' time.
     ''' </summary>
-    Private Sub GetSchoolIncdentsInfo(ByVal transactionCategoryId As String)
+    Private Sub GetSchoolIncidentsInfo(ByVal transactionCategoryId As String)
 
         Dim currentYear As String
         currentYear = Format(DateTime.Now, "yyyy")

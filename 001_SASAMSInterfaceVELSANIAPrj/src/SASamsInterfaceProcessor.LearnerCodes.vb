@@ -126,7 +126,7 @@ Partial Public Class SASamsInterfaceProcessor
         Return columnValue
     End Function
 
-    Private Function CreateBorderID(ByVal columnValue As Object) As Object
+    Private Function CreateBoarderID(ByVal columnValue As Object) As Object
 
         If (columnValue Is Nothing Or columnValue Is DBNull.Value) Then
             columnValue = "3"
@@ -182,7 +182,7 @@ Partial Public Class SASamsInterfaceProcessor
         Return columnValue
     End Function
 
-    Private Function CreateNutritionGrogrammeID(ByVal columnValue As Object) As Object
+    Private Function CreateNutritionProgrammeID(ByVal columnValue As Object) As Object
 
         If (columnValue Is Nothing Or columnValue Is DBNull.Value) Then
             columnValue = "0"
@@ -202,7 +202,7 @@ Partial Public Class SASamsInterfaceProcessor
         Return columnValue
     End Function
 
-    Private Sub CreateBarriesToLearningID(ByVal learnerID As String, ByVal rowIndex As Integer)
+    Private Sub CreateBarriersToLearningID(ByVal learnerID As String, ByVal rowIndex As Integer)
         Dim insertedDefaultID As Boolean = False
         Dim i As Integer = 1
         Dim disabilities As String = String.Empty

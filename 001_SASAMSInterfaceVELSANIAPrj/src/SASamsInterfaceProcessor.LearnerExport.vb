@@ -7,38 +7,31 @@ Imports System.ServiceModel
 
 Partial Public Class SASamsInterfaceProcessor
 
-#Region "Curriculum"
+#Region "Learners"
 
     Private Sub createLearnerInterface(ByVal transactionCategoryId As String)
 
-        Dim debugdd As Object
-        Dim loadForPreviousYear As Integer
-        Dim outputFolder As String
-        Dim UnixTimeStamp As Date
+        Dim monthCheck As Integer
+        Dim fileDateStamp As String
+        Dim exportTime As Date
         Dim LuritsNumberOriginal As String
-        Dim schoolStatusTypeId As String
-        Dim _correctBeginningOfYear As Boolean = False
+        Dim learnerId As String
 
         ' Taken once so every learner exported in this run gets the same export time.
-        UnixTimeStamp = DateTime.Now
+        exportTime = DateTime.Now
 
         Dim learnerDataFound As Boolean
 
         Dim _presentYear As String = Format(Date.Now(), "yyyy")
 
-        outputFolder = String.Empty
+        fileDateStamp = String.Empty
 
-        Dim _processDate As String
-
-        'set the processing date
-        _processDate = Format(Date.Now(), "yyyy-MM-dd")
-
-        schoolStatusTypeId = ""
+        learnerId = ""
 
         learnerDataFound = False
 
         '- Check if the process has to run again at the end of this exercise
-        CheckIfProcessShouldRunAgain(outputFolder)
+        CheckIfProcessShouldRunAgain(fileDateStamp)
 
         '- Check if this category is worth processing learners eg. Learner Exists, New Learner
         If Not (transactionCategoryId = "4" Or transactionCategoryId = "5" Or transactionCategoryId = "7" Or
@@ -50,12 +43,12 @@ Partial Public Class SASamsInterfaceProcessor
 
 
         '- Check if this must run in the beginning of year
-        loadForPreviousYear = Integer.Parse(ConfigurationManager.AppSettings.Get("MonthCheck"))
+        monthCheck = Integer.Parse(ConfigurationManager.AppSettings.Get("MonthCheck"))
         ' When LoadForPreviousYear is true, category 9 produces no file in months before
         ' MonthCheck. For example, MonthCheck 3 skips January and February. A missing or
         ' non-numeric MonthCheck makes Integer.Parse throw.
         If String.Equals(ConfigurationManager.AppSettings.Get("LoadForPreviousYear"), "true",
-                         StringComparison.CurrentCultureIgnoreCase) And DateTime.Now.Month < loadForPreviousYear And
+                         StringComparison.CurrentCultureIgnoreCase) And DateTime.Now.Month < monthCheck And
            transactionCategoryId = 9 Then
             fileName = Nothing
             Exit Sub
@@ -74,7 +67,7 @@ Partial Public Class SASamsInterfaceProcessor
         _dataFoundForExport = True
 
         headerNode = xmlp.addChildOfChild(rootNode, "Header", Nothing, Nothing, Nothing)
-        fileName = BuildFileName(transactionCategoryId, outputFolder)
+        fileName = BuildFileName(transactionCategoryId, fileDateStamp)
 
         '################################  IMPORTANT  ####################################################
         ' This will always be retrieved from DB for learners since in most cases the Learner will be updated
@@ -85,7 +78,7 @@ Partial Public Class SASamsInterfaceProcessor
         GetSchoolLearnerProgressionInBulk()
         GetSchoolDisciplinaryInBulk()
         GetSchoolAbsenteeismInBulk()
-        CreateSchoolSBAMarksInBulk()
+        GetSchoolSBAMarksInBulk()
         GetLearnerMovementInBulk()
         GetParentsInbulk()
         GetSchoolLearnerBarriersInBulk()
@@ -128,16 +121,14 @@ Partial Public Class SASamsInterfaceProcessor
 
             CreateTopLayoutNode(transactionCategoryId)
 
-            debugdd = GetItemValue(passCounter, "ID")
-            schoolStatusTypeId = debugdd
+            learnerId = GetItemValue(passCounter, "ID")
 
             '- Get this learner's LuritsNumber
             If transactionCategoryId = "4" Then
                 ' Category 4 always sends an empty LuritsNumber.
                 LuritsNumberOriginal = ""
             Else
-                debugdd = GetItemValue(passCounter, "LuritsNumber")
-                LuritsNumberOriginal = debugdd
+                LuritsNumberOriginal = GetItemValue(passCounter, "LuritsNumber")
             End If
 
             CreateEMISAndLearnerNumbersInCorrectSequence(transactionCategoryId, LuritsNumberOriginal)
@@ -149,10 +140,10 @@ Partial Public Class SASamsInterfaceProcessor
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Year", Nothing, Nothing, _presentYear)
             End Select
 
-            CreateLearnerXmlFile(transactionCategoryId, passCounter, schoolStatusTypeId, LuritsNumberOriginal, additionalTrailerHeaderRecords)
+            CreateLearnerXmlFile(transactionCategoryId, passCounter, learnerId, LuritsNumberOriginal, additionalTrailerHeaderRecords)
 
             '- Update the last exported date
-            UpdateLearnerControlFields(passCounter, UnixTimeStamp)
+            UpdateLearnerControlFields(passCounter, exportTime)
 
             passCounter += 1
 

@@ -18,11 +18,11 @@ Partial Public Class SASamsInterfaceProcessor
         ' examine the incoming learner file and synchronise what we find there into our System
         ' ----------------- first variable setup
 
-        Dim nodeLst As XmlNodeList
+        Dim activityNodes As XmlNodeList
         Dim tmp As Object
         Dim todaysDate As Date
-        Dim extracurriculars As OleDbCommand
-        Dim recCount As Integer
+        Dim extraMuralCmd As OleDbCommand
+        Dim activityIndex As Integer
         ' Taken once, so every row imported from this file gets the same TSDateLastUpdate.
         todaysDate = Date.Now
 
@@ -44,11 +44,11 @@ Partial Public Class SASamsInterfaceProcessor
 
 
         ' ----------------- now do the actual syncing of our file
-        Dim Record2Lst As XmlNodeList
+        Dim learnerRecordList As XmlNodeList
         ' Only a Nothing result counts as an invalid file. An empty list just skips the loop,
         ' inserts nothing and leaves the file in the receiving folder.
-        Record2Lst = xmlp.getAnyNodeSet("//Record[@type=""2""]")
-        If Record2Lst Is Nothing Then
+        learnerRecordList = xmlp.getAnyNodeSet("//Record[@type=""2""]")
+        If learnerRecordList Is Nothing Then
             ' an invalid file issue here  - move this one to the error folder and abort this file
             My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
             ' This leaves before any insert, so nothing from an invalid file reaches the database.
@@ -57,14 +57,14 @@ Partial Public Class SASamsInterfaceProcessor
         End If
         ' OleDb ignores parameter names and binds by position. Each Parameters.Add below must stay
         ' in the same order as the VALUES placeholders, or the values land in the wrong columns.
-        For Each MyType2Record As XmlElement In Record2Lst
-            AddNodeAsParam(da.InsertCommand, "@LearnerNumber", "./LearnerNumber", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@LearnerSurname", "./LearnerSurname", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@LearnerName1", "./LearnerName1", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@LearnerName2", "./LearnerName2", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@LearnerName3", "./LearnerName3", MyType2Record, OleDb.OleDbType.VarChar)
+        For Each learnerRecord As XmlElement In learnerRecordList
+            AddNodeAsParam(da.InsertCommand, "@LearnerNumber", "./LearnerNumber", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerSurname", "./LearnerSurname", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName1", "./LearnerName1", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName2", "./LearnerName2", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@LearnerName3", "./LearnerName3", learnerRecord, OleDb.OleDbType.VarChar)
             ' Any code other than "1", including a missing one, is stored as "SA Citizen".
-            tmp = xmlp.getAnyNodeValueInNodeSet("./ImmigrantID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./ImmigrantID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = "SA Citizen"
@@ -75,8 +75,8 @@ Partial Public Class SASamsInterfaceProcessor
             End Select
             da.InsertCommand.Parameters.Add("@ImmigrantID", OleDbType.VarChar).Value = tmp
 
-            AddNodeAsParam(da.InsertCommand, "@NationalIDNo", "./NationalIDNo", MyType2Record, OleDb.OleDbType.VarChar)
-            tmp = xmlp.getAnyNodeValueInNodeSet("./NameDiacriticsID", MyType2Record)
+            AddNodeAsParam(da.InsertCommand, "@NationalIDNo", "./NationalIDNo", learnerRecord, OleDb.OleDbType.VarChar)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./NameDiacriticsID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = "N"
@@ -86,9 +86,9 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = "N"
             End Select
             da.InsertCommand.Parameters.Add("@NameDiacriticsID", OleDbType.VarChar).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@BirthDate", "./BirthDate", MyType2Record, OleDb.OleDbType.Date)
+            AddNodeAsParam(da.InsertCommand, "@BirthDate", "./BirthDate", learnerRecord, OleDb.OleDbType.Date)
             ' An unknown or missing population group is stored as a database null, not as text.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./PopulationGroupID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PopulationGroupID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = "African/Black"
@@ -102,7 +102,7 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = Convert.DBNull
             End Select
             da.InsertCommand.Parameters.Add("@PopulationGroupID", OleDbType.VarChar).Value = tmp
-            tmp = xmlp.getAnyNodeValueInNodeSet("./GenderID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./GenderID", learnerRecord)
             ' records "1" "2"
             Select Case tmp
                 Case "1"
@@ -115,17 +115,17 @@ Partial Public Class SASamsInterfaceProcessor
             da.InsertCommand.Parameters.Add("@GenderID", OleDbType.VarChar).Value = tmp
             ' Street number and street name are joined with one space, so "12" and "Main Rd"
             ' become "12 Main Rd". If both parts are missing, the space is still stored.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./StreetNo", MyType2Record) & " " & xmlp.getAnyNodeValueInNodeSet("./StreetName", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./StreetNo", learnerRecord) & " " & xmlp.getAnyNodeValueInNodeSet("./StreetName", learnerRecord)
             da.InsertCommand.Parameters.Add("@Address1", OleDbType.VarChar).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@Suburb", "./Suburb", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@TownCityID", "./TownCityID", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@PostalCode", "./PostalCode", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@OrphanID", "./OrphanID", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@Suburb", "./Suburb", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@TownCityID", "./TownCityID", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@PostalCode", "./PostalCode", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OrphanID", "./OrphanID", learnerRecord, OleDb.OleDbType.VarChar)
 
 
             ' "0" becomes "2" and every other value, including a missing one, becomes "1". The
             ' result goes into a text column.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./AtSchoolLastYearID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./AtSchoolLastYearID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = "2"
@@ -136,7 +136,7 @@ Partial Public Class SASamsInterfaceProcessor
             da.InsertCommand.Parameters.Add("@AtSchoolLastYearID", OleDbType.VarChar).Value = tmp
 
             ' Codes 1 to 9 and 99 become province names. Any other value is stored as null.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./PreviousProvinceID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PreviousProvinceID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = "Western Cape"
@@ -162,11 +162,11 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = Convert.DBNull
             End Select
             da.InsertCommand.Parameters.Add("@PreviousProvinceID", OleDbType.VarChar).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherCountryID", "./OtherCountryID", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OtherCountryID", "./OtherCountryID", learnerRecord, OleDb.OleDbType.VarChar)
 
             ' The flag is inverted, so "1" becomes "0" and "0" becomes "1". A missing or unknown
             ' value becomes "1".
-            tmp = xmlp.getAnyNodeValueInNodeSet("./FirstProvinceID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./FirstProvinceID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = "0"
@@ -178,7 +178,7 @@ Partial Public Class SASamsInterfaceProcessor
             da.InsertCommand.Parameters.Add("@FirstProvinceID", OleDbType.VarChar).Value = tmp
 
             ' Only "1" gives a boarder. "3" and all other values give "0".
-            tmp = xmlp.getAnyNodeValueInNodeSet("./BoarderID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./BoarderID", learnerRecord)
             Select Case tmp
                 Case "3"
                     tmp = "0"
@@ -189,7 +189,7 @@ Partial Public Class SASamsInterfaceProcessor
             End Select
             da.InsertCommand.Parameters.Add("@BoarderID", OleDbType.VarChar).Value = tmp
             ' An unknown or missing code is stored as "0" rather than null.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantRegisterID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantRegisterID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = 0
@@ -201,7 +201,7 @@ Partial Public Class SASamsInterfaceProcessor
             da.InsertCommand.Parameters.Add("@SocialGrantRegisterID", OleDbType.VarChar).Value = tmp
             ' Only "0" and "1" give a value here. Anything else is stored as null in the integer
             ' column.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantReceiveID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SocialGrantReceiveID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = 0
@@ -213,7 +213,7 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = DBNull.Value
             End Select
             da.InsertCommand.Parameters.Add("@SocialGrantReceiveID", OleDbType.Integer).Value = tmp
-            tmp = xmlp.getAnyNodeValueInNodeSet("./NutritionProgrammeID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./NutritionProgrammeID", learnerRecord)
             Select Case tmp
                 Case "0"
                     tmp = 0
@@ -225,12 +225,12 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = DBNull.Value
             End Select
             da.InsertCommand.Parameters.Add("@NutritionProgrammeID", OleDbType.Integer).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@BarriersToLearningID", "./BarriersToLearningID", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@BarriersToLearningID", "./BarriersToLearningID", learnerRecord, OleDb.OleDbType.VarChar)
             ' The source language codes are renumbered to local IDs, for example 5 becomes 4, 4
             ' becomes 8 and 6 becomes 11, while 12 and 13 keep their number. Unknown codes fall
             ' back to 13. The same table is used for teaching and preferred language, so a change
             ' here must be made in all three places.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./HomeLanguageID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./HomeLanguageID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = 1
@@ -262,8 +262,8 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = 13
             End Select
             da.InsertCommand.Parameters.Add("@HomeLanguageID", OleDbType.Integer).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherHomeLanguage", "./OtherHomeLanguage", MyType2Record, OleDb.OleDbType.VarChar)
-            tmp = xmlp.getAnyNodeValueInNodeSet("./LanguageTeachingLearningID", MyType2Record)
+            AddNodeAsParam(da.InsertCommand, "@OtherHomeLanguage", "./OtherHomeLanguage", learnerRecord, OleDb.OleDbType.VarChar)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./LanguageTeachingLearningID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = 1
@@ -296,9 +296,9 @@ Partial Public Class SASamsInterfaceProcessor
 
             End Select
             da.InsertCommand.Parameters.Add("@LanguageTeachingLearningID", OleDbType.Integer).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherTeachingLanguage", "./OtherTeachingLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OtherTeachingLanguage", "./OtherTeachingLanguage", learnerRecord, OleDb.OleDbType.VarChar)
 
-            tmp = xmlp.getAnyNodeValueInNodeSet("./PreferredLanguageID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./PreferredLanguageID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = 1
@@ -330,13 +330,13 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = 13
             End Select
             da.InsertCommand.Parameters.Add("@PreferredLanguageID", OleDbType.Integer).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherPreferredLanguage", "./OtherPreferredLanguage", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@DateRegistered", "./DateRegistered", MyType2Record, OleDb.OleDbType.VarChar)
-            AddNodeAsParam(da.InsertCommand, "@AccessionNo", "./AccessionNo", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OtherPreferredLanguage", "./OtherPreferredLanguage", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@DateRegistered", "./DateRegistered", learnerRecord, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@AccessionNo", "./AccessionNo", learnerRecord, OleDb.OleDbType.VarChar)
 
             ' The local grade is the source code minus 2, so 1 becomes -1, 2 becomes 0 and 14
             ' becomes 12. Codes outside 1 to 14 are stored as null.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./GradeID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./GradeID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = -1
@@ -373,7 +373,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             ' Codes 2 and 3 swap places, while 1 and 4 stay the same. Anything else is stored as
             ' null.
-            tmp = xmlp.getAnyNodeValueInNodeSet("./SNEStatusID", MyType2Record)
+            tmp = xmlp.getAnyNodeValueInNodeSet("./SNEStatusID", learnerRecord)
             Select Case tmp
                 Case "1"
                     tmp = 1
@@ -387,7 +387,7 @@ Partial Public Class SASamsInterfaceProcessor
                     tmp = DBNull.Value
             End Select
             da.InsertCommand.Parameters.Add("@SNEStatusID", OleDbType.Integer).Value = tmp
-            AddNodeAsParam(da.InsertCommand, "@OtherLanguage", "./OtherLanguage", MyType2Record, OleDb.OleDbType.VarChar)
+            AddNodeAsParam(da.InsertCommand, "@OtherLanguage", "./OtherLanguage", learnerRecord, OleDb.OleDbType.VarChar)
 
             ' These audit fields are fixed for every imported row and do not depend on the file
             ' contents.
@@ -405,8 +405,8 @@ Partial Public Class SASamsInterfaceProcessor
             Dim curElem As XmlElement
             ' no external fields needed for the extra mural stuff
             ' but we do need the ID of the new person, and only this learner's activity records
-            nodeLst = MyType2Record.SelectNodes("../../LearnerActivity/Record[LearnerNumber='" & xmlp.getAnyNodeValueInNodeSet("./LearnerNumber", MyType2Record) & "']/ExtraCurricularActivitiesID")
-            If nodeLst.Count > 0 Then
+            activityNodes = learnerRecord.SelectNodes("../../LearnerActivity/Record[LearnerNumber='" & xmlp.getAnyNodeValueInNodeSet("./LearnerNumber", learnerRecord) & "']/ExtraCurricularActivitiesID")
+            If activityNodes.Count > 0 Then
                 ' The new learner's key is taken as the highest ID straight after the insert. This
                 ' depends on IDs increasing and on no other insert into Learner_Info happening in
                 ' between.
@@ -415,51 +415,51 @@ Partial Public Class SASamsInterfaceProcessor
                     ' The parameters below are added in placeholder order. Their position in the
                     ' collection is what the activity ID indexes into, so the order must not
                     ' change.
-                    extracurriculars = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,Boxing,Chess,Cricket,Dance,DebatingSociety,Drama,DrumMajorettes,Hockey,Karate,Music,Netball,Rugby,Soccer,Softball,Swimming,Tennis,VisualArt,Volleyball,WaterSports,Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Swimming,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
+                    extraMuralCmd = New OleDbCommand("insert into ExtraMural " + "(Learnerid,Athletics,Boxing,Chess,Cricket,Dance,DebatingSociety,Drama,DrumMajorettes,Hockey,Karate,Music,Netball,Rugby,Soccer,Softball,Swimming,Tennis,VisualArt,Volleyball,WaterSports,Other)VALUES(" + tmp.ToString + ",@Athletics,@Boxing,@Chess,@Cricket,@Dance,@DebatingSociety,@Drama,@DrumMajorettes,@Hockey,@Karate,@Music,@Netball,@Rugby,@Soccer,@Softball,@Swimming,@Tennis,@VisualArt,@Volleyball,@WaterSports,@Other)", dbConnection)
                     ' Every activity starts as "No", and only the IDs found in the file are
                     ' switched on.
-                    extracurriculars.Parameters.AddWithValue("@Athletics", "No")
-                    extracurriculars.Parameters.AddWithValue("@Boxing", "No")
-                    extracurriculars.Parameters.AddWithValue("@Chess", "No")
-                    extracurriculars.Parameters.AddWithValue("@Cricket", "No")
-                    extracurriculars.Parameters.AddWithValue("@Dance", "No")
-                    extracurriculars.Parameters.AddWithValue("@DebatingSociety", "No")
-                    extracurriculars.Parameters.AddWithValue("@Drama", "No")
-                    extracurriculars.Parameters.AddWithValue("@DrumMajorettes", "No")
-                    extracurriculars.Parameters.AddWithValue("@Hockey", "No")
-                    extracurriculars.Parameters.AddWithValue("@Karate", "No")
-                    extracurriculars.Parameters.AddWithValue("@Music", "No")
-                    extracurriculars.Parameters.AddWithValue("@Netball", "No")
-                    extracurriculars.Parameters.AddWithValue("@Rugby", "No")
-                    extracurriculars.Parameters.AddWithValue("@Soccer", "No")
-                    extracurriculars.Parameters.AddWithValue("@Softball", "No")
-                    extracurriculars.Parameters.AddWithValue("@Swimming", "No")
-                    extracurriculars.Parameters.AddWithValue("@Tennis", "No")
-                    extracurriculars.Parameters.AddWithValue("@VisualArt", "No")
-                    extracurriculars.Parameters.AddWithValue("@Volleyball", "No")
-                    extracurriculars.Parameters.AddWithValue("@WaterSports", "No")
-                    extracurriculars.Parameters.AddWithValue("@Other", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Athletics", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Boxing", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Chess", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Cricket", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Dance", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@DebatingSociety", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Drama", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@DrumMajorettes", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Hockey", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Karate", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Music", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Netball", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Rugby", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Soccer", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Softball", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Swimming", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Tennis", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@VisualArt", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Volleyball", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@WaterSports", "No")
+                    extraMuralCmd.Parameters.AddWithValue("@Other", "No")
                     ' Each activity node holds a number, and the loop handles one number per node.
-                    For Each curElem In nodeLst
+                    For Each curElem In activityNodes
                         tmp = curElem.InnerText.Trim()
 
 
                         Try
                             ' Activity IDs are 1-based while parameter positions are 0-based. ID 1
                             ' selects @Athletics and ID 21 selects @Other.
-                            recCount = Integer.Parse(tmp)
-                            recCount -= 1
+                            activityIndex = Integer.Parse(tmp)
+                            activityIndex -= 1
                         Catch ex As Exception
                             ' A value that does not parse as an integer is skipped, and the
                             ' remaining activities are still processed.
                             Continue For
                         End Try
 
-                        extracurriculars.Parameters.Item(recCount).Value = "yes"
+                        extraMuralCmd.Parameters.Item(activityIndex).Value = "yes"
                     Next
                     ' OldTableExists closed the connection.
                     dbConnection.Open()
-                    extracurriculars.ExecuteNonQuery()
+                    extraMuralCmd.ExecuteNonQuery()
                     dbConnection.Close()
 
                 End If

@@ -352,7 +352,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrePrimaryProgrammeID", Nothing, Nothing, testResult)
 
         testResult = ds.Tables(0).Rows(rowIndex).Item("Boarder")
-        testResult = CreateBorderID(testResult)
+        testResult = CreateBoarderID(testResult)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderID", Nothing, Nothing, testResult)
         testResult = GetItemValue(rowIndex, "BoarderNumber")
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderNumber", Nothing, Nothing, testResult)
@@ -383,7 +383,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ModeOfTransportID", Nothing, Nothing, testResult)
 
         testResult = ds.Tables(0).Rows(rowIndex).Item("PSNP")
-        testResult = CreateNutritionGrogrammeID(testResult)
+        testResult = CreateNutritionProgrammeID(testResult)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NutritionProgrammeID", Nothing, Nothing, testResult)
 
     End Sub
@@ -406,7 +406,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "DateRegistered", Nothing, Nothing, testResult)
     End Sub
 
-    Private Sub CreateLSNEStatusID(ByVal rowIndex As Integer)
+    Private Sub CreateLSENStatusID(ByVal rowIndex As Integer)
 
         Dim testResult As Object
 
@@ -415,7 +415,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SNEStatusID", Nothing, Nothing, testResult)
     End Sub
 
-    Private Sub CreateReasonLetAndMortalityID(ByVal rowIndex As Integer)
+    Private Sub CreateReasonLeftAndMortalityID(ByVal rowIndex As Integer)
 
         Dim testResult As Object
         Dim accessionNo As String

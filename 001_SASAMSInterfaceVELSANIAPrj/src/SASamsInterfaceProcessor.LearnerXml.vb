@@ -53,7 +53,7 @@ Partial Public Class SASamsInterfaceProcessor
                 CreateOtherLearnerInfoNodes(rowIndex, learnerAtSchooLastYear, currentYear1, luritsNumber, transactionCategoryId)
 
 
-                CreateBarriesToLearningID(learnerID, rowIndex)
+                CreateBarriersToLearningID(learnerID, rowIndex)
 
                 CreateLanguages(rowIndex)
                 CreateDateRegisteredAtSchool(rowIndex)
@@ -68,7 +68,7 @@ Partial Public Class SASamsInterfaceProcessor
                 GetClassDetails(rowIndex)
 
                 'lsne status id
-                CreateLSNEStatusID(rowIndex)
+                CreateLSENStatusID(rowIndex)
 
                 ' Passes "0" as the value for every default other-language node.
                 columnValue = "0"
@@ -116,7 +116,7 @@ Partial Public Class SASamsInterfaceProcessor
                     ' SportHouseGroup is written in both branches, but here it follows
                     ' DatePromoted, while for category 4 it follows OtherActivities.
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SportHouseGroup", Nothing, Nothing, GetItemValue(rowIndex, "SportGroup"))
-                    ExtraMurualNewLeaners(learnerID, luritsNumber, currentYear1)
+                    ExtraMuralNewLearners(learnerID, luritsNumber, currentYear1)
 
 
                     'subject id
@@ -156,7 +156,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             ' These categories write no personal, address or contact nodes.
             Case "9", "11"
-                CreateReasonLetAndMortalityID(rowIndex)
+                CreateReasonLeftAndMortalityID(rowIndex)
         End Select
     End Sub
 

@@ -105,7 +105,7 @@ Partial Public Class SASamsInterfaceProcessor
                     columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
                     nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentWorkTelephone", Nothing, Nothing, columnValue)
-                    columnValue = GetMaritalStatus(parentDetail.MaratalStatus)
+                    columnValue = GetMaritalStatus(parentDetail.MaritalStatus)
                     nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentMaritalStatusID", Nothing, Nothing, columnValue)
 
                     ' Called between marital status and email, so anything it adds to the record
@@ -252,8 +252,8 @@ Partial Public Class SASamsInterfaceProcessor
                 ' matches. The first match wins because of the Exit For below.
                 If String.Equals(row.TypeOfMember, "Parent\Guardian", StringComparison.CurrentCultureIgnoreCase) And row.LinkID = parentID Then
                     foundSGBDetail = True
-                    columnValue = GetMemberID(row.TypeOfMember)
-                    ' membershipStatus holds the GetMemberID result, not row.MembershipStatus, so
+                    columnValue = GetTypeOfMemberID(row.TypeOfMember)
+                    ' membershipStatus holds the GetTypeOfMemberID result, not row.MembershipStatus, so
                     ' the "8" test below is made on that id.
                     membershipStatus = columnValue
                     nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "TypeOfMemberID", Nothing, Nothing, columnValue)

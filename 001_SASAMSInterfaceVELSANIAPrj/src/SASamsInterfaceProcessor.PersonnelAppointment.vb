@@ -12,23 +12,23 @@ Partial Public Class SASamsInterfaceProcessor
 #Region "PersonnelRegistrationRegistrationRecord"
     Private Sub CreatePersonnelAppointmentDetails(rowIndex As Integer, personnelName As String, personnelType As String)
         Dim columnValue As Object = GetItemValue(rowIndex, "TaxNo")
-        columnValue = CheckIncomeTextLength(columnValue, personnelName, personnelType)
+        columnValue = CheckIncomeTaxLength(columnValue, personnelName, personnelType)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "IncomeTaxNumber", Nothing, Nothing, columnValue)
 
         columnValue = GetItemValue(rowIndex, "NatureofApointment")
-        CreatePersonnelNatatureOfAppointment(columnValue)
+        CreatePersonnelNatureOfAppointment(columnValue)
 
         ' Read straight from the row rather than through GetItemValue, so a null arrives as DBNull
-        ' and is handled in CreateRenumerationNode.
+        ' and is handled in CreateRemunerationNode.
         columnValue = ds.Tables(0).Rows(rowIndex)("Remuneration")
-        CreateRenumerationNode(columnValue)
+        CreateRemunerationNode(columnValue)
 
         columnValue = ds.Tables(0).Rows(rowIndex)("Time")
-        CreatePesonnelDurationofEmployment(columnValue)
+        CreatePersonnelDurationOfEmployment(columnValue)
 
         CreateTeachingLevel(rowIndex)
     End Sub
-    Private Sub CreatePersonnelNatatureOfAppointment(columnValue As Object)
+    Private Sub CreatePersonnelNatureOfAppointment(columnValue As Object)
         Select Case columnValue
             Case "Permanent"
                 columnValue = "1"
@@ -42,7 +42,7 @@ Partial Public Class SASamsInterfaceProcessor
         End Select
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NatureAppointmentID", Nothing, Nothing, columnValue)
     End Sub
-    Private Sub CreateRenumerationNode(columnValue As Object)
+    Private Sub CreateRemunerationNode(columnValue As Object)
         ' A missing value is set to "4", which falls to Case Else below, so missing and unknown
         ' remuneration both send 4.
         If columnValue Is Nothing Or columnValue Is DBNull.Value Then
@@ -61,7 +61,7 @@ Partial Public Class SASamsInterfaceProcessor
         End Select
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "RemunerationID", Nothing, Nothing, columnValue)
     End Sub
-    Private Sub CreatePesonnelDurationofEmployment(columnValue As Object)
+    Private Sub CreatePersonnelDurationOfEmployment(columnValue As Object)
         ' A missing value and any text other than "part-time" both send 1. This includes the
         ' hyphenated "full-time".
         If columnValue Is Nothing Or columnValue Is DBNull.Value Then

@@ -2,7 +2,7 @@ Imports SASAMSInterfaceHelpers
 
 Partial Public Class SASamsInterfaceProcessor
 
-    Private Sub CreatePersonelReasonLeftAndCauseOfDeath(ByVal rowID As String, ByVal transactionCategoryId As String, ByVal personnelType As String)
+    Private Sub CreatePersonnelReasonLeftAndCauseOfDeath(ByVal rowID As String, ByVal transactionCategoryId As String, ByVal personnelType As String)
         Dim reasonLeftColValue As Object
         Dim colvalue As Object
         Dim rowIndex As Object = 0
@@ -131,8 +131,8 @@ Partial Public Class SASamsInterfaceProcessor
         CreateSGBContactdetails(rowIndex)
         CreateSGBAddress(rowIndex)
         colvalue = GetItemValue(rowIndex, "TypeOfMember")
-        colvalue = GetMemberID(colvalue)
-        ' memberType holds the mapped ID from GetMemberID, not the raw TypeOfMember text, so the
+        colvalue = GetTypeOfMemberID(colvalue)
+        ' memberType holds the mapped ID from GetTypeOfMemberID, not the raw TypeOfMember text, so the
         ' "8" test below compares IDs.
         memberType = colvalue
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1,
@@ -222,7 +222,7 @@ Partial Public Class SASamsInterfaceProcessor
         CreateSchoolGovernanceAddress(rowIndex)
 
         colvalue = GetItemValue(rowIndex, "TypeOfMember")
-        colvalue = GetMemberID(colvalue)
+        colvalue = GetTypeOfMemberID(colvalue)
         memberType = colvalue
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1,
                     "TypeOfMemberID", Nothing, Nothing, colvalue)
@@ -484,7 +484,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Only slashes and dashes are removed; the parts are not reordered. "2015/03/07" gives
     ''' "20150307", but "07/03/2015" gives "07032015".
     ''' </summary>
-    Private Sub CreatePerosnnelDateRegisteredAtSchool(columnValue As Object)
+    Private Sub CreatePersonnelDateRegisteredAtSchool(columnValue As Object)
         If columnValue Is Nothing Or columnValue Is DBNull.Value Then
             columnValue = ""
         Else

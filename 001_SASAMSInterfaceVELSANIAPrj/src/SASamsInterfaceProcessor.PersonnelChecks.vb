@@ -168,7 +168,7 @@ Partial Public Class SASamsInterfaceProcessor
         ' Exceptions are swallowed, so a failure leaves this learner without disciplinary data
         ' and writes no log line. Processing continues with the caller.
         Try
-            CreateLearnerDiciplinaryData(yearNow, learnerID, luritsNumber)
+            CreateLearnerDisciplinaryData(yearNow, learnerID, luritsNumber)
         Catch ex As Exception
         End Try
     End Sub
@@ -296,9 +296,9 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentStreetName", Nothing, Nothing, columnValue)
         columnValue = learnerParent.StreetAddressLineTwo
         nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentSuburb", Nothing, Nothing, columnValue)
-        columnValue = learnerParent.StreeAddressLineThree
+        columnValue = learnerParent.StreetAddressLineThree
         nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentTownCityID", Nothing, Nothing, columnValue)
-        columnValue = learnerParent.StreeCode
+        columnValue = learnerParent.StreetCode
         nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentStreetPostalCode", Nothing, Nothing, columnValue)
     End Sub
 

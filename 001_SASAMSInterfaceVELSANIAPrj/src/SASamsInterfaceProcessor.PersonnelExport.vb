@@ -13,7 +13,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Builds the personnel export for categories 13 to 17. A Nothing fileName on return means no
     ''' file is produced.
     ''' </summary>
-    Private Sub createPersonnelInterface(ByVal transactionCategoryIdTemp As String)
+    Private Sub createPersonnelInterface(ByVal transactionCategoryId As String)
         Dim moduleName As String
         Dim monthCheck As Integer
         Dim currentDate As String
@@ -21,7 +21,6 @@ Partial Public Class SASamsInterfaceProcessor
         Dim fileDateStamp, idNumber, personnelId, personnelType As String
         Dim rowsWritten As Boolean
         Dim recordCount, rowIndex As Integer
-        Dim transactionCategoryId As String = transactionCategoryIdTemp
         runDate = DateTime.Now
         fileDateStamp = Format(DateTime.Now, "yyyyMMdd_HHmm")
         Dim currentYear As String = Format(DateTime.Now, "yyyy")

@@ -36,7 +36,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Each matching record becomes its own LearnerDisciplinary element. A learner with no matches
     ''' gets nothing. DisciplinaryList must be loaded first, because For Each over Nothing throws.
     ''' </summary>
-    Private Sub CreateLearnerDiciplinaryData(ByVal yearNow As String, ByVal learnerID As Integer, ByVal luritsNumber As String)
+    Private Sub CreateLearnerDisciplinaryData(ByVal yearNow As String, ByVal learnerID As Integer, ByVal luritsNumber As String)
         For Each disciplinaryRecord As DisciplinaryRecords In DisciplinaryList
             If disciplinaryRecord.LearnerID = learnerID Then
                 topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode0, "LearnerDisciplinary", Nothing, Nothing, Nothing)
@@ -56,7 +56,7 @@ Partial Public Class SASamsInterfaceProcessor
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "DemeritPoints", Nothing, Nothing, disciplinaryRecord.Demerit)
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "MisconductCodeID", Nothing, Nothing, disciplinaryRecord.MisconductCode)
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ActionCodeID", Nothing, Nothing, disciplinaryRecord.ActionCode)
-                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "DisciplinedBy", Nothing, Nothing, disciplinaryRecord.DiciplinedBy)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "DisciplinedBy", Nothing, Nothing, disciplinaryRecord.DisciplinedBy)
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "AuthorisedBy", Nothing, Nothing, disciplinaryRecord.AuthorisedBy)
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "OutsideReferralAgency", Nothing, Nothing, disciplinaryRecord.Agency)
                 nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NumberOfSuspensionDays", Nothing, Nothing, disciplinaryRecord.Suspension)
@@ -71,7 +71,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' The same shape as the disciplinary export, but the learner ID is compared as a string.
     ''' </summary>
     Private Sub CreateLearnerAbsenteeismData(ByVal yearNow As String, ByVal learnerID As String, ByVal luritsNumber As String)
-        For Each AbsenteeismRecord As LearnerAbsenteeism In AbsenteesimList
+        For Each AbsenteeismRecord As LearnerAbsenteeism In AbsenteeismList
             If AbsenteeismRecord.LearnerID = learnerID Then
                 topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode0, "LearnerAbsenteeism", Nothing, Nothing, Nothing)
                 topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Record", "type", "4", Nothing)
@@ -322,7 +322,7 @@ Partial Public Class SASamsInterfaceProcessor
                 personnelId = ds.Tables(0).Rows(rowIndex)("PersonnelID")
                 Dim personneltype As String
                 personneltype = ds.Tables(0).Rows(rowIndex)("personneltype")
-                CreatePersonelReasonLeftAndCauseOfDeath(personnelId, transactionCategoryId, personneltype)
+                CreatePersonnelReasonLeftAndCauseOfDeath(personnelId, transactionCategoryId, personneltype)
                 ds = dsPrevious
                 Dim luritsNumber = ds.Tables(0).Rows(rowIndex)("LuritsNumber")
                 ' A null LuritsNumber is sent as "0".

@@ -13,9 +13,8 @@ Partial Public Class SASamsInterfaceProcessor
     ''' exported StaffMembers row with that file's name. On every path that produces no file,
     ''' fileName is left as Nothing.
     ''' </summary>
-    Private Sub createStaffInterface(ByVal transactionCategoryIdTemp As String)
+    Private Sub createStaffInterface(ByVal transactionCategoryId As String)
 
-        Dim transactionCategoryId As String = transactionCategoryIdTemp
 
         Dim created As New DateTime
         Dim createdText, dateCreated As String
@@ -75,10 +74,10 @@ Partial Public Class SASamsInterfaceProcessor
         ' These reads only check that the columns exist. A missing column throws, which clears
         ' staffFields and stops before a file name is chosen or any row is changed.
         Try
-            Dim lurits As Object = ds.Tables(0).Rows(0).Item("LuritsNumber")
-            lurits = ds.Tables(0).Rows(0).Item("TSStatusFlag")
-            lurits = ds.Tables(0).Rows(0).Item("TSReasonCode")
-            lurits = ds.Tables(0).Rows(0).Item("TSTransactionCategory")
+            Dim columnProbe As Object = ds.Tables(0).Rows(0).Item("LuritsNumber")
+            columnProbe = ds.Tables(0).Rows(0).Item("TSStatusFlag")
+            columnProbe = ds.Tables(0).Rows(0).Item("TSReasonCode")
+            columnProbe = ds.Tables(0).Rows(0).Item("TSTransactionCategory")
         Catch ex As Exception
             fileName = Nothing
             staffFields = False
@@ -186,14 +185,14 @@ Partial Public Class SASamsInterfaceProcessor
                     sql = "select * from Mortality where Linkid = " + staffId + " and Category = 'Staff' order by Date desc"
                     getRows(sql)
 
-                    Dim reasonLeaveMortality As Integer = 0
+                    Dim mortalityRowIndex As Integer = 0
 
                     ' Mortality rows are ordered newest first, and Exit Do ends the loop after one
                     ' pass, so only the latest incident is used. With no Mortality rows, neither
                     ' ReasonLeftID nor CauseOfDeathID is written.
-                    Do While (reasonLeaveMortality < ds.Tables(0).Rows.Count)
+                    Do While (mortalityRowIndex < ds.Tables(0).Rows.Count)
 
-                        dataObject = ds.Tables(0).Rows(reasonLeaveMortality).Item("Incident")
+                        dataObject = ds.Tables(0).Rows(mortalityRowIndex).Item("Incident")
                         If dataObject Is Nothing Or dataObject Is DBNull.Value Then
                             dataObject = ""
                         End If
@@ -205,7 +204,7 @@ Partial Public Class SASamsInterfaceProcessor
                         Else
                             ' The incident is trimmed and lowercased before matching. Text that
                             ' matches no case gives an empty ReasonLeftID.
-                            Select Case DirectCast(dataObject.ToString.Trim.ToLower, String)
+                            Select Case dataObject.ToString.Trim.ToLower
                                 Case "absconded"
                                     dataObject = "1"
                                 Case "death"
@@ -235,7 +234,7 @@ Partial Public Class SASamsInterfaceProcessor
 
                         If transactionCategoryId = "16" Then
 
-                            dataObject = ds.Tables(0).Rows(reasonLeaveMortality).Item("Mortality")
+                            dataObject = ds.Tables(0).Rows(mortalityRowIndex).Item("Mortality")
                             If dataObject Is Nothing Or dataObject Is DBNull.Value Then
                                 dataObject = ""
                             End If
@@ -263,7 +262,7 @@ Partial Public Class SASamsInterfaceProcessor
                         End If
 
 
-                        reasonLeaveMortality = reasonLeaveMortality + 1
+                        mortalityRowIndex = mortalityRowIndex + 1
                         Exit Do
                     Loop
 
@@ -298,9 +297,9 @@ Partial Public Class SASamsInterfaceProcessor
                     ' The trimmed first-name field is split at its first space. For example, "A B
                     ' C" gives "A" and "B C". A field with no space sends an empty second name.
                     If dataObject.ToString.IndexOf(" ") > 0 Then
-                        Dim stringTemp As String = dataObject.ToString
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, stringTemp.Substring(0, stringTemp.IndexOf(" ")))
-                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, stringTemp.Substring(stringTemp.IndexOf(" ") + 1))
+                        Dim firstNames As String = dataObject.ToString
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, firstNames.Substring(0, firstNames.IndexOf(" ")))
+                        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, firstNames.Substring(firstNames.IndexOf(" ") + 1))
                     Else
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorFirstName", Nothing, Nothing, dataObject)
                         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EducatorSecondName", Nothing, Nothing, "")

@@ -10,7 +10,7 @@ Public Class SchoolGovernanceMemberDetails
     Private _memberID As String
     Private _govMemberShipID As String
     Private _dateResigned As String
-    Public Property GoveMembershipID As String
+    Public Property GovMembershipID As String
         Get
             Return _govMemberShipID
         End Get
