@@ -8,7 +8,6 @@ Imports SASAMSInterfaceHelpers
 Partial Public Class SASamsInterfaceProcessor
 
 
-    Dim registerIndex As Short = 0
 
     Dim fileNames() As String = New String(0) {}
     Dim filePaths() As String = New String(0) {}
@@ -51,7 +50,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim dailyTime As String
         Dim myCounter As String
         Dim dataFound As Boolean
-        Dim totalAnnualAssessment As String = Format(Date.Now, "yyyy")
+        Dim currentYear As String = Format(Date.Now, "yyyy")
 
         If runAgainDate Then
             ' On a follow-up run, the file name uses the next minute, so it differs from the file
@@ -157,7 +156,7 @@ Partial Public Class SASamsInterfaceProcessor
         End If
     End Sub
     Public Function BuildSelectCmdForLearnerInfo() As String
-        Dim totalAnnualAssessment As String = Format(Date.Now, "yyyy")
+        Dim currentYear As String = Format(Date.Now, "yyyy")
 
         ' This selects learners in status 2 or 3 who have category 30 marks in the same status for
         ' the current calendar year. DataYear follows the clock at run time.
@@ -166,7 +165,7 @@ Partial Public Class SASamsInterfaceProcessor
         sql = sql & " where (TSStatusFlag = 2 or TSStatusFlag = 3)"
         sql = sql & " and id in ( SELECT distinct(LearnerId) from Ana2012FinalMarks "
         sql = sql & " where (TSStatusFlag = 2 or TSStatusFlag = 3) and TSTransactionCategory= 30 "
-        sql = sql & " and DataYear='" & totalAnnualAssessment & "')"
+        sql = sql & " and DataYear='" & currentYear & "')"
 
         BuildSelectCmdForLearnerInfo = sql
 
@@ -304,7 +303,7 @@ Partial Public Class SASamsInterfaceProcessor
     End Sub
 
     Public Sub BuildLearnerInfoXMlSection(ByVal rowIndex As Integer)
-        Dim totalAnnualAssessment As String = Format(Date.Now, "yyyy")
+        Dim currentYear As String = Format(Date.Now, "yyyy")
         Dim anaMarksObject = New LearnerAnaMarks()
 
         anaMarksObject = PopulateAnaMarksObject(rowIndex)
@@ -314,7 +313,7 @@ Partial Public Class SASamsInterfaceProcessor
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ProvinceID", Nothing, Nothing, provinceId)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerNumber", Nothing, Nothing, anaMarksObject.LearnerNumber)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EmisNumber", Nothing, Nothing, emisNumber)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Year", Nothing, Nothing, totalAnnualAssessment)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Year", Nothing, Nothing, currentYear)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerSurname", Nothing, Nothing, anaMarksObject.LearnerSurname)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName1", Nothing, Nothing, anaMarksObject.LearnerName1)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName2", Nothing, Nothing, anaMarksObject.LearnerName2)
@@ -375,8 +374,7 @@ Partial Public Class SASamsInterfaceProcessor
         anaMarksObject.AccessionNo = GetItemValue(rowindex, "AccessionNo")
         anaMarksObject.GradeID = GetLearnerGrade(GetItemValue(rowindex, "Grade"))
         anaMarksObject.ClassID = GetItemValue(rowindex, "Class")
-        Dim olstxtSpecialNeed2 = GetClassName(, anaMarksObject.ClassID)
-        anaMarksObject.ClassName = olstxtSpecialNeed2
+        anaMarksObject.ClassName = GetClassName(, anaMarksObject.ClassID)
         anaMarksObject.SNEStatusID = GetSNEStatus(GetItemValue(rowindex, "LSENStatus"))
         Return anaMarksObject
     End Function
@@ -400,8 +398,7 @@ Partial Public Class SASamsInterfaceProcessor
         Return modifiedValue
     End Function
     Public Function GetRaceId(ByVal Value As String) As String
-        Dim olstxtRace = SASAMSInterfaceHelpers.RaceHelper.GetRaceID(Value)
-        Return olstxtRace
+        Return SASAMSInterfaceHelpers.RaceHelper.GetRaceID(Value)
     End Function
     Public Function GetGenderId(ByVal Value As String) As String
         ' The comparison ignores case. Values other than male or female export an empty GenderID.

@@ -320,19 +320,19 @@ Partial Public Class SASamsInterfaceProcessor
         ' Moreover, the status flag of the learner is updated to reflect that change.
 
         ' Get the learner number from the xml file.
-        Dim foundVal As String
+        Dim luritsNumber As String
         Dim foundLearner As Boolean
         Dim status As String
         Dim luritsStatus As String
         Dim learnerNode As Xml.XmlElement
         Dim selectPath As Object = "//"
         Dim updateNodes As Xml.XmlNodeList
-        Dim learnerNumber As String
+        Dim accessionNumber As String
         Dim count As Integer
         Dim reasonCode As String
         Dim updateLuritsNumberInAccessTable As Boolean = False
         foundLearner = False
-        Dim emisNumber As String
+        Dim recordEmisNumber As String
 
         ' read the xml file and extract the nodes individually 
         selectPath = selectPath & "LearnerBiographical/"
@@ -373,28 +373,28 @@ Partial Public Class SASamsInterfaceProcessor
             foundLearner = False
             luritsStatus = "R"
 
-            foundVal = xmlp.getAnyNodeValueInNodeSet("./LearnerNumber", learnerNode)
+            luritsNumber = xmlp.getAnyNodeValueInNodeSet("./LearnerNumber", learnerNode)
 
 
-            ' A record without a LearnerNumber element stops the whole file. Records already
+            ' A record without a accessionNumber element stops the whole file. Records already
             ' processed keep their updates, and the rest are not read.
-            If foundVal Is Nothing Then
+            If luritsNumber Is Nothing Then
                 ' the xml node was not found.
                 ' Copy the file to the errors directory
                 Movefile(foundFile)
                 Exit Sub
             End If
             ' skip the records in the xml file that have no learner number
-            If foundVal.Equals("") Or foundVal.Equals("0") Then
+            If luritsNumber.Equals("") Or luritsNumber.Equals("0") Then
                 Continue For
             End If
 
-            learnerNumber = xmlp.getAnyNodeValueInNodeSet("./AccessionNo", learnerNode)
-            emisNumber = xmlp.getAnyNodeValueInNodeSet("./EmisNumber", learnerNode)
+            accessionNumber = xmlp.getAnyNodeValueInNodeSet("./AccessionNo", learnerNode)
+            recordEmisNumber = xmlp.getAnyNodeValueInNodeSet("./EmisNumber", learnerNode)
 
             ' The file is rejected only when both elements are missing. If just one is missing,
             ' processing continues with Nothing for it.
-            If learnerNumber Is Nothing And emisNumber Is Nothing Then
+            If accessionNumber Is Nothing And recordEmisNumber Is Nothing Then
                 ' the xml node was not found.
                 ' Copy the file to the errors directory
                 Movefile(foundFile)
@@ -435,7 +435,7 @@ Partial Public Class SASamsInterfaceProcessor
             While learnerCtr < ds.Tables(0).Rows.Count
 
                 ' Learners are matched on AccessionNo, not on the learner number.
-                If Not ds.Tables(0).Rows(learnerCtr).Item("AccessionNo") = learnerNumber Then
+                If Not ds.Tables(0).Rows(learnerCtr).Item("AccessionNo") = accessionNumber Then
                     learnerCtr += 1
                     Continue While
                 End If
@@ -444,9 +444,9 @@ Partial Public Class SASamsInterfaceProcessor
                 ' no LuritsNumber yet.
                 If IsDBNull(ds.Tables(0).Rows(learnerCtr).Item("LuritsNumber")) Or (ds.Tables(0).Rows(learnerCtr).Item("LuritsNumber") Is Nothing) Then
                     ' the luritsnumber is empty in the access database so insert it from the xml file.
-                    If ds.Tables(0).Rows(learnerCtr).Item("AccessionNo") = learnerNumber Then
+                    If ds.Tables(0).Rows(learnerCtr).Item("AccessionNo") = accessionNumber Then
                         updateLuritsNumberInAccessTable = True
-                        ds.Tables(0).Rows(learnerCtr).Item("LuritsNumber") = Integer.Parse(foundVal)
+                        ds.Tables(0).Rows(learnerCtr).Item("LuritsNumber") = Integer.Parse(luritsNumber)
                     Else
                         learnerCtr += 1
                         Continue While
@@ -469,7 +469,7 @@ Partial Public Class SASamsInterfaceProcessor
                 ' This must run before the marks update: it commits the learner row edits through
                 ' da.Update while ds still holds Learner_Info rows, and the next call swaps ds
                 ' out.
-                UpdateANALearnerInfo(status, foundVal, learnerCtr, luritsStatus, reasonCode)
+                UpdateANALearnerInfo(status, luritsNumber, learnerCtr, luritsStatus, reasonCode)
                 UpdateANA2012AnaFinalMarkTable(status, reasonCode, learnerCtr)
                 ' A learner that reaches the updates goes straight to the next XML record, so the
                 ' log entry and the General_Info update below run only when no Access row was
@@ -478,8 +478,8 @@ Partial Public Class SASamsInterfaceProcessor
             End While
 
             ' Write the information to the file for all the learners not found.
-            WriteToLogfile(CType(foundLearner, String), foundFile, CType(learnerNumber, String), updateLuritsNumberInAccessTable, CType(foundVal, String))
-            UpdateGeneralInfoTable(CType(emisNumber, String))
+            WriteToLogfile(CType(foundLearner, String), foundFile, accessionNumber, updateLuritsNumberInAccessTable, luritsNumber)
+            UpdateGeneralInfoTable(recordEmisNumber)
 
         Next
     End Sub

@@ -155,18 +155,18 @@ Partial Public Class SASamsInterfaceProcessor
                 Dim learner_range As Integer
                 ' Example: categories 4, 5, 7 and 12 search "//LearnerBiographical/Record" and the
                 ' others "//Record", before the record-type filter is added.
-                Dim accessionNumberString As String = "//"
+                Dim learnerRecordXPath As String = "//"
                 Dim luritsFnd As Boolean = False
                 Dim luritsInterfaceErrorCat As Boolean = False
                 Select Case transaction_category_id
                     Case "4", "5", "7", "12" 'learners
-                        accessionNumberString &= "LearnerBiographical/"
+                        learnerRecordXPath &= "LearnerBiographical/"
                 End Select
-                accessionNumberString &= "Record"
+                learnerRecordXPath &= "Record"
                 If problemHeaderType.Equals("") Then
-                    learner_record_nodes = xmlp.getAnyNodeSet(accessionNumberString & "[@type=""3"" or @type=""4""]")
+                    learner_record_nodes = xmlp.getAnyNodeSet(learnerRecordXPath & "[@type=""3"" or @type=""4""]")
                 Else
-                    learner_record_nodes = xmlp.getAnyNodeSet(accessionNumberString & "[@type=""2""]")
+                    learner_record_nodes = xmlp.getAnyNodeSet(learnerRecordXPath & "[@type=""2""]")
                 End If
                 If learner_record_nodes Is Nothing Then
                     My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
@@ -420,7 +420,7 @@ NextFeedbackRecord:
                 'learner nodes looping ends
             Case "13", "14", "15", "16", "17"
                 Dim personnel_record_nodes As XmlNodeList
-                Dim emis_number As String
+                Dim personnel_id_number As String
                 Dim personnel_record_element As XmlElement
                 Dim luritsPersonnelID As String = ""
                 Dim isStaff As Boolean = False
@@ -434,7 +434,7 @@ NextFeedbackRecord:
                     My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
                     Exit Sub
                 End If
-                emis_number =
+                personnel_id_number =
                    xmlp.getAnyNodeValueInNodeSet("./PersonnelIDNumber",
                    personnel_record_nodes.Item(0))
                 For Each personnel_record_element In personnel_record_nodes
@@ -445,7 +445,7 @@ NextFeedbackRecord:
                         Continue For
                     End If
                     luritsStatus = "R"
-                    emis_number = xmlp.getAnyNodeValueInNodeSet("./PersonnelIDNumber", personnel_record_element)
+                    personnel_id_number = xmlp.getAnyNodeValueInNodeSet("./PersonnelIDNumber", personnel_record_element)
                     personnelType = xmlp.getAnyNodeValueInNodeSet("./PersonnelType", personnel_record_element)
 
                     ' Only PersonnelType "Educator", in any letter case, goes to Educators. Any
@@ -468,7 +468,7 @@ NextFeedbackRecord:
                         My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
                         Exit Sub
                     End If
-                    If emis_number Is Nothing Then
+                    If personnel_id_number Is Nothing Then
                         My.Computer.FileSystem.MoveFile(foundFile, foundFile.Replace("\receiving\", "\errors\"), True)
                         Exit Sub
                     End If
@@ -527,7 +527,7 @@ NextFeedbackRecord:
 
                     Do While i < ds.Tables(0).Rows.Count
 
-                        If Not ds.Tables(0).Rows(i)("IDNumber") = emis_number Then
+                        If Not ds.Tables(0).Rows(i)("IDNumber") = personnel_id_number Then
                             i = i + 1
                         ElseIf Not problemHeaderType.Equals("") AndAlso Not ds.Tables(0).Rows(i)("TSStatusFlag") <> "0" Then
                             i = i + 1

@@ -14,7 +14,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim sendingFilesCount As Integer
         Dim sendingFiles As System.Collections.ObjectModel.ReadOnlyCollection(Of String)
         Dim foundFile As String
-        Dim correctionReportPath As String = ""
+        Dim result As String = ""
         Dim learnerAnaMarksProcessing As Boolean
         Dim personnelRecordsProcessing As Boolean
         Dim learnerAndPersonnelRecordsProcessing As Boolean
@@ -494,9 +494,9 @@ Partial Public Class SASamsInterfaceProcessor
             If environment = "p" And extractInterfaceFiles Then
 
                 'move the imported province raw SAMS school database file from the receiving directory to the backup directory
-                correctionReportPath = databasePath.Remove(databasePath.LastIndexOf("\"))
-                correctionReportPath = correctionReportPath.Remove(correctionReportPath.LastIndexOf("\")) + "\SASAMSInterfaceProvinceDatabasesProcessed\"
-                My.Computer.FileSystem.CopyFile(databasePath, correctionReportPath + databasePath.Substring(databasePath.LastIndexOf("\")).TrimEnd("_"c) + "_" + Format(DateTime.Now(), "yyyyMMdd_HHmm"), True)
+                result = databasePath.Remove(databasePath.LastIndexOf("\"))
+                result = result.Remove(result.LastIndexOf("\")) + "\SASAMSInterfaceProvinceDatabasesProcessed\"
+                My.Computer.FileSystem.CopyFile(databasePath, result + databasePath.Substring(databasePath.LastIndexOf("\")).TrimEnd("_"c) + "_" + Format(DateTime.Now(), "yyyyMMdd_HHmm"), True)
 
             End If
 
@@ -533,9 +533,9 @@ Partial Public Class SASamsInterfaceProcessor
             If message <> "" Then
                 ' message is only assigned in the Catch block, so on this path it is empty and the
                 ' result is an empty string.
-                correctionReportPath = message + " (Staff interface processing ended successfully)"
+                result = message + " (Staff interface processing ended successfully)"
             Else
-                correctionReportPath = ""
+                result = ""
             End If
 
         Catch ex As Exception
@@ -567,9 +567,9 @@ Partial Public Class SASamsInterfaceProcessor
             If environment = "p" Then
 
                 'move the imported province raw SAMS school database file from the receiving directory to the errors directory
-                correctionReportPath = databasePath.Remove(databasePath.LastIndexOf("\"))
-                correctionReportPath = correctionReportPath.Remove(correctionReportPath.LastIndexOf("\")) + "\SASAMSInterfaceProvinceDatabasesFailed\"
-                My.Computer.FileSystem.CopyFile(databasePath, correctionReportPath + databasePath.Substring(databasePath.LastIndexOf("\")).TrimEnd("_"c) + "_" + Format(DateTime.Now(), "yyyyMMdd_HHmm"), True)
+                result = databasePath.Remove(databasePath.LastIndexOf("\"))
+                result = result.Remove(result.LastIndexOf("\")) + "\SASAMSInterfaceProvinceDatabasesFailed\"
+                My.Computer.FileSystem.CopyFile(databasePath, result + databasePath.Substring(databasePath.LastIndexOf("\")).TrimEnd("_"c) + "_" + Format(DateTime.Now(), "yyyyMMdd_HHmm"), True)
 
                 If Not xmlp Is Nothing Then
                     xmlp = Nothing
@@ -599,7 +599,7 @@ Partial Public Class SASamsInterfaceProcessor
 
         End Try
 
-        Return correctionReportPath
+        Return result
     End Function
 
     ''' <summary>
@@ -607,7 +607,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' step also uses configBase, so it must already hold the right value on this instance.
     ''' </summary>
     Public Function ImportFeedbackFiles(ByVal databasePath As String, ByVal databaseUserId As String, ByVal databasePassword As String, ByVal filePath As String, ByVal processingEnvironment As String) As String
-        Dim transactionCategoryIdNode As String
+        Dim transactionCategoryIdText As String
         Dim transactionCategoryId As String
         Dim foundFile As String
         Dim message As String = ""
@@ -647,13 +647,13 @@ Partial Public Class SASamsInterfaceProcessor
 
             If isValidFeedbackFile(foundFile) Then
                 'function numbers below are part of transactions code
-                transactionCategoryIdNode = xmlp.getAnyNodeValue("//TransactionCategoryID")
+                transactionCategoryIdText = xmlp.getAnyNodeValue("//TransactionCategoryID")
                 ' A missing TransactionCategoryID becomes an empty string, which matches no case,
                 ' so the file is skipped.
-                If transactionCategoryIdNode Is Nothing Then
+                If transactionCategoryIdText Is Nothing Then
                     transactionCategoryId = ""
                 Else
-                    transactionCategoryId = transactionCategoryIdNode.Trim()
+                    transactionCategoryId = transactionCategoryIdText.Trim()
                 End If
                 ' A failure in one file is added to the returned text and the loop moves on to the
                 ' next. The method returns an empty string when every file was imported.
@@ -683,7 +683,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Public Sub checkTxSequenceNumbers(ByVal foundFile As String, ByVal xmlp As SASamsInterfaceXMLProcessor)
         Dim value As String
-        Dim learnerNode As System.Xml.XmlElement
+        Dim headerRecordNode As System.Xml.XmlElement
         Dim nodeSet As System.Xml.XmlNodeList
         Dim transactionCategoryId As String = ""
 
@@ -694,9 +694,9 @@ Partial Public Class SASamsInterfaceProcessor
 
         ' transactionCategoryId keeps the value from the last record. If the node list is empty,
         ' the loop is skipped and a reset below runs with an empty category.
-        For Each learnerNode In nodeSet
+        For Each headerRecordNode In nodeSet
 
-            value = xmlp.getAnyNodeValueInNodeSet("./ProvinceID", learnerNode)
+            value = xmlp.getAnyNodeValueInNodeSet("./ProvinceID", headerRecordNode)
             If value Is Nothing Then
                 Return
             End If
@@ -704,7 +704,7 @@ Partial Public Class SASamsInterfaceProcessor
                 Return
             End If
 
-            value = xmlp.getAnyNodeValueInNodeSet("./EmisNumber", learnerNode)
+            value = xmlp.getAnyNodeValueInNodeSet("./EmisNumber", headerRecordNode)
             If value Is Nothing Then
                 Return
             End If
@@ -712,14 +712,14 @@ Partial Public Class SASamsInterfaceProcessor
                 Return
             End If
 
-            value = xmlp.getAnyNodeValueInNodeSet("./TransactionCategoryID", learnerNode)
+            value = xmlp.getAnyNodeValueInNodeSet("./TransactionCategoryID", headerRecordNode)
             If value Is Nothing Then
                 Return
             Else
                 transactionCategoryId = value.Trim()
             End If
 
-        Next learnerNode
+        Next headerRecordNode
 
         'check for reset type
         value = xmlp.getAnyNodeValue("//ProblemHeader")

@@ -15,29 +15,28 @@ Partial Public Class SASamsInterfaceProcessor
     Private Function correctLearnerRow(rowIndex As Integer, transactionCategoryId As String) As Boolean
         Dim correct As Boolean = False
         Dim errCount As Integer = 0
-        Dim accessionNo As Object = 0
 
         Dim itemValue As Object
-        Dim errRecord As String
+        Dim learnerName As String
         Dim dateString As String
-        Dim lastDelimiterString As String
-        Dim delimiterString As String
-        Dim addr1 As String
+        Dim citizenship As String
+        Dim idBirthDate As String
+        Dim addressLine As String
         Dim idNo As String
-        Dim sAYearString As String
-        ' errRecord starts as the first name only. The Check calls below receive it before the
+        Dim birthDateWithoutCentury As String
+        ' learnerName starts as the first name only. The Check calls below receive it before the
         ' surname is appended, because they prefix SName themselves. Appending earlier would print
         ' the surname twice in rejection lines.
         itemValue = ds.Tables(0).Rows(rowIndex).Item("FName")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            errRecord = CType(itemValue, String)
+            learnerName = CType(itemValue, String)
         Else
-            errRecord = ""
+            learnerName = ""
         End If
         ' Categories "9" and "11" get only the LURITS length check. None of the tidying below runs
         ' for them, so their dates, IDs and addresses stay as extracted.
         If (transactionCategoryId = "9" Or transactionCategoryId = "11") Then
-            CheckLuritsNumberLength(rowIndex, errCount, errRecord, transactionCategoryId)
+            CheckLuritsNumberLength(rowIndex, errCount, learnerName, transactionCategoryId)
             If errCount > 0 Then
                 correct = False
             Else
@@ -45,24 +44,24 @@ Partial Public Class SASamsInterfaceProcessor
             End If
             Return correct
         End If
-        CheckLuritsNumberLength(rowIndex, errCount, errRecord, transactionCategoryId)
-        CheckPopulationGroupId(rowIndex, errCount, errRecord)
-        CheckGenderId(rowIndex, errCount, errRecord)
-        CheckDeceasedParentId(rowIndex, errCount, errRecord)
-        CheckPrePrimaryProgrammeId(rowIndex, errCount, errRecord)
-        CheckIDNumberValueLength(rowIndex, errCount, errRecord)
-        CheckReasonforNoIDNumber(rowIndex, errCount, errRecord)
-        CheckDateRegisteredAtSchool(rowIndex, errCount, errRecord)
-        CheckLearnerGrade(rowIndex, errCount, errRecord)
-        CheckClassFundingType(rowIndex, errCount, errRecord)
-        CheckClassName(rowIndex, errCount, errRecord)
+        CheckLuritsNumberLength(rowIndex, errCount, learnerName, transactionCategoryId)
+        CheckPopulationGroupId(rowIndex, errCount, learnerName)
+        CheckGenderId(rowIndex, errCount, learnerName)
+        CheckDeceasedParentId(rowIndex, errCount, learnerName)
+        CheckPrePrimaryProgrammeId(rowIndex, errCount, learnerName)
+        CheckIDNumberValueLength(rowIndex, errCount, learnerName)
+        CheckReasonforNoIDNumber(rowIndex, errCount, learnerName)
+        CheckDateRegisteredAtSchool(rowIndex, errCount, learnerName)
+        CheckLearnerGrade(rowIndex, errCount, learnerName)
+        CheckClassFundingType(rowIndex, errCount, learnerName)
+        CheckClassName(rowIndex, errCount, learnerName)
 
         itemValue = ds.Tables(0).Rows(rowIndex).Item("SName")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            errRecord = errRecord & " " & itemValue
+            learnerName = learnerName & " " & itemValue
         Else
-            ' Without a surname, errRecord stays as the first name alone.
-            errRecord = "" & errRecord
+            ' Without a surname, learnerName stays as the first name alone.
+            learnerName = "" & learnerName
         End If
         'CHECK THAT VALUES ARE IN EXPECTED FORMAT 
 
@@ -83,16 +82,16 @@ Partial Public Class SASamsInterfaceProcessor
                 (dateString.LastIndexOf("/", StringComparison.Ordinal) = 7 Or dateString.LastIndexOf("-", StringComparison.Ordinal) = 7) Then
                     ds.Tables(0).Rows(rowIndex)("TheDate") = dateString.Replace("-", "/")
                     If dateString.IndexOf("-", StringComparison.Ordinal) <> -1 Then
-                        writestream.WriteLine("ADJUSTED FOR UPLOAD The learner registration date '" & itemValue & "' is invalid: Replace -s with /s (learner name = " & errRecord & ")")
+                        writestream.WriteLine("ADJUSTED FOR UPLOAD The learner registration date '" & itemValue & "' is invalid: Replace -s with /s (learner name = " & learnerName & ")")
                     End If
                 End If
             Else
                 ' Any length other than 10 blanks the date rather than attempting a repair.
-                writestream.WriteLine("ADJUSTED FOR UPLOAD The learner registration date '" & itemValue & "' is invalid: Readjust to a valid date (learner name = " & errRecord & ")")
+                writestream.WriteLine("ADJUSTED FOR UPLOAD The learner registration date '" & itemValue & "' is invalid: Readjust to a valid date (learner name = " & learnerName & ")")
                 ds.Tables(0).Rows(rowIndex)("TheDate") = ""
             End If
         Else
-            writestream.WriteLine("WARNING FOR SA-SAMS The learner registration date  is blank: Readjust to a valid date (learner name = " & errRecord & ")")
+            writestream.WriteLine("WARNING FOR SA-SAMS The learner registration date  is blank: Readjust to a valid date (learner name = " & learnerName & ")")
             ds.Tables(0).Rows(rowIndex)("TheDate") = ""
 
         End If
@@ -111,25 +110,24 @@ Partial Public Class SASamsInterfaceProcessor
             ' so SA IDs then always draw the mismatch warning.
             If dateString.Length = 8 Then
                 ds.Tables(0).Rows(rowIndex)("BirthDate") = dateString
-                sAYearString = dateString.Substring(2)
+                birthDateWithoutCentury = dateString.Substring(2)
             Else
-                writestream.WriteLine("WARNING FOR SA-SAMS The learner birth date '" & itemValue & "' is invalid: Readjust to a valid date (learner name = " & errRecord & ")")
+                writestream.WriteLine("WARNING FOR SA-SAMS The learner birth date '" & itemValue & "' is invalid: Readjust to a valid date (learner name = " & learnerName & ")")
                 ds.Tables(0).Rows(rowIndex)("BirthDate") = dateString
-                sAYearString = dateString
+                birthDateWithoutCentury = dateString
             End If
         Else
-            writestream.WriteLine("WARNING FOR SA-SAMS The learner birth date  is blank: Readjust to a valid date (learner name = " & errRecord & ")")
+            writestream.WriteLine("WARNING FOR SA-SAMS The learner birth date  is blank: Readjust to a valid date (learner name = " & learnerName & ")")
             ds.Tables(0).Rows(rowIndex)("BirthDate") = ""
-            sAYearString = ""
+            birthDateWithoutCentury = ""
         End If
         '                 CHECK Citizenship
         itemValue = ds.Tables(0).Rows(rowIndex).Item("Citizenship")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            ' lastDelimiterString holds the citizenship. It only decides whether the ID is
-            ' validated below.
-            lastDelimiterString = itemValue.ToString.Trim
+            ' The citizenship only decides whether the ID is validated below.
+            citizenship = itemValue.ToString.Trim
         Else
-            lastDelimiterString = ""
+            citizenship = ""
         End If
 
         '                     PROCESS South African ID NO
@@ -146,30 +144,30 @@ Partial Public Class SASamsInterfaceProcessor
                 idNo = idNo.Replace("/", "")
                 idNo = idNo.Replace(".", "")
                 idNo = idNo.Replace("_", "")
-                writestream.WriteLine("ADJUSTED FOR UPLOAD Removed separators from national ID number '" & itemValue.ToString.Trim & "' where appropriate: Readjust without ' ', '-', '/', '.', '_' (learner name = " & errRecord & ")")
+                writestream.WriteLine("ADJUSTED FOR UPLOAD Removed separators from national ID number '" & itemValue.ToString.Trim & "' where appropriate: Readjust without ' ', '-', '/', '.', '_' (learner name = " & learnerName & ")")
             End If
         Else
             idNo = ""
         End If
         '       set delimiter substring of sa ID no containing the birth date
-        delimiterString = ""
+        idBirthDate = ""
         If Not idNo.Equals("") Then
             ' The length test keeps Substring(0, 2) from throwing on a one-character citizenship.
             ' The "SA" comparison is case-sensitive, so "sa" or "Sa" skips ID validation entirely.
-            If lastDelimiterString.Length > 1 AndAlso lastDelimiterString.Substring(0, 2) = "SA" Then
+            If citizenship.Length > 1 AndAlso citizenship.Substring(0, 2) = "SA" Then
                 If isValidNationalId(idNo) Then
                     ' A South African ID number begins with the holder's birth date as yymmdd, so
-                    ' these six characters should equal sAYearString.
-                    delimiterString = idNo.Substring(0, 6)
+                    ' these six characters should equal birthDateWithoutCentury.
+                    idBirthDate = idNo.Substring(0, 6)
                     ds.Tables(0).Rows(rowIndex)("IDNo") = idNo
                     ' A mismatch is only a warning. The ID is kept and the row is not rejected.
-                    If sAYearString <> delimiterString Then
-                        writestream.WriteLine("WARNING FOR SA-SAMS The SA national ID number '" & idNo & "' does not match the birth date '" & sAYearString & "' (without century): Readjust to valid ID and/or birth date values (learner name = " & errRecord & ")")
+                    If birthDateWithoutCentury <> idBirthDate Then
+                        writestream.WriteLine("WARNING FOR SA-SAMS The SA national ID number '" & idNo & "' does not match the birth date '" & birthDateWithoutCentury & "' (without century): Readjust to valid ID and/or birth date values (learner name = " & learnerName & ")")
                     End If
                 Else
                     ' An invalid SA ID is blanked rather than rejected. The log quotes the
                     ' original value, separators included.
-                    writestream.WriteLine("ADJUSTED FOR UPLOAD The SA national ID number '" & itemValue & "' is invalid: Readjust to a valid value (learner name = " & errRecord & ")")
+                    writestream.WriteLine("ADJUSTED FOR UPLOAD The SA national ID number '" & itemValue & "' is invalid: Readjust to a valid value (learner name = " & learnerName & ")")
                     ds.Tables(0).Rows(rowIndex)("IDNo") = ""
                 End If
             End If
@@ -178,49 +176,49 @@ Partial Public Class SASamsInterfaceProcessor
         '                 CHECK Address1
         itemValue = ds.Tables(0).Rows(rowIndex).Item("Address1")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            addr1 = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
+            addressLine = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
             ' CHECK FOR CarriageReturn LineFeed
-            If itemValue.ToString.Length > addr1.Length Then
-                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 1 (learner name = " & errRecord & ")")
+            If itemValue.ToString.Length > addressLine.Length Then
+                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 1 (learner name = " & learnerName & ")")
             End If
         Else
-            addr1 = ""
+            addressLine = ""
         End If
-        If Not addr1.Equals("") Then
+        If Not addressLine.Equals("") Then
             ' Address lines are limited to 50 characters, and longer text is cut, e.g. 63
             ' characters keep the first 50. A blank line is warned about but never rejected.
             ' Address2 and Address3 follow the same rules.
-            If addr1.Length <= 50 Then
-                ds.Tables(0).Rows(rowIndex)("Address1") = addr1
+            If addressLine.Length <= 50 Then
+                ds.Tables(0).Rows(rowIndex)("Address1") = addressLine
             Else
-                writestream.WriteLine("ADJUSTED FOR UPLOAD The street number and name '" & itemValue & "' is invalid: Readjust to a valid street number and name (learner name = " & errRecord & ")")
-                ds.Tables(0).Rows(rowIndex)("Address1") = addr1.Substring(0, 50)
+                writestream.WriteLine("ADJUSTED FOR UPLOAD The street number and name '" & itemValue & "' is invalid: Readjust to a valid street number and name (learner name = " & learnerName & ")")
+                ds.Tables(0).Rows(rowIndex)("Address1") = addressLine.Substring(0, 50)
             End If
         Else
-            writestream.WriteLine("WARNING FOR SA-SAMS The street number and name is blank: Readjust to a non-blank street number and name (learner name = " & errRecord & ")")
+            writestream.WriteLine("WARNING FOR SA-SAMS The street number and name is blank: Readjust to a non-blank street number and name (learner name = " & learnerName & ")")
             ds.Tables(0).Rows(rowIndex)("Address1") = ""
         End If
 
         '                 CHECK Address2
         itemValue = ds.Tables(0).Rows(rowIndex).Item("Address2")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            addr1 = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
+            addressLine = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
             ' CHECK FOR CarriageReturn LineFeed
-            If itemValue.ToString.Length > addr1.Length Then
-                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 2 (learner name = " & errRecord & ")")
+            If itemValue.ToString.Length > addressLine.Length Then
+                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 2 (learner name = " & learnerName & ")")
             End If
         Else
-            addr1 = ""
+            addressLine = ""
         End If
-        If Not addr1.Equals("") Then
-            If addr1.Length <= 50 Then
-                ds.Tables(0).Rows(rowIndex)("Address2") = addr1
+        If Not addressLine.Equals("") Then
+            If addressLine.Length <= 50 Then
+                ds.Tables(0).Rows(rowIndex)("Address2") = addressLine
             Else
-                writestream.WriteLine("ADJUSTED FOR UPLOAD The suburb name '" & itemValue & "' is invalid: Readjust to a valid suburb name (learner name = " & errRecord & ")")
-                ds.Tables(0).Rows(rowIndex)("Address2") = addr1.Substring(0, 50)
+                writestream.WriteLine("ADJUSTED FOR UPLOAD The suburb name '" & itemValue & "' is invalid: Readjust to a valid suburb name (learner name = " & learnerName & ")")
+                ds.Tables(0).Rows(rowIndex)("Address2") = addressLine.Substring(0, 50)
             End If
         Else
-            writestream.WriteLine("WARNING FOR SA-SAMS The suburb name is blank: Readjust to a non-blank suburb name (learner name = " & errRecord & ")")
+            writestream.WriteLine("WARNING FOR SA-SAMS The suburb name is blank: Readjust to a non-blank suburb name (learner name = " & learnerName & ")")
             ds.Tables(0).Rows(rowIndex)("Address2") = ""
         End If
 
@@ -228,24 +226,24 @@ Partial Public Class SASamsInterfaceProcessor
         '                 CHECK Address3
         itemValue = ds.Tables(0).Rows(rowIndex).Item("Address3")
         If Not (itemValue Is Nothing Or itemValue Is DBNull.Value) Then
-            addr1 = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
+            addressLine = itemValue.ToString.Trim.Replace(vbCr, "").Replace(vbLf, "")
             ' CHECK FOR CarriageReturn LineFeed
-            If itemValue.ToString.Length > addr1.Length Then
-                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 3 (learner name = " & errRecord & ")")
+            If itemValue.ToString.Length > addressLine.Length Then
+                writestream.WriteLine("ADJUSTED FOR UPLOAD Carriage return and line feed characters removed from Address line 3 (learner name = " & learnerName & ")")
             End If
         Else
-            addr1 = ""
+            addressLine = ""
         End If
 
-        If Not addr1.Equals("") Then
-            If addr1.Length <= 50 Then
-                ds.Tables(0).Rows(rowIndex)("Address3") = addr1
+        If Not addressLine.Equals("") Then
+            If addressLine.Length <= 50 Then
+                ds.Tables(0).Rows(rowIndex)("Address3") = addressLine
             Else
-                writestream.WriteLine("ADJUSTED FOR UPLOAD The town/city name '" & itemValue & "' is invalid: Readjust to a valid town/city name (learner name = " & errRecord & ")")
-                ds.Tables(0).Rows(rowIndex)("Address3") = addr1.Substring(0, 50)
+                writestream.WriteLine("ADJUSTED FOR UPLOAD The town/city name '" & itemValue & "' is invalid: Readjust to a valid town/city name (learner name = " & learnerName & ")")
+                ds.Tables(0).Rows(rowIndex)("Address3") = addressLine.Substring(0, 50)
             End If
         Else
-            writestream.WriteLine("WARNING FOR SA-SAMS The town/city name is blank: Readjust to a non-blank town/city (learner name = " & errRecord & ")")
+            writestream.WriteLine("WARNING FOR SA-SAMS The town/city name is blank: Readjust to a non-blank town/city (learner name = " & learnerName & ")")
             ds.Tables(0).Rows(rowIndex)("Address3") = ""
         End If
         ' Only the Check calls above add to errCount.

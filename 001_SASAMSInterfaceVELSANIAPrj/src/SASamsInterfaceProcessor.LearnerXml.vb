@@ -14,20 +14,18 @@ Partial Public Class SASamsInterfaceProcessor
     Private Sub CreateLearnerXmlFile(ByVal transactionCategoryId As String, _
                        ByRef rowIndex As Integer, ByRef learnerID As String, ByRef luritsNumber As String, _
                        ByRef rowIndexPerformance As Integer)
-        Dim currentYear As Date
-        Dim currentYear1 As String
+        Dim currentYear As String
         Dim isLearnerInSchoolLastYear As Boolean
-        Dim learnerAtSchooLastYear As Integer
+        Dim gradeId As Integer
         Dim accessionNumber As String
         Dim className As String
         Dim pregnancyDateFrom As String
         Dim pregnancyDateTo As String
-        currentYear = DateTime.Now
         Dim otherActivities As String
         Dim columnValue As Object
         ' This is the four-digit current year. It is the year passed to the parent, subject,
         ' discipline, absence and mark sections.
-        currentYear1 = Format(DateTime.Now(), "yyyy")
+        currentYear = Format(DateTime.Now(), "yyyy")
         Select Case transactionCategoryId
             Case "4", "5", "7", "8", "10", "12"
                 CreatePersonalInformationNodes(rowIndex)
@@ -41,16 +39,16 @@ Partial Public Class SASamsInterfaceProcessor
                 ' directly.
                 nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OrphanID", Nothing, Nothing, columnValue) 'Code
                 'to create parent information section
-                CreateParentInfoSection(transactionCategoryId, learnerID, currentYear1, IIf(transactionCategoryId = "4", "", luritsNumber), learnerFirstName)
+                CreateParentInfoSection(transactionCategoryId, learnerID, currentYear, IIf(transactionCategoryId = "4", "", luritsNumber), learnerFirstName)
 
                 'create previous school details
                 columnValue = ds.Tables(0).Rows(rowIndex).Item("Grade")
-                CheckIfUserInSchoolLastYear(isLearnerInSchoolLastYear, learnerAtSchooLastYear, columnValue)
+                CheckIfUserInSchoolLastYear(isLearnerInSchoolLastYear, gradeId, columnValue)
                 columnValue = ds.Tables(0).Rows(rowIndex).Item("PreviousPlacementofSchool")
-                columnValue = GetAtSchoolLastYearID(columnValue, learnerAtSchooLastYear)
+                columnValue = GetAtSchoolLastYearID(columnValue, gradeId)
                 nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "AtSchoolLastYearID", Nothing, Nothing, columnValue)
                 'Create other information section
-                CreateOtherLearnerInfoNodes(rowIndex, learnerAtSchooLastYear, currentYear1, luritsNumber, transactionCategoryId)
+                CreateOtherLearnerInfoNodes(rowIndex, gradeId, currentYear, luritsNumber, transactionCategoryId)
 
 
                 CreateBarriersToLearningID(learnerID, rowIndex)
@@ -116,17 +114,17 @@ Partial Public Class SASamsInterfaceProcessor
                     ' SportHouseGroup is written in both branches, but here it follows
                     ' DatePromoted, while for category 4 it follows OtherActivities.
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SportHouseGroup", Nothing, Nothing, GetItemValue(rowIndex, "SportGroup"))
-                    ExtraMuralNewLearners(learnerID, luritsNumber, currentYear1)
+                    ExtraMuralNewLearners(learnerID, luritsNumber, currentYear)
 
 
                     'subject id
-                    CreateSubjectIdUsingLuritsCode(currentYear1, learnerID, luritsNumber)
+                    CreateSubjectIdUsingLuritsCode(currentYear, learnerID, luritsNumber)
                     'disciplinary id
-                    CreateDisciplinary(currentYear1, learnerID, luritsNumber)
+                    CreateDisciplinary(currentYear, learnerID, luritsNumber)
                     'LearnerAbsenteeismRecord Node
-                    CreateLearnerAbsenteeism(currentYear1, learnerID, luritsNumber)
+                    CreateLearnerAbsenteeism(currentYear, learnerID, luritsNumber)
                     'sba marks
-                    CreateSBAMarks(learnerID, luritsNumber, currentYear1)
+                    CreateSBAMarks(learnerID, luritsNumber, currentYear)
 
                     'ana marks
                     CreateLearnerANAMarks(learnerID, luritsNumber)
@@ -137,17 +135,17 @@ Partial Public Class SASamsInterfaceProcessor
                 ' and it writes no pregnancy, promotion or extramural nodes.
                 If transactionCategoryId = "4" Then 'iftransaction category
                     'subject id
-                    CreateSubjectIdUsingLuritsCode(currentYear1, learnerID, String.Empty)
+                    CreateSubjectIdUsingLuritsCode(currentYear, learnerID, String.Empty)
 
 
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherActivities", Nothing, Nothing, otherActivities)
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SportHouseGroup", Nothing, Nothing, GetItemValue(rowIndex, "SportGroup"))
                     'disciplinary id
-                    CreateDisciplinary(currentYear1, learnerID, String.Empty)
+                    CreateDisciplinary(currentYear, learnerID, String.Empty)
                     'LearnerAbsenteeismRecord Node
-                    CreateLearnerAbsenteeism(currentYear1, learnerID, String.Empty)
+                    CreateLearnerAbsenteeism(currentYear, learnerID, String.Empty)
                     'sba marks
-                    CreateSBAMarks(learnerID, String.Empty, currentYear1)
+                    CreateSBAMarks(learnerID, String.Empty, currentYear)
 
                     'ana marks for term 4
                     CreateLearnerANAMarks(learnerID, String.Empty)

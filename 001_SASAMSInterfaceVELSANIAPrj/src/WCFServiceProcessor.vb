@@ -19,14 +19,14 @@ Public Class WCFServiceProcessor
         transactionFile.NationalEmisNumber = emisNumber
 
 
-        Dim wCFServiceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
+        Dim serviceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
 
         ' Sets TLS 1.2 for the whole process before the call opens its channel, so every later
         ' connection in the process uses it too.
         System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-        Dim result As Object = wCFServiceClient.UploadTransactionFile(transactionFile)
-        wCFServiceClient.Close()
+        Dim result As Object = serviceClient.UploadTransactionFile(transactionFile)
+        serviceClient.Close()
         Return IIf(String.IsNullOrEmpty(result), "Success", result)
 
     End Function
@@ -40,15 +40,12 @@ Public Class WCFServiceProcessor
         Try
             Dim i = 0
 
-            Dim transactionFile As LURITSWCFServiceTest.TransactionFile = New LURITSWCFServiceTest.TransactionFile
-            transactionFile.FileName = fileName
-            transactionFile.NationalEmisNumber = emisNumber
-            Dim wCFServiceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
+            Dim serviceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
 
-            Dim feedback As Object = wCFServiceClient.DownloadFeedbackFile(emisNumber)
-            wCFServiceClient.Close()
+            Dim feedback As Object = serviceClient.DownloadFeedbackFile(emisNumber)
+            serviceClient.Close()
             If feedback Is Nothing Or feedback Is DBNull.Value Then Return False
             ' The loop variable is the class field feedbackFile, so the field still holds the
             ' last file after the call.
@@ -77,15 +74,12 @@ Public Class WCFServiceProcessor
     ''' </summary>
     Public Function ReceiveAllFeedbackFiles(ByVal emisNumber As String)
         Dim result As Object = DBNull.Value
-        Dim i As Object = 0
         Try
-            Dim transactionFile As LURITSWCFServiceTest.TransactionFile = New LURITSWCFServiceTest.TransactionFile
-            transactionFile.NationalEmisNumber = emisNumber
-            Dim wCFServiceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
+            Dim serviceClient As New LURITSWCFServiceTest.SchoolSystemsDataServiceClient
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-            Dim feedback As Object = wCFServiceClient.DownloadFeedbackFile(emisNumber)
-            wCFServiceClient.Close()
+            Dim feedback As Object = serviceClient.DownloadFeedbackFile(emisNumber)
+            serviceClient.Close()
             result = feedback
         Catch
         End Try
