@@ -6,7 +6,7 @@ Imports System.Text
 Public Class SASamsInterfaceHTTPProcessor
     Private request As HttpWebRequest
     Private response As HttpWebResponse
-    Private PVersion As Version
+    Private protocolVersion As Version
 
     Public Sub New(ByVal hostURL As String, ByVal hostAction As String)
         ' Trailing slashes are stripped so the join adds exactly one; "base//" with "act" becomes
@@ -22,26 +22,23 @@ Public Class SASamsInterfaceHTTPProcessor
             ' An HttpWebRequest can be sent only once, so each instance serves one sendFile or
             ' receiveFile call.
             request = HttpWebRequest.Create(hostURL & "/" & hostAction)
-            PVersion = HttpVersion.Version11
+            protocolVersion = HttpVersion.Version11
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
     End Sub
 
     Public Sub sendFile(ByVal userId As String, ByVal userPassword As String, ByVal fileName As String, ByVal filePath As String, ByVal emisNumber As String)
-        'Add proxy information
-        Dim proxy As New WebProxy()
         Dim sb As New StringBuilder()
-        Dim fs As Stream
+        Dim requestStream As Stream
         Dim binaryReader As BinaryReader = New BinaryReader(File.OpenRead(filePath))
         Dim utf8 As New UTF8Encoding
         Dim FileBuffer As Byte()
-        Dim Buffer() As Byte
+        Dim requestBody() As Byte
         Dim totalBytesSent As Object = 0
         Dim chunkSize As Object = 0
-        Dim bytesToRead As Object = 0
-        Dim bytesRead As Integer = 0
-        Dim bodyBuf() As Byte
+        Dim bytesToWrite As Object = 0
+        Dim headBuf() As Byte
         Dim tailBuf() As Byte
 
         Try
@@ -52,7 +49,7 @@ Public Class SASamsInterfaceHTTPProcessor
             request.AllowAutoRedirect = True
 
             request.Accept = "*/*"
-            request.ProtocolVersion = pVersion
+            request.ProtocolVersion = protocolVersion
             request.UserAgent = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1; .NET CLR 1.0.3705)"
             request.KeepAlive = False
             request.Timeout = 3 * 60000
@@ -96,43 +93,41 @@ Public Class SASamsInterfaceHTTPProcessor
             sb.Append(vbCrLf)
             ' The headers are encoded apart from the file so the file bytes are appended
             ' unchanged.
-            bodyBuf = utf8.GetBytes(sb.ToString)
+            headBuf = utf8.GetBytes(sb.ToString)
             ' The whole file is held in memory, so it must fit there.
             FileBuffer = binaryReader.ReadBytes(binaryReader.BaseStream.Length)
             binaryReader.Close()
             ' The leading CRLF belongs to the delimiter, so the file content ends at its own last
             ' byte; the trailing "--" closes the body.
             tailBuf = utf8.GetBytes(vbCrLf & "--7cf2a327f01ae--" & vbCrLf)
-            Buffer = New Byte(bodyBuf.Length + FileBuffer.Length + tailBuf.Length - 1) {}
-            System.Buffer.BlockCopy(bodyBuf, 0, Buffer, 0, bodyBuf.Length)
-            System.Buffer.BlockCopy(FileBuffer, 0, Buffer, bodyBuf.Length, FileBuffer.Length)
-            System.Buffer.BlockCopy(tailBuf, 0, Buffer, bodyBuf.Length + FileBuffer.Length, tailBuf.Length)
+            requestBody = New Byte(headBuf.Length + FileBuffer.Length + tailBuf.Length - 1) {}
+            System.Buffer.BlockCopy(headBuf, 0, requestBody, 0, headBuf.Length)
+            System.Buffer.BlockCopy(FileBuffer, 0, requestBody, headBuf.Length, FileBuffer.Length)
+            System.Buffer.BlockCopy(tailBuf, 0, requestBody, headBuf.Length + FileBuffer.Length, tailBuf.Length)
 
             'Open request stream
-            request.ContentLength = Buffer.Length
-            fs = request.GetRequestStream()
+            request.ContentLength = requestBody.Length
+            requestStream = request.GetRequestStream()
 
             'Loop through the buffer until the buffer is empty
-            chunkSize = Math.Max(Buffer.Length \ 100, 51200)
+            chunkSize = Math.Max(requestBody.Length \ 100, 51200)
             totalBytesSent = 0
-            bytesRead = 0
 
-            While totalBytesSent < Buffer.Length
+            While totalBytesSent < requestBody.Length
                 ' Math.Min caps the last write at the bytes left, so adding a full chunkSize
                 ' afterwards only ends the loop.
-                bytesToRead = Math.Min(chunkSize, Buffer.Length - totalBytesSent)
-                bytesRead = bytesRead + bytesToRead
-                fs.Write(Buffer, totalBytesSent, bytesToRead)
+                bytesToWrite = Math.Min(chunkSize, requestBody.Length - totalBytesSent)
+                requestStream.Write(requestBody, totalBytesSent, bytesToWrite)
                 totalBytesSent = totalBytesSent + chunkSize
             End While
 
             'Close request stream
-            fs.Close()
+            requestStream.Close()
 
             response = request.GetResponse()
             Dim responseStream As Stream = response.GetResponseStream()
             Dim streamReader As StreamReader = New StreamReader(responseStream)
-            Dim [String] As String = streamReader.ReadToEnd()
+            streamReader.ReadToEnd()
             responseStream.Close()
             streamReader.Close()
             If (response.StatusCode = HttpStatusCode.ExpectationFailed) Then
@@ -142,7 +137,7 @@ Public Class SASamsInterfaceHTTPProcessor
                 'if this didn't work, look at one or more 100 continue responses:
                 'on getting one, clear out the socket, get the next line, and see if it's a 100 continue or the final response.
 
-                PVersion = HttpVersion.Version10
+                protocolVersion = HttpVersion.Version10
                 sendFile(userId, userPassword, fileName, filePath, emisNumber)
             End If
         Catch ex As Exception
@@ -159,12 +154,12 @@ Public Class SASamsInterfaceHTTPProcessor
     ''' </summary>
     Public Function receiveFile(ByVal userId As String, ByVal userPassword As String, ByVal fileName As String, ByVal filePath As String, ByVal requestType As String, ByVal emisNumber As String) As Boolean
         Dim readBytes As Integer
-        Dim binaryWriter As FileStream
+        Dim outputFile As FileStream
         Dim encoder As ASCIIEncoding
-        Dim pvInputData As String = ""
+        Dim formData As String = ""
         Dim byteData As Byte()
         Dim postStream As Stream
-        Dim GrabedStream As Stream
+        Dim responseStream As Stream
         Dim tempBuffer(4096) As Byte
         Dim MemStream As New MemoryStream
         Dim responseBuffer() As Byte
@@ -180,13 +175,13 @@ Public Class SASamsInterfaceHTTPProcessor
 
             ' Values are sent as given, so each must already be form-encoded; the leading "&"
             ' makes an empty first pair.
-            pvInputData = "&userId=" & userId & "&password=" & userPassword & "&fileName=" & fileName & "&requestType=" & requestType & "&uniqueDirectory=" & emisNumber
+            formData = "&userId=" & userId & "&password=" & userPassword & "&fileName=" & fileName & "&requestType=" & requestType & "&uniqueDirectory=" & emisNumber
 
             ' ASCIIEncoding turns any non-ASCII character into "?".
             encoder = New ASCIIEncoding
 
             ' Encode the form data and perform a synchronous post.
-            byteData = encoder.GetBytes(pvInputData)
+            byteData = encoder.GetBytes(formData)
             request.ContentLength = byteData.Length
 
             'Prepare  PostStream 
@@ -195,27 +190,27 @@ Public Class SASamsInterfaceHTTPProcessor
             postStream.Close()
 
             response = request.GetResponse()
-            GrabedStream = response.GetResponseStream
+            responseStream = response.GetResponseStream
             ' The body is read until Read returns 0, so a response without a length is still taken
             ' in full.
             Do
-                readBytes = GrabedStream.Read(tempBuffer, 0, 4096)
+                readBytes = responseStream.Read(tempBuffer, 0, 4096)
                 If readBytes > 0 Then MemStream.Write(tempBuffer, 0, readBytes)
             Loop While readBytes > 0
 
             response.Close()
-            GrabedStream.Close()
+            responseStream.Close()
 
             If MemStream.ToArray().Length > 0 Then
                 ' FileMode.Create overwrites an existing file, and FileShare.None blocks other
                 ' access while it is written.
-                binaryWriter = New FileStream(filePath + "\" + fileName, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
+                outputFile = New FileStream(filePath + "\" + fileName, FileMode.Create, FileAccess.ReadWrite, FileShare.None)
                 MemStream.Position = 0
                 ReDim responseBuffer(MemStream.Length - 1)
                 Call MemStream.Read(responseBuffer, 0, responseBuffer.Length)
-                binaryWriter.Write(responseBuffer, 0, responseBuffer.Length)
+                outputFile.Write(responseBuffer, 0, responseBuffer.Length)
                 MemStream.Close()
-                binaryWriter.Close()
+                outputFile.Close()
                 receiveFile = True
             Else
                 receiveFile = False

@@ -8,7 +8,6 @@ Partial Public Class SASamsInterfaceProcessor
     Private Sub GetParentsInbulk()
         Dim objParent As New ParentDetails
         Dim parent As ParentDetails
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
         ' Loads at most once per processor. An empty result leaves the list empty, so the next
         ' call runs the query again.
@@ -73,7 +72,6 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Private Sub GetLearnerMovementInBulk()
         Dim objLearnerMovement As New LearnerMovement
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
         If (LearnerMovementList.Count > 0) Then Return
@@ -121,7 +119,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' SBA marks for one data year, with the subject's LuritsCode and the report cycle number.
     ''' </summary>
     Private Sub GetSchoolSBAMarksInBulk()
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
+        Dim currentYear As String = Format(DateTime.Now, "yyyy")
         Dim objLearnerSBAMarks As New LearnerSBAMarks
         Dim datayear As String = String.Empty
         If (SBAMarksList.Count > 0) Then Return
@@ -140,7 +138,7 @@ Partial Public Class SASamsInterfaceProcessor
             If String.Equals(System.Configuration.ConfigurationManager.AppSettings.Get("LoadForPreviousYear"), "true", StringComparison.CurrentCultureIgnoreCase) And DateTime.Now.Month < monthCheck Then
                 datayear = (DateTime.Now.Year - 1)
             Else
-                datayear = currentdate
+                datayear = currentYear
             End If
 
             sql = " " &
@@ -166,7 +164,6 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Private Sub GetSchoolSubjectsInBulk()
         Dim objLearnerSubject As New LearnerSubjects
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
 
         If (LearnerSubjectList.Count > 0) Then Return
@@ -198,9 +195,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Private Sub GetSchoolLearnerProgressionInBulk()
         Dim objProgression As New LearnerProgression
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
-        Dim blockDate As Object = (CDbl(currentdate) - 1).ToString() + "1206"
 
         If (LearnerProgressionList.Count > 0) Then Return
 
@@ -240,9 +235,8 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Staff leave for the current calendar year only, compared as the four-digit year string.
     ''' </summary>
     Private Sub GetPersonnelLeaveOfAbsenceInBulk()
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
+        Dim currentYear As String = Format(DateTime.Now, "yyyy")
 
-        Dim blockDate As Object = (CDbl(currentdate) - 1).ToString() + "1206"
         Dim objLeave As New PersonnelLeaveOfAbsence
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
@@ -256,7 +250,7 @@ Partial Public Class SASamsInterfaceProcessor
 
             sql = "SELECT Staffleave.LinkId, Staffleave.DateStart, Staffleave.DateEnd, Staffleave.Type as LeaveType, " &
                   "Staffleave.Days, Staffleave.Comment, Staffleave.PersonnelCategory, Staffleave.Year as LeaveYear " &
-                  "FROM Staffleave WHERE Staffleave.Year= '" & currentdate & "'"
+                  "FROM Staffleave WHERE Staffleave.Year= '" & currentYear & "'"
 
 
             getRows(sql)
@@ -304,9 +298,8 @@ Partial Public Class SASamsInterfaceProcessor
     ''' rule as GetSchoolSBAMarksInBulk.
     ''' </summary>
     Private Sub GetSchoolDisciplinaryInBulk()
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
+        Dim currentYear As String = Format(DateTime.Now, "yyyy")
 
-        Dim blockDate As Object = (CDbl(currentdate) - 1).ToString() + "1206"
         Dim objDisc As New DisciplinaryRecords
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
@@ -328,7 +321,7 @@ Partial Public Class SASamsInterfaceProcessor
             If String.Equals(System.Configuration.ConfigurationManager.AppSettings.Get("LoadForPreviousYear"), "true", StringComparison.CurrentCultureIgnoreCase) And DateTime.Now.Month < monthCheck Then
                 datayear = DateTime.Now.Year - 1
             Else
-                datayear = currentdate
+                datayear = currentYear
             End If
 
             ' Comment and Option are aliased, and the rows are read under those aliases, Comments
@@ -375,9 +368,7 @@ Partial Public Class SASamsInterfaceProcessor
     ''' All recorded absences, with no year filter.
     ''' </summary>
     Private Sub GetSchoolAbsenteeismInBulk()
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
-        Dim blockDate As Object = (CDbl(currentdate) - 1).ToString() + "1206"
         Dim objAbsent As New LearnerAbsenteeism
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
@@ -460,9 +451,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim alteredDate As Nullable(Of DateTime)
         Dim alteredDateString As String
 
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
-        Dim blockDate As Object = (CDbl(currentdate) - 1).ToString() + "1206"
         ' The early return ignores category. Once any category has been loaded, a later call with
         ' a different category returns without loading it.
         If (MortalityList.Count > 0) Then Return
@@ -512,7 +501,6 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Private Sub GetBulkSGBInformation()
         Dim objSgbMember As New SGBMemberDetails
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
         dsPrevious = ds
 
@@ -600,7 +588,6 @@ Partial Public Class SASamsInterfaceProcessor
     ''' </summary>
     Private Sub GetBulkSchoolGovernanceMembership()
         Dim objGovernance As New SchoolGovernanceMemberDetails
-        Dim currentdate As String = Format(DateTime.Now, "yyyy")
 
         dsPrevious = ds
 

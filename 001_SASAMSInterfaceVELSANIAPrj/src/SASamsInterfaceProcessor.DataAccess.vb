@@ -214,7 +214,7 @@ Partial Public Class SASamsInterfaceProcessor
       daSystem.UpdateCommand.Parameters.Add("@SchoolDatabaseID", OleDbType.Integer).Value = tmpObj
 
       ' update the dataset back to the data source
-      Dim updcnt As Integer = daSystem.Update(dsSystem)
+      daSystem.Update(dsSystem)
 
       ' release the data adapter update command
       daSystem.UpdateCommand.Parameters.Clear()
@@ -277,7 +277,7 @@ Partial Public Class SASamsInterfaceProcessor
     Dim tmpObj As Object = ds.Tables(0).Rows(0).Item("deploymentId")
     da.UpdateCommand.Parameters.Add("@deploymentId", OleDbType.Integer).Value = tmpObj
     ' update the dataset back to the data source
-    Dim updcnt As Integer = da.Update(ds)
+    da.Update(ds)
     ' release the data adapter update command
     da.UpdateCommand.Parameters.Clear()
     da.UpdateCommand.Dispose()
@@ -330,7 +330,7 @@ Partial Public Class SASamsInterfaceProcessor
       Dim tmpObj As Object = dsSystem.Tables(0).Rows(0).Item("TransactionFileID")
       daSystem.UpdateCommand.Parameters.Add("@fileTxID", OleDbType.Integer).Value = tmpObj
       ' update the dataset back to the data source
-      Dim updcnt As Integer = daSystem.Update(dsSystem)
+      daSystem.Update(dsSystem)
       ' release the data adapter update command
       daSystem.UpdateCommand.Parameters.Clear()
       daSystem.UpdateCommand.Dispose()
@@ -378,7 +378,7 @@ Partial Public Class SASamsInterfaceProcessor
       Dim tmpObj As Object = dsSystem.Tables(0).Rows(0).Item("TransactionFileID")
       daSystem.UpdateCommand.Parameters.Add("@fileTxID", OleDbType.Integer).Value = tmpObj
       ' update the dataset back to the data source
-      Dim updcnt As Integer = daSystem.Update(dsSystem)
+      daSystem.Update(dsSystem)
       ' release the data adapter update command
       daSystem.UpdateCommand.Parameters.Clear()
       daSystem.UpdateCommand.Dispose()
@@ -427,7 +427,7 @@ Partial Public Class SASamsInterfaceProcessor
       Dim tmpObj As Object = dsSystem.Tables(0).Rows(0).Item("TransactionFileID")
       daSystem.UpdateCommand.Parameters.Add("@fileTxID", OleDbType.Integer).Value = tmpObj
       ' update the dataset back to the data source
-      Dim updcnt As Integer = daSystem.Update(dsSystem)
+      daSystem.Update(dsSystem)
 
       ' release the data adapter update command
       daSystem.UpdateCommand.Parameters.Clear()
@@ -500,15 +500,15 @@ Partial Public Class SASamsInterfaceProcessor
     'i.e. only the values in the even numbered positions are doubled.
     Dim oddEvenIndx = 1
     Dim operandVal As Integer
-    Dim prodVal As Integer = 0
-    Dim quotient, reminder As Integer
+    Dim digitSum As Integer = 0
+    Dim quotient, remainder As Integer
     For indx = 0 To nationalIdNumber.Trim().Length - 1
       operandVal = CInt(nationalIdNumber.Trim().Substring(indx, 1))
       ' DivRem of the zero-based index by 2 leaves 1 for indexes 1, 3 … 11, which are positions 2
       ' to 12 counted from one, so only those six digits are doubled. The last digit, at index 12,
       ' is never doubled.
-      quotient = Math.DivRem(indx, 2, reminder)
-      If reminder = oddEvenIndx Then
+      quotient = Math.DivRem(indx, 2, remainder)
+      If remainder = oddEvenIndx Then
         operandVal = operandVal * 2
       End If
       ' for step 3
@@ -519,18 +519,18 @@ Partial Public Class SASamsInterfaceProcessor
         operandVal = operandVal - 9
       End If
       ' accumulate values
-      prodVal = prodVal + operandVal
+      digitSum = digitSum + operandVal
     Next
     ' a sum of zero is not valid
-    If prodVal = 0 Then
+    If digitSum = 0 Then
       ' Thirteen zeros would otherwise pass, since 0 divides by 10.
       Return False
     End If
     ' Ensure resultant value is divisible by 10 without leaving a remainder
-    quotient = Math.DivRem(prodVal, 10, reminder)
+    quotient = Math.DivRem(digitSum, 10, remainder)
     ' Thirteen terms of at most 9 keep the sum at most 117, so it cannot overflow. A sum of 40
     ' passes and a sum of 43 fails.
-    If reminder = 0 Then
+    If remainder = 0 Then
       Return True
     End If
     Return False

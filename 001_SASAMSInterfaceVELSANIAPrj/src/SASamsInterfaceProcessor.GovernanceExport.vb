@@ -25,16 +25,16 @@ Partial Public Class SASamsInterfaceProcessor
         xmlp.encryptXML("PersonnelIDNumber", "lurits")
         nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Year", Nothing, Nothing, yearNow)
 
-        Dim sectionName As Object
-        sectionName = GetItemValue(rowIndex, "KinFName")
+        Dim columnValue As Object
+        columnValue = GetItemValue(rowIndex, "KinFName")
         ' Next-of-kin names go through the same length check as the person's own names. The third
         ' argument is the label shown in any warning.
-        sectionName = CheckPersonnelFirstNameOrSurnameLength(sectionName, personnelType, "Next of Kin First Name")
-        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinName", Nothing, Nothing, sectionName)
+        columnValue = CheckPersonnelFirstNameOrSurnameLength(columnValue, personnelType, "Next of Kin First Name")
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinName", Nothing, Nothing, columnValue)
 
-        sectionName = GetItemValue(rowIndex, "KinSName")
-        sectionName = CheckPersonnelFirstNameOrSurnameLength(sectionName, personnelType, "Next of Kin First SurnameName")
-        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinSurname", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "KinSName")
+        columnValue = CheckPersonnelFirstNameOrSurnameLength(columnValue, personnelType, "Next of Kin First SurnameName")
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinSurname", Nothing, Nothing, columnValue)
 
         nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinCellphone", Nothing, Nothing, "")
         nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "NextOfKinWorkTelephone", Nothing, Nothing, "")
@@ -51,7 +51,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim time As DateTime = DateTime.Now               ' Use current time
         ' The stamp has minute resolution, so two exports of the same category within one minute
         ' get the same stamp.
-        Dim timeFormated As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
+        Dim timeFormatted As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
         Dim yearNow As String = Format(DateTime.Now, "yyyy")
         Dim startDate As String = Format(DateTime.Now, "yyyy-MM-dd")
         Dim MisconductDate As String = ""
@@ -76,7 +76,7 @@ Partial Public Class SASamsInterfaceProcessor
             ' This method only sets the flag to True and never clears it.
             _dataFoundForExport = True
             headerNode = xmlp.addChildOfChild(rootNode, "Header", Nothing, Nothing, Nothing)
-            fileName = BuildFileName(transactionCategoryId, timeFormated)
+            fileName = BuildFileName(transactionCategoryId, timeFormatted)
 
 
             Dim i As Integer = 0
@@ -110,7 +110,7 @@ Partial Public Class SASamsInterfaceProcessor
         '   Create file name for export
         '
         Dim time As DateTime = DateTime.Now               ' Use current time
-        Dim timeFormated As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
+        Dim timeFormatted As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
         Dim yearNow As String = Format(DateTime.Now, "yyyy")
         Dim startDate As String = Format(DateTime.Now, "yyyy-MM-dd")
         Dim MisconductDate As String = ""
@@ -131,7 +131,7 @@ Partial Public Class SASamsInterfaceProcessor
         If ds.Tables(0).Rows.Count > 0 Then
             _dataFoundForExport = True
             headerNode = xmlp.addChildOfChild(rootNode, "Header", Nothing, Nothing, Nothing)
-            fileName = BuildFileName(transactionCategoryId, timeFormated)
+            fileName = BuildFileName(transactionCategoryId, timeFormatted)
 
 
             Dim i As Integer = 0
@@ -164,7 +164,7 @@ Partial Public Class SASamsInterfaceProcessor
         '   Create file name for export
         '
         Dim time As DateTime = DateTime.Now               ' Use current time
-        Dim timeFormated As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
+        Dim timeFormatted As String = Format(DateTime.Now, "yyyyMMdd_HHmm")
         Dim yearNow As String = Format(DateTime.Now, "yyyy")
         Dim startDate As String = Format(DateTime.Now, "yyyy-MM-dd")
         Dim MisconductDate As String = ""
@@ -188,7 +188,7 @@ Partial Public Class SASamsInterfaceProcessor
             PopulateParent()
             _dataFoundForExport = True
             headerNode = xmlp.addChildOfChild(rootNode, "Header", Nothing, Nothing, Nothing)
-            fileName = BuildFileName(transactionCategoryId, timeFormated)
+            fileName = BuildFileName(transactionCategoryId, timeFormatted)
 
 
             Dim i As Integer = 0
@@ -327,59 +327,59 @@ Partial Public Class SASamsInterfaceProcessor
     ''' nationalIDNumber is not written here; it is passed on to the next-of-kin section.
     ''' </summary>
     Private Sub CreatePersonnelBioDetails(rowIndex As Integer, personnelType As String, nationalIDNumber As String, yearNow As String)
-        Dim sectionName As Object
+        Dim columnValue As Object
         Dim personnelName As String = String.Empty
 
         ' TitleID
-        sectionName = GetItemValue(rowIndex, "Title")
+        columnValue = GetItemValue(rowIndex, "Title")
         ' GetItemValue must not return Nothing for Title, Race or HomeLanguage, because ToString
         ' is called on each.
-        sectionName = TitleHelper.GetTitleID(sectionName.ToString())
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TitleID", Nothing, Nothing, sectionName)
+        columnValue = TitleHelper.GetTitleID(columnValue.ToString())
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TitleID", Nothing, Nothing, columnValue)
 
         ' Educator/Staff First Name
-        sectionName = GetItemValue(rowIndex, "FName")
-        sectionName = CheckPersonnelFirstNameOrSurnameLength(sectionName, personnelType, "first name")
+        columnValue = GetItemValue(rowIndex, "FName")
+        columnValue = CheckPersonnelFirstNameOrSurnameLength(columnValue, personnelType, "first name")
         ' This holds the first name after any cut. Every later length warning for this person
         ' shows that value, so the first name must be read before the Persal, SACE and medical aid
         ' checks.
-        personnelName = sectionName
-        CreatePersonnelFirstName(sectionName)
+        personnelName = columnValue
+        CreatePersonnelFirstName(columnValue)
 
         ' Educator/Staff Surname
-        sectionName = GetItemValue(rowIndex, "SName")
-        sectionName = CheckPersonnelFirstNameOrSurnameLength(sectionName, personnelType, "surname")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersonnelSurname", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "SName")
+        columnValue = CheckPersonnelFirstNameOrSurnameLength(columnValue, personnelType, "surname")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersonnelSurname", Nothing, Nothing, columnValue)
 
         '   Persal number 
-        sectionName = GetItemValue(rowIndex, "PersalNumber")
+        columnValue = GetItemValue(rowIndex, "PersalNumber")
         ' The warning shows personnelName, so its text depends on the first name read above.
-        sectionName = CheckPersalNumber(sectionName, personnelName, personnelType)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalNumber", Nothing, Nothing, sectionName)
+        columnValue = CheckPersalNumber(columnValue, personnelName, personnelType)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalNumber", Nothing, Nothing, columnValue)
 
         ' SACE number
-        sectionName = GetItemValue(rowIndex, "DepCode")
-        sectionName = CheckSaceNumber(sectionName, personnelName, personnelType)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SACENumber", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "DepCode")
+        columnValue = CheckSaceNumber(columnValue, personnelName, personnelType)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SACENumber", Nothing, Nothing, columnValue)
 
         ' Gender
-        sectionName = GetItemValue(rowIndex, "Gender")
-        CreateGenderNode(sectionName)
+        columnValue = GetItemValue(rowIndex, "Gender")
+        CreateGenderNode(columnValue)
 
 
         ' PopulationGroupID
-        sectionName = GetItemValue(rowIndex, "Race")
-        sectionName = RaceHelper.GetRaceID(sectionName.ToString())
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PopulationGroupID", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "Race")
+        columnValue = RaceHelper.GetRaceID(columnValue.ToString())
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PopulationGroupID", Nothing, Nothing, columnValue)
 
         '  BirthDate
-        sectionName = ds.Tables(0).Rows(rowIndex)("BirthDate") ' This special one because we only use the date excluding time
-        sectionName = GetValidDate(sectionName)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BirthDate", Nothing, Nothing, sectionName)
+        columnValue = ds.Tables(0).Rows(rowIndex)("BirthDate") ' This special one because we only use the date excluding time
+        columnValue = GetValidDate(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BirthDate", Nothing, Nothing, columnValue)
 
         ' MaritalStatusID
-        sectionName = GetMaritalStatus(GetItemValue(rowIndex, "maritalstatus"))
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MaritalStatusID", Nothing, Nothing, sectionName)
+        columnValue = GetMaritalStatus(GetItemValue(rowIndex, "maritalstatus"))
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MaritalStatusID", Nothing, Nothing, columnValue)
 
         ' Personnel contact details
         CreatePersonnelContactdetails(rowIndex, personnelType, personnelName)
@@ -391,29 +391,29 @@ Partial Public Class SASamsInterfaceProcessor
         CreatePersonnelAddress(rowIndex, personnelName)
 
         'LanguageID
-        sectionName = GetItemValue(rowIndex, "HomeLanguage")
-        sectionName = LanguageHelper.GetLanguageID(sectionName.ToString())
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HomeLanguageID", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "HomeLanguage")
+        columnValue = LanguageHelper.GetLanguageID(columnValue.ToString())
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HomeLanguageID", Nothing, Nothing, columnValue)
 
         ' MedicalAidName
-        sectionName = GetItemValue(rowIndex, "MedName")
-        sectionName = CheckMedicalAidLength(sectionName, personnelName, personnelType)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidName", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "MedName")
+        columnValue = CheckMedicalAidLength(columnValue, personnelName, personnelType)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidName", Nothing, Nothing, columnValue)
 
         ' MedicalAidNumber
-        sectionName = GetItemValue(rowIndex, "MedNo")
-        sectionName = CheckMedicalAidNumberLength(sectionName, personnelName, personnelType)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidNumber", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "MedNo")
+        columnValue = CheckMedicalAidNumberLength(columnValue, personnelName, personnelType)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidNumber", Nothing, Nothing, columnValue)
 
         ' MedicalAidMainMember
-        sectionName = GetItemValue(rowIndex, "MainMember")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidMainMember", Nothing, Nothing, sectionName)
+        columnValue = GetItemValue(rowIndex, "MainMember")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MedicalAidMainMember", Nothing, Nothing, columnValue)
 
         ' Disability
         CreatePersonnelDisability(rowIndex)
         ' Date education service commenced
-        sectionName = ds.Tables(0).Rows(rowIndex)("DateJoined") ' This special one because we only use the date excluding time
-        CreatePersonnelDateRegisteredAtSchool(sectionName)
+        columnValue = ds.Tables(0).Rows(rowIndex)("DateJoined") ' This special one because we only use the date excluding time
+        CreatePersonnelDateRegisteredAtSchool(columnValue)
 
         ' Other bio info
         CreatePersonnelOtherBioInfo(rowIndex, personnelType)
@@ -428,22 +428,22 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Substring.
     ''' </summary>
     Private Function CheckSaceNumber(columnValue As Object, personnelName As String, personnelType As String) As Object
-        Dim lenght As Integer = 0
+        Dim maxLength As Integer = 0
         ' Any type other than "E", in any case, is reported as "staff member". The parameter is
         ' ByVal, so the caller's value is unchanged.
         personnelType = IIf(personnelType.Equals("E", StringComparison.InvariantCultureIgnoreCase), "educator", "staff member")
-        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("SaceNumber"), lenght)) Then
+        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("SaceNumber"), maxLength)) Then
             ' columnValue must not be Nothing. A value within the limit is returned as it came in,
             ' not converted to a string.
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " sace number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " sace number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         Else
-            lenght = 50
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " sace number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+            maxLength = 50
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " sace number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         End If
 
@@ -455,17 +455,17 @@ Partial Public Class SASamsInterfaceProcessor
     ''' Here personType goes into the warning as given, without the "E" mapping.
     ''' </summary>
     Private Function CheckNameOrSurname(columnValue As Object, personType As String, fieldType As String, ByVal personName As String) As Object
-        Dim lenght As Integer = 0
-        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("NameOrSurname"), lenght)) Then
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personType & " " & fieldType & " " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personType & " name= " & personName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+        Dim maxLength As Integer = 0
+        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("NameOrSurname"), maxLength)) Then
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personType & " " & fieldType & " " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personType & " name= " & personName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         Else
-            lenght = 50
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personType & " " & fieldType & " " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personType & " name= " & personName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+            maxLength = 50
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personType & " " & fieldType & " " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personType & " name= " & personName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         End If
 
@@ -479,18 +479,18 @@ Partial Public Class SASamsInterfaceProcessor
     ''' with no setting becomes its first 15 digits, and one warning line is written.
     ''' </summary>
     Private Function CheckPersalNumber(columnValue As Object, personnelName As String, personnelType As String) As Object
-        Dim lenght As Integer = 0
+        Dim maxLength As Integer = 0
         personnelType = IIf(personnelType.Equals("E", StringComparison.InvariantCultureIgnoreCase), "educator", "staff member")
-        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("PersalNumber"), lenght)) Then
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " persal number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("PersalNumber"), maxLength)) Then
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " persal number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         Else
-            lenght = 15
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " persal number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+            maxLength = 15
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " persal number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         End If
 
@@ -501,18 +501,18 @@ Partial Public Class SASamsInterfaceProcessor
     Private Function CheckIncomeTaxLength(columnValue As Object, personnelName As String, personnelType As String) As Object
         ' Uses the "IncomeTaxNo" setting, with a 20-character default. Values of 20 characters or
         ' fewer pass through untouched.
-        Dim lenght As Integer = 0
+        Dim maxLength As Integer = 0
         personnelType = IIf(personnelType.Equals("E", StringComparison.InvariantCultureIgnoreCase), "educator", "staff member")
-        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("IncomeTaxNo"), lenght)) Then
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " income tax number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+        If (Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings.Get("IncomeTaxNo"), maxLength)) Then
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " income tax number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         Else
-            lenght = 20
-            If (columnValue.ToString().Length > lenght) Then
-                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " income tax number " & columnValue & "' is invalid: Readjust to a valid required length of " & lenght.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
-                columnValue = columnValue.ToString().Substring(0, lenght)
+            maxLength = 20
+            If (columnValue.ToString().Length > maxLength) Then
+                writestream.WriteLine("WARNING FOR SA-SAMS The " & personnelType & " income tax number " & columnValue & "' is invalid: Readjust to a valid required length of " & maxLength.ToString() & "  (" & personnelType & " name= " & personnelName & ")")
+                columnValue = columnValue.ToString().Substring(0, maxLength)
             End If
         End If
 

@@ -155,7 +155,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub PopulateLearners()
         Dim currentYear As String
-        Dim rowCount As Integer
+        Dim rowIndex As Integer
         Dim oLearnerDetails As New LearnerDetails
         currentYear = Format(DateTime.Now, "yyyy")
         ' ds is saved because getRows leaves its result in ds, which the loop below then reads.
@@ -171,8 +171,8 @@ Partial Public Class SASamsInterfaceProcessor
             sql = " Select l.id, l.accessionNo,l.fname,l.sname,l.idno,l.grade, 'comp' as LearnerType from learner_info as l inner join Seriousincidents as s on l.id=s.CompLinkID where s.CompType = 1 UNION  Select l.id, l.accessionNo,l.fname,l.sname,l.idno,l.grade, 'perp' as LearnerType from learner_info as l  inner join Seriousincidents as s on l.id=s.PerpLinkID  where s.PerpType=1"
             getRows(sql)
 
-            For rowCount = 0 To ds.Tables(0).Rows.Count - 1
-                oLearnerDetails = New LearnerDetails(GetItemValue(rowCount, "id"), GetItemValue(rowCount, "accessionNo"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "idno"), GetItemValue(rowCount, "grade"), GetItemValue(rowCount, "LearnerType"))
+            For rowIndex = 0 To ds.Tables(0).Rows.Count - 1
+                oLearnerDetails = New LearnerDetails(GetItemValue(rowIndex, "id"), GetItemValue(rowIndex, "accessionNo"), GetItemValue(rowIndex, "fname"), GetItemValue(rowIndex, "sname"), GetItemValue(rowIndex, "idno"), GetItemValue(rowIndex, "grade"), GetItemValue(rowIndex, "LearnerType"))
                 LearnerDetailList.Add(oLearnerDetails)
             Next
         Finally
@@ -184,7 +184,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub PopulatePersonnel()
         Dim currentYear As String
-        Dim rowCount As Integer
+        Dim rowIndex As Integer
         Dim oPersonnelDetails As New PersonnelDetails
         currentYear = Format(DateTime.Now, "yyyy")
         dsPrevious = ds
@@ -203,8 +203,8 @@ Partial Public Class SASamsInterfaceProcessor
             sql = sql & " select StaffID as PersonnelID,sm.FName,sm.SName,sm.IDNumber,sm.PersalNumber, 'S' as personneltype,'perp' as incidenttype  from StaffMembers as sm inner join Seriousincidents as s on sm.StaffID=s.PerpLinkID where s.PerpType=4"
             getRows(sql)
 
-            For rowCount = 0 To ds.Tables(0).Rows.Count - 1
-                oPersonnelDetails = New PersonnelDetails(GetItemValue(rowCount, "PersonnelID"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "persalNumber"), GetItemValue(rowCount, "IDNumber"), GetItemValue(rowCount, "personneltype"), GetItemValue(rowCount, "incidenttype"))
+            For rowIndex = 0 To ds.Tables(0).Rows.Count - 1
+                oPersonnelDetails = New PersonnelDetails(GetItemValue(rowIndex, "PersonnelID"), GetItemValue(rowIndex, "fname"), GetItemValue(rowIndex, "sname"), GetItemValue(rowIndex, "persalNumber"), GetItemValue(rowIndex, "IDNumber"), GetItemValue(rowIndex, "personneltype"), GetItemValue(rowIndex, "incidenttype"))
                 PersonnelDetailList.Add(oPersonnelDetails)
             Next
         Finally
@@ -215,7 +215,7 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub PopulateParent()
         Dim currentYear As String
-        Dim rowCount As Integer
+        Dim rowIndex As Integer
         Dim oParentDetails As New ParentDetails
         currentYear = Format(DateTime.Now, "yyyy")
         dsPrevious = ds
@@ -227,8 +227,8 @@ Partial Public Class SASamsInterfaceProcessor
             sql = " select ParentId,FName,SName,IDNumber,'comp' as IncidentType  from  parent_info inner join Seriousincidents as s on parent_info.ParentId=s.CompLinkID where s.CompType=2  UNION  select ParentId,FName,SName,IDNumber,'perp' as IncidentType  from parent_info  inner join Seriousincidents as s on parent_info.ParentId=s.PerpLinkID where s.PerpType=2 "
             getRows(sql)
 
-            For rowCount = 0 To ds.Tables(0).Rows.Count - 1
-                oParentDetails = New ParentDetails(GetItemValue(rowCount, "ParentId"), GetItemValue(rowCount, "fname"), GetItemValue(rowCount, "sname"), GetItemValue(rowCount, "IDNumber"), GetItemValue(rowCount, "incidenttype"))
+            For rowIndex = 0 To ds.Tables(0).Rows.Count - 1
+                oParentDetails = New ParentDetails(GetItemValue(rowIndex, "ParentId"), GetItemValue(rowIndex, "fname"), GetItemValue(rowIndex, "sname"), GetItemValue(rowIndex, "IDNumber"), GetItemValue(rowIndex, "incidenttype"))
                 ParentDetailsList.Add(oParentDetails)
             Next
         Finally
@@ -346,15 +346,15 @@ Partial Public Class SASamsInterfaceProcessor
     End Sub
 
     Private Sub GetLearnerDetails(ByVal rowIndex As Integer, ByVal incidentType As String)
-        Dim comp As String
-        Dim incidentColVal As String
-        Dim ComplainantID As String
+        Dim partyRole As String
+        Dim gradeID As String
+        Dim partyLinkID As String
         If incidentType = "comp" Then
-            ComplainantID = GetItemValue(rowIndex, "CompLinkID")
-            comp = "Complainant"
+            partyLinkID = GetItemValue(rowIndex, "CompLinkID")
+            partyRole = "Complainant"
         Else
-            ComplainantID = GetItemValue(rowIndex, "PerpLinkID")
-            comp = "Perpetrator"
+            partyLinkID = GetItemValue(rowIndex, "PerpLinkID")
+            partyRole = "Perpetrator"
         End If
 
         ' Falls back to parsing the names on the incident row only when no learner rows were
@@ -362,18 +362,18 @@ Partial Public Class SASamsInterfaceProcessor
         ' Surname, GradeID or NationalIDNo element is written for this party.
         If LearnerDetailList IsNot Nothing And LearnerDetailList.Count > 0 Then
             For Each l As LearnerDetails In LearnerDetailList
-                If l.LearnerID = ComplainantID And l.IncidentType = incidentType Then
-                    incidentColVal = l.Grade
-                    If Not String.IsNullOrWhiteSpace(incidentColVal) Then
-                        incidentColVal = GetGradeID(incidentColVal)
+                If l.LearnerID = partyLinkID And l.IncidentType = incidentType Then
+                    gradeID = l.Grade
+                    If Not String.IsNullOrWhiteSpace(gradeID) Then
+                        gradeID = GetGradeID(gradeID)
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, comp + "Name", , , l.LearnerFirstName)
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, comp + "Surname", , , l.Surname)
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, comp + "GradeID", , , incidentColVal)
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, comp + "NationalIDNo", , , l.IDNumber)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, partyRole + "Name", , , l.LearnerFirstName)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, partyRole + "Surname", , , l.Surname)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, partyRole + "GradeID", , , gradeID)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, partyRole + "NationalIDNo", , , l.IDNumber)
                     ' Must follow the addChildOfChild call, because the element is found by its
                     ' name, Complainant or Perpetrator plus NationalIDNo.
-                    xmlp.encryptXML(comp + "NationalIDNo", "lurits")
+                    xmlp.encryptXML(partyRole + "NationalIDNo", "lurits")
                     Exit For
                 End If
             Next
@@ -453,15 +453,15 @@ Partial Public Class SASamsInterfaceProcessor
         complainantSurname = IIf(incidentType = "comp", GetItemValue(rowIndex, "CompName"), GetItemValue(rowIndex, "PerpName"))
         complainantSurname = GetComplainantSurname(complainantSurname)
 
-        Dim incidentColVal As String = IIf(incidentType = "comp", GetItemValue(rowIndex, "CompGrade"), GetItemValue(rowIndex, "PerpGrade"))
+        Dim gradeID As String = IIf(incidentType = "comp", GetItemValue(rowIndex, "CompGrade"), GetItemValue(rowIndex, "PerpGrade"))
 
-        If Not String.IsNullOrWhiteSpace(incidentColVal) Then
-            incidentColVal = GetGradeID(incidentColVal)
+        If Not String.IsNullOrWhiteSpace(gradeID) Then
+            gradeID = GetGradeID(gradeID)
         End If
 
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "Name", , , complainantName)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "Surname", , , complainantSurname)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "GradeID", , , incidentColVal)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "GradeID", , , gradeID)
         ' An empty NationalIDNo is still written and passed to encryptXML, so every party carries
         ' the same four elements.
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "NationalIDNo", , , "")
@@ -470,31 +470,31 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub GetParentDetails(ByVal rowIndex As Integer, ByVal incidentType As String)
         Dim complainant As String
-        Dim incidentColVal As Object
-        Dim ComplainantID As String
+        Dim gradeID As Object
+        Dim partyLinkID As String
 
         If incidentType = "comp" Then
-            ComplainantID = GetItemValue(rowIndex, "CompLinkID")
+            partyLinkID = GetItemValue(rowIndex, "CompLinkID")
             complainant = "Complainant"
         Else
-            ComplainantID = GetItemValue(rowIndex, "PerpLinkID")
+            partyLinkID = GetItemValue(rowIndex, "PerpLinkID")
             complainant = "Perpetrator"
         End If
 
         If ParentDetailsList IsNot Nothing And ParentDetailsList.Count > 0 Then
             For Each l As ParentDetails In ParentDetailsList
-                If l.ParentID = ComplainantID And l.IncidentType = incidentType Then
+                If l.ParentID = partyLinkID And l.IncidentType = incidentType Then
                     ' incidentType plus "grade" gives the column name compgrade or perpgrade on
                     ' the current incident row. The grade is not taken from the parent record.
-                    incidentColVal = GetItemValue(rowIndex, incidentType + "grade")
-                    If Not String.IsNullOrWhiteSpace(incidentColVal) Then
+                    gradeID = GetItemValue(rowIndex, incidentType + "grade")
+                    If Not String.IsNullOrWhiteSpace(gradeID) Then
                         ' Only a value that is not blank is mapped to a grade ID. A blank grade is
                         ' written as it is.
-                        incidentColVal = GetGradeID(incidentColVal)
+                        gradeID = GetGradeID(gradeID)
                     End If
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "Name", , , l.ParentName)
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "Surname", , , l.ParentSurname)
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "GradeID", , , incidentColVal)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "GradeID", , , gradeID)
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, complainant + "NationalIDNo", , , l.ParentIDNumber)
                     xmlp.encryptXML(complainant & "NationalIDNo", "lurits")
                     Exit For

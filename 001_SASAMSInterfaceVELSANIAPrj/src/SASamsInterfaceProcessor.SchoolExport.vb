@@ -10,8 +10,8 @@ Partial Public Class SASamsInterfaceProcessor
 
         ' Program to prepare the xml feed to the Department of Education in respect of school information
         ' required for payment of school subsidies
-        Dim CK As Object
-        Dim CK1 As Object
+        Dim columnValue As Object
+        Dim otherValue As Object
         ' The time is captured once, so the file name, DateCreated and TSDateLastUpdate all carry
         ' the same timestamp.
         Dim lastDateTime As DateTime = Now
@@ -35,12 +35,12 @@ Partial Public Class SASamsInterfaceProcessor
         ' null case falls back to selecting every row.
         getRows(sql)
         If ds.Tables(0).Rows.Count > 0 Then
-            CK = ds.Tables(0).Rows(0)(0)
-            If CK Is Nothing Or CK Is System.DBNull.Value Then
+            columnValue = ds.Tables(0).Rows(0)(0)
+            If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
                 sql = "select * from LuritsDatabaseDeployment"
             Else
-                Dim dID As Integer = CInt(CK)
-                sql = "select * from LuritsDatabaseDeployment where DeploymentId = " & CStr(dID)
+                Dim deploymentId As Integer = CInt(columnValue)
+                sql = "select * from LuritsDatabaseDeployment where DeploymentId = " & CStr(deploymentId)
             End If
         Else
             sql = "select * from LuritsDatabaseDeployment"
@@ -59,23 +59,23 @@ Partial Public Class SASamsInterfaceProcessor
         Else
             ' Only the first row is read. After the fallback query this may be any deployment row.
             row = 0
-            CK1 = ds.Tables(0).Rows(row)("DeploymentCode")
-            If CK1 Is Nothing Or CK1 Is System.DBNull.Value Then
+            otherValue = ds.Tables(0).Rows(row)("DeploymentCode")
+            If otherValue Is Nothing Or otherValue Is System.DBNull.Value Then
                 deploymentFound = False
                 deploymentCode = ""
             Else
-                deploymentCode = CK1.ToString.Trim
+                deploymentCode = otherValue.ToString.Trim
             End If
-            CK1 = ds.Tables(0).Rows(row)("DeploymentDate")
-            If CK1 Is Nothing Or CK1 Is System.DBNull.Value Then
+            otherValue = ds.Tables(0).Rows(row)("DeploymentDate")
+            If otherValue Is Nothing Or otherValue Is System.DBNull.Value Then
                 ' A missing date defaults to now. The deployment date check below then passes
                 ' unless the recorded processing date is later than now.
                 deploymentDate = DateTime.Now
             Else
-                deploymentDate = CK1
+                deploymentDate = otherValue
             End If
-            Dim dID As Integer = CInt(ds.Tables(0).Rows(row)("DeploymentId"))
-            setDeploymentData(dID, deploymentCode, deploymentDate)
+            Dim deploymentId As Integer = CInt(ds.Tables(0).Rows(row)("DeploymentId"))
+            setDeploymentData(deploymentId, deploymentCode, deploymentDate)
         End If
 
         rootNode = xmlp.addChildOfRoot("SchoolMaintenance", "xmlns", "urn:schoolmaint-schema")
@@ -93,22 +93,22 @@ Partial Public Class SASamsInterfaceProcessor
 
         ' Get the ministerial type flag
         row = 0
-        CK = ds.Tables(0).Rows(row)("TSSchoolStatus")
-        If CK Is Nothing Or CK Is System.DBNull.Value Then
-            CK = ""
+        columnValue = ds.Tables(0).Rows(row)("TSSchoolStatus")
+        If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+            columnValue = ""
         End If
-        schoolStatusId = CK
+        schoolStatusId = columnValue
 
 
         Try
             ' The column may be absent from General_Info, and any failure reading it leaves
             ' tsIncludesANA empty.
             If ds.Tables(0).Columns.Contains("TSIncludesANA") Then
-                CK = ds.Tables(0).Rows(row)("TSIncludesANA")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("TSIncludesANA")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                tsIncludesANA = CK
+                tsIncludesANA = columnValue
             Else
                 tsIncludesANA = ""
             End If
@@ -134,54 +134,54 @@ Partial Public Class SASamsInterfaceProcessor
             updateFeedbackFiles = True
         End If
 
-        CK = ds.Tables(0).Rows(row)("TSTransactionCategory")
-        If CK Is Nothing Or CK Is System.DBNull.Value Then
-            CK = ""
+        columnValue = ds.Tables(0).Rows(row)("TSTransactionCategory")
+        If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+            columnValue = ""
         End If
         Dim transactionCategory As String
-        transactionCategory = CK        ' Post-provisioning =2 ; Ministerial process = 3
+        transactionCategory = columnValue        ' Post-provisioning =2 ; Ministerial process = 3
 
         ' Get the provinceId from the sa-sams database
-        CK = ds.Tables(0).Rows(row)("ProvincialDep")
-        If CK Is Nothing Or CK Is System.DBNull.Value Then
-            CK = ""
+        columnValue = ds.Tables(0).Rows(row)("ProvincialDep")
+        If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+            columnValue = ""
         Else
             ' Names are lowercased but not trimmed, so they must match exactly. For example,
             ' "kwazulu natal" needs the space, and "KwaZulu-Natal" falls through to an empty
             ' provinceId.
-            Select Case CK.ToString.ToLower
+            Select Case columnValue.ToString.ToLower
                 Case "western cape"
-                    CK = "1"
+                    columnValue = "1"
                 Case "eastern cape"
-                    CK = "2"
+                    columnValue = "2"
                 Case "northern cape"
-                    CK = "3"
+                    columnValue = "3"
                 Case "free state"
-                    CK = "4"
+                    columnValue = "4"
                 Case "kwazulu natal"
-                    CK = "5"
+                    columnValue = "5"
                 Case "north west"
-                    CK = "6"
+                    columnValue = "6"
                 Case "gauteng"
-                    CK = "7"
+                    columnValue = "7"
                 Case "mpumalanga"
-                    CK = "8"
+                    columnValue = "8"
                 Case "limpopo"
-                    CK = "9"
+                    columnValue = "9"
                 Case "national"
-                    CK = "99"
+                    columnValue = "99"
                 Case Else
-                    CK = ""
+                    columnValue = ""
             End Select
         End If
-        provinceId = CK
+        provinceId = columnValue
 
-        CK = ds.Tables(0).Rows(row)("EmisCode")
-        If CK Is Nothing Or CK Is System.DBNull.Value Then
-            CK = ""
+        columnValue = ds.Tables(0).Rows(row)("EmisCode")
+        If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+            columnValue = ""
         End If
         ' The trimmed EMIS number is used in the file name, the report path and every record.
-        emisNumber = CK.ToString
+        emisNumber = columnValue.ToString
         emisNumber = emisNumber.Trim
 
         ' With category "3" the name takes the form SASAMSInterface_<emis>_Tx03_yyyyMMdd_HHmm.xml.
@@ -268,118 +268,118 @@ Partial Public Class SASamsInterfaceProcessor
                 topLayoutNode0 = xmlp.addChildOfChild(rootNode, "SchoolInformation")
                 topLayoutNode1 = xmlp.addChildOfChild(topLayoutNode0, "Record", "type", "2")
                 nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EmisNumber", , , emisNumber)
-                CK = ds.Tables(0).Rows(row)("PostAddress1")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PostAddress1")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoxPrivateBag", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoxPrivateBag", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("PostAddress2")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PostAddress2")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostOffice", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostOffice", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("PostCode")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PostCode")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoxBagPostalCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoxBagPostalCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Address1")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Address1")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
 
                 ' Added 4 November 2005
-                If CK.ToString.Trim.Length > 0 Then
+                If columnValue.ToString.Trim.Length > 0 Then
                     ' Tokens that parse as Int32 go to StreetNumber, and the last one wins. All
                     ' other tokens are appended to StreetName, each with a leading space. For
                     ' example, "12 Main Road" gives StreetNumber 12 and StreetName " Main Road".
                     ' "12A Main" gives an empty StreetNumber and StreetName " 12A Main".
-                    splitString = CK.ToString.Split(" ")
+                    splitString = columnValue.ToString.Split(" ")
                     Dim j As Integer = 0
-                    CK = ""
-                    CK1 = ""
+                    columnValue = ""
+                    otherValue = ""
                     Do While j < splitString.Length
                         Try
                             ' Double spaces produce empty tokens, and values beyond Int32
                             ' overflow. Both throw here and are appended to StreetName instead.
-                            CK = Convert.ToInt32(splitString(j))
+                            columnValue = Convert.ToInt32(splitString(j))
                         Catch ex As Exception
-                            CK1 = CK1 & " " & splitString(j)
+                            otherValue = otherValue & " " & splitString(j)
                         End Try
                         j = j + 1
                     Loop
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNumber", , , CK)
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", , , CK1)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNumber", , , columnValue)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", , , otherValue)
                 Else
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNumber", , , "")
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", , , "")
                 End If
 
-                CK = ds.Tables(0).Rows(row)("Address2")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Address2")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Suburb", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Suburb", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Address3")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Address3")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TownCityID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TownCityID", , , columnValue)
 
                 ' PostCode feeds both BoxBagPostalCode and PostalCode.
-                CK = ds.Tables(0).Rows(row)("PostCode")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PostCode")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostalCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostalCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("TelCode1")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("TelCode1")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
                     ' Only spaces and hyphens are removed, so "021 555-1234" becomes "0215551234".
                     ' Other separators such as brackets remain.
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TelephoneCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TelephoneCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Telephone1")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Telephone1")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Telephone", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Telephone", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("FaxCode")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("FaxCode")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FacsimileCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FacsimileCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Fax")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Fax")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Facsimile", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Facsimile", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("EMail")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("EMail")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Email", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Email", , , columnValue)
 
                 ' getRows replaces ds, so the General_Info set is kept here and put back after the
                 ' Educators lookup. An exit between the two would leave ds pointing at Educators.
@@ -390,17 +390,17 @@ Partial Public Class SASamsInterfaceProcessor
                 ' Only the first principal row is used. With no ORDER BY, which row comes first is
                 ' up to the database. Empty elements are written when no principal exists.
                 If r < ds.Tables(0).Rows.Count Then
-                    CK = ds.Tables(0).Rows(r)("Initials")
-                    If CK Is Nothing Or CK Is System.DBNull.Value Then
-                        CK = ""
+                    columnValue = ds.Tables(0).Rows(r)("Initials")
+                    If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                        columnValue = ""
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalInitials", , , CK)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalInitials", , , columnValue)
 
-                    CK = ds.Tables(0).Rows(r)("SName")
-                    If CK Is Nothing Or CK Is System.DBNull.Value Then
-                        CK = ""
+                    columnValue = ds.Tables(0).Rows(r)("SName")
+                    If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                        columnValue = ""
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalSurname", , , CK)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalSurname", , , columnValue)
                 Else
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalInitials", , , "")
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalSurname", , , "")
@@ -409,204 +409,204 @@ Partial Public Class SASamsInterfaceProcessor
                 ' General_Info, not Educators.
                 ds = dsPrevious
 
-                CK = ds.Tables(0).Rows(row)("TelCode2")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("TelCode2")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalTelephoneCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalTelephoneCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Telephone2")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Telephone2")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalTelephone", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrincipalTelephone", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("TelCode3")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("TelCode3")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "CellphoneCode", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "CellphoneCode", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Telephone3")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Telephone3")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    CK = CK.ToString.Trim.Replace(" ", "")
-                    CK = CK.ToString.Trim.Replace("-", "")
+                    columnValue = columnValue.ToString.Trim.Replace(" ", "")
+                    columnValue = columnValue.ToString.Trim.Replace("-", "")
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Cellphone", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Cellphone", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("PersalPayPoint")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PersalPayPoint")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalPayPointNumber", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalPayPointNumber", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("PersalComponent")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("PersalComponent")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalComponentNumber", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PersalComponentNumber", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("DoubleShifts")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = "0"
+                columnValue = ds.Tables(0).Rows(row)("DoubleShifts")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = "0"
                 Else
                     ' Only exact "N", "No", "Y" or "Yes" are recognised. Any other value,
                     ' including null, is sent as "0".
-                    Select Case CK
+                    Select Case columnValue
                         Case "N", "No"
-                            CK = "0"
+                            columnValue = "0"
                         Case "Y", "Yes"
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = "0"
+                            columnValue = "0"
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "DoubleShiftSchool", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "DoubleShiftSchool", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("HostSchool")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("HostSchool")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PlatoonHost", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PlatoonHost", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("EmisHostSchool")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("EmisHostSchool")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EmisHostSchool", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "EmisHostSchool", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("HostTime")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("HostTime")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HostTime", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HostTime", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("ExamAuthority")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("ExamAuthority")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamAuthority", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamAuthority", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("ExamCentre")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("ExamCentre")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamCentre", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamCentre", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("ExamCentreNumber")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("ExamCentreNumber")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamNumber", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamNumber", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Ownership")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = "1"
+                columnValue = ds.Tables(0).Rows(row)("Ownership")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = "1"
                 Else
                     ' Null and any value other than the two listed are sent as "1".
-                    Select Case CK
+                    Select Case columnValue
                         Case "Public"
-                            CK = "1"
+                            columnValue = "1"
                         Case "Private/Independent"
-                            CK = "2"
+                            columnValue = "2"
                         Case Else
-                            CK = "1"
+                            columnValue = "1"
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "InstitutionOwnership", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "InstitutionOwnership", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("LandOwnership")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
+                columnValue = ds.Tables(0).Rows(row)("LandOwnership")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
                     ' Null gives "1", but an unrecognised value gives "10". The same rule applies
                     ' to OwnerBuildings below.
-                    CK = "1"
+                    columnValue = "1"
                 Else
-                    Select Case CK.ToString.ToLower
+                    Select Case columnValue.ToString.ToLower
                         Case "govt"
-                            CK = "1"
+                            columnValue = "1"
                         Case "church"
-                            CK = "2"
+                            columnValue = "2"
                         Case "mine"
-                            CK = "3"
+                            columnValue = "3"
                         Case "farm"
-                            CK = "4"
+                            columnValue = "4"
                         Case "hospital"
-                            CK = "5"
+                            columnValue = "5"
                         Case "trust land"
-                            CK = "6"
+                            columnValue = "6"
                         Case "private company"
-                            CK = "7"
+                            columnValue = "7"
                         Case "private"
-                            CK = "8"
+                            columnValue = "8"
                         Case "factory"
-                            CK = "9"
+                            columnValue = "9"
                         Case Else
-                            CK = "10"
+                            columnValue = "10"
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OwnershipLand", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OwnershipLand", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("OwnerBuildings")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = "1"
+                columnValue = ds.Tables(0).Rows(row)("OwnerBuildings")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = "1"
                 Else
-                    Select Case CK.ToString.ToLower
+                    Select Case columnValue.ToString.ToLower
                         Case "govt"
-                            CK = "1"
+                            columnValue = "1"
                         Case "church"
-                            CK = "2"
+                            columnValue = "2"
                         Case "mine"
-                            CK = "3"
+                            columnValue = "3"
                         Case "farm"
-                            CK = "4"
+                            columnValue = "4"
                         Case "hospital"
-                            CK = "5"
+                            columnValue = "5"
                         Case "trust land"
-                            CK = "6"
+                            columnValue = "6"
                         Case "private company"
-                            CK = "7"
+                            columnValue = "7"
                         Case "private"
-                            CK = "8"
+                            columnValue = "8"
                         Case "factory"
-                            CK = "9"
+                            columnValue = "9"
                         Case Else
-                            CK = "10"
+                            columnValue = "10"
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OwnerBuildings", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OwnerBuildings", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Specialisation")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Specialisation")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
                     ' An unrecognised specialisation is sent as an empty value.
-                    Select Case CK.ToString.ToLower
+                    Select Case columnValue.ToString.ToLower
                         Case "agriculture"
-                            CK = "1"
+                            columnValue = "1"
                         Case "arts, drama, music or ballet"
-                            CK = "2"
+                            columnValue = "2"
                         Case "commercial"
-                            CK = "3"
+                            columnValue = "3"
                         Case "technical"
-                            CK = "4"
+                            columnValue = "4"
                         Case "comprehensive"
-                            CK = "5"
+                            columnValue = "5"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Specialisation", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Specialisation", , , columnValue)
 
                 ' Get lowest and highest grade settings
 
@@ -615,208 +615,208 @@ Partial Public Class SASamsInterfaceProcessor
                 getRows(sql)
                 r = 0
                 If r < ds.Tables(0).Rows.Count Then
-                    CK = ds.Tables(0).Rows(r)("LowestGrade")        ' retrieves the numeric grade on SA-SAMS
-                    If CK Is Nothing Or CK Is System.DBNull.Value Then
-                        CK = ""
+                    columnValue = ds.Tables(0).Rows(r)("LowestGrade")        ' retrieves the numeric grade on SA-SAMS
+                    If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                        columnValue = ""
                     Else
                         ' map the SA-SAMS numeric grade value to the LURITS grade value
-                        Select Case CK
+                        Select Case columnValue
                             ' The SA-SAMS grade n maps to n + 2 for -1 through 12. For example, 7
                             ' becomes "9". Values outside that range become empty.
                             Case -1
-                                CK = "1"
+                                columnValue = "1"
                             Case 0
-                                CK = "2"
+                                columnValue = "2"
                             Case 1
-                                CK = "3"
+                                columnValue = "3"
                             Case 2
-                                CK = "4"
+                                columnValue = "4"
                             Case 3
-                                CK = "5"
+                                columnValue = "5"
                             Case 4
-                                CK = "6"
+                                columnValue = "6"
                             Case 5
-                                CK = "7"
+                                columnValue = "7"
                             Case 6
-                                CK = "8"
+                                columnValue = "8"
                             Case 7
-                                CK = "9"
+                                columnValue = "9"
                             Case 8
-                                CK = "10"
+                                columnValue = "10"
                             Case 9
-                                CK = "11"
+                                columnValue = "11"
                             Case 10
-                                CK = "12"
+                                columnValue = "12"
                             Case 11
-                                CK = "13"
+                                columnValue = "13"
                             Case 12
-                                CK = "14"
+                                columnValue = "14"
                             Case Else
-                                CK = ""
+                                columnValue = ""
                         End Select
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LowestGrade", , , CK)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LowestGrade", , , columnValue)
 
-                    CK = ds.Tables(0).Rows(r)("HighestGrade")        ' retrieves the numeric grade on SA-SAMS
-                    If CK Is Nothing Or CK Is System.DBNull.Value Then
-                        CK = ""
+                    columnValue = ds.Tables(0).Rows(r)("HighestGrade")        ' retrieves the numeric grade on SA-SAMS
+                    If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                        columnValue = ""
                     Else
                         ' map the SA-SAMS numeric grade value to the LURITS grade value
-                        Select Case CK
+                        Select Case columnValue
                             Case -1
-                                CK = "1"
+                                columnValue = "1"
                             Case 0
-                                CK = "2"
+                                columnValue = "2"
                             Case 1
-                                CK = "3"
+                                columnValue = "3"
                             Case 2
-                                CK = "4"
+                                columnValue = "4"
                             Case 3
-                                CK = "5"
+                                columnValue = "5"
                             Case 4
-                                CK = "6"
+                                columnValue = "6"
                             Case 5
-                                CK = "7"
+                                columnValue = "7"
                             Case 6
-                                CK = "8"
+                                columnValue = "8"
                             Case 7
-                                CK = "9"
+                                columnValue = "9"
                             Case 8
-                                CK = "10"
+                                columnValue = "10"
                             Case 9
-                                CK = "11"
+                                columnValue = "11"
                             Case 10
-                                CK = "12"
+                                columnValue = "12"
                             Case 11
-                                CK = "13"
+                                columnValue = "13"
                             Case 12
-                                CK = "14"
+                                columnValue = "14"
                             Case Else
-                                CK = ""
+                                columnValue = ""
                         End Select
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HighestGrade", , , CK)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HighestGrade", , , columnValue)
                 Else
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LowestGrade", , , "")
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HighestGrade", , , "")
                 End If
                 ds = dsPrevious
 
-                CK = ds.Tables(0).Rows(row)("Multigrade")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Multigrade")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Multigrade", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Multigrade", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("SGBStatus")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = "0"
+                columnValue = ds.Tables(0).Rows(row)("SGBStatus")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = "0"
                 Else
                     ' Only "21" maps to "1". Null, "non21", "none" and anything else give "0".
-                    Select Case CK.ToString.ToLower
+                    Select Case columnValue.ToString.ToLower
                         Case "non21"
-                            CK = "0"
+                            columnValue = "0"
                         Case "none"
-                            CK = "0"
+                            columnValue = "0"
                         Case "21"
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = "0"
+                            columnValue = "0"
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Section21ID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Section21ID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("MaintainProperty")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("MaintainProperty")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
                     ' Boolean columns map False to "0" and True to "1". Null gives empty. The same
                     ' pattern is used for the service flags below.
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MaintainPropertyID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "MaintainPropertyID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("ExtraMural")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("ExtraMural")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExtraMuralID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExtraMuralID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Textbooks")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Textbooks")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TextbooksID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TextbooksID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Services")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Services")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ServicesID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ServicesID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("Abet")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("Abet")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "AbetID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "AbetID", , , columnValue)
 
-                CK = ds.Tables(0).Rows(row)("OtherFunctions")
-                If CK Is Nothing Or CK Is System.DBNull.Value Then
-                    CK = ""
+                columnValue = ds.Tables(0).Rows(row)("OtherFunctions")
+                If columnValue Is Nothing Or columnValue Is System.DBNull.Value Then
+                    columnValue = ""
                 Else
-                    Select Case CK
+                    Select Case columnValue
                         Case False
-                            CK = "0"
+                            columnValue = "0"
                         Case True
-                            CK = "1"
+                            columnValue = "1"
                         Case Else
-                            CK = ""
+                            columnValue = ""
                     End Select
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherFunctionsID", , , CK)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherFunctionsID", , , columnValue)
 
                 ' update the SA-SAMS database to indicate that the records were extracted
                 ' Correction reports then indicate this and records are verified later 
@@ -831,7 +831,7 @@ Partial Public Class SASamsInterfaceProcessor
                             "TSStatusFlag = @TSStatusFlag, TSDateLastUpdate = @TSDateLastUpdate, " &
                             "TSLastUpdatedBy = @TSLastUpdatedBy where SchoolID = @SchoolID")
 
-                CK = ds.Tables(0).Rows(row)("SchoolID")
+                columnValue = ds.Tables(0).Rows(row)("SchoolID")
                 da.UpdateCommand.Connection = dbConnection
                 ' OLE DB binds these parameters by position, not by name, so the Add calls must
                 ' stay in the same order as the @ names in the UPDATE statement.
@@ -839,7 +839,7 @@ Partial Public Class SASamsInterfaceProcessor
                 da.UpdateCommand.Parameters.Add("@TSStatusFlag", OleDbType.Integer).Value = "3"
                 da.UpdateCommand.Parameters.Add("@TSDateLastUpdate", OleDbType.Date).Value = lastDateTime
                 da.UpdateCommand.Parameters.Add("@TSLastUpdatedBy", OleDbType.VarChar).Value = "School Maintenance"
-                da.UpdateCommand.Parameters.Add("@SchoolID", OleDbType.Integer).Value = CK
+                da.UpdateCommand.Parameters.Add("@SchoolID", OleDbType.Integer).Value = columnValue
                 ' The parameter values are fixed, not mapped to source columns. Every row still
                 ' marked modified in the table at this point would run the same statement against
                 ' this row's SchoolID.

@@ -17,29 +17,29 @@ Partial Public Class SASamsInterfaceProcessor
     ''' <param name="errorCount"></param>
     ''' <remarks></remarks>
     Private Sub CheckIDNumberValueLength(ByVal rowIndex As Integer, ByRef errorCount As Integer, ByVal learnerName As String)
-        Dim idnumbrer As String = String.Empty
+        Dim idNumber As String = String.Empty
         Dim idnumberLength As Integer = 0
         Dim surname = GetItemValue(rowIndex, "SName")
         Dim idNo = GetItemValue(rowIndex, "IDNo")
         Dim accessionNo = GetItemValue(rowIndex, "AccessionNo")
-        idnumbrer = GetItemValue(rowIndex, "IDNo")
+        idNumber = GetItemValue(rowIndex, "IDNo")
         Dim citizenship = GetItemValue(rowIndex, "Citizenship")
 
         ' A blank ID, or a citizenship of Immigrant in any letter case, ends the check with no
         ' error counted.
-        If String.IsNullOrWhiteSpace(idnumbrer) Or String.Equals(citizenship.ToString, "Immigrant", StringComparison.CurrentCultureIgnoreCase) Then
+        If String.IsNullOrWhiteSpace(idNumber) Or String.Equals(citizenship.ToString, "Immigrant", StringComparison.CurrentCultureIgnoreCase) Then
             Return
         End If
 
         'Strip out spaces corretly and trim
-        idnumbrer = idnumbrer.Replace(" ", "")
+        idNumber = idNumber.Replace(" ", "")
         ' Spaces are taken out before measuring, so "12 345" counts as 5 characters.
-        idnumbrer = idnumbrer.Trim()
+        idNumber = idNumber.Trim()
 
         ' Only IDs longer than the limit are rejected; shorter ones pass this check. The value is
         ' measured but never written back.
         If Int32.TryParse(ConfigurationManager.AppSettings.Get("IDNumberLength"), idnumberLength) Then
-            If idnumbrer.Length > idnumberLength Then
+            If idNumber.Length > idnumberLength Then
                 errorCount += 1
 
                 rejectedListOfLearnersStream.WriteLine(String.Format("LEARNER [Name: {0} - AccessionNo: {1}] has invalid National ID Number length. number. Readjust to a valid ID Number length (13 digits).", surname & " " & learnerName, accessionNo))
@@ -50,7 +50,7 @@ Partial Public Class SASamsInterfaceProcessor
             'Invalid ID NUmber Length. Set it to 13 as default
             idnumberLength = 13
 
-            If idnumbrer.Length > idnumberLength Then
+            If idNumber.Length > idnumberLength Then
                 errorCount += 1
 
                 rejectedListOfLearnersStream.WriteLine(String.Format("LEARNER [Name: {0} - AccessionNo: {1}] has invalid National ID Number length. number. Readjust to a valid ID Number length (13 digits).", surname & " " & learnerName, accessionNo))
@@ -118,11 +118,10 @@ Partial Public Class SASamsInterfaceProcessor
         Dim accessionNo = GetItemValue(rowIndex, "AccessionNo")
         Dim registeredAtSchoolDate = GetItemValue(rowIndex, "TheDate")
         If Not String.IsNullOrWhiteSpace(registeredAtSchoolDate) Then
-            Dim registartedAtSchoolDateString As String = registeredAtSchoolDate
             Dim runtimeDate As DateTime = DateTime.MinValue
             ' DateTime.TryParse uses the current culture, so which date formats parse depends on
             ' the regional settings of the machine running this.
-            If Not DateTime.TryParse(registartedAtSchoolDateString, runtimeDate) Then
+            If Not DateTime.TryParse(registeredAtSchoolDate, runtimeDate) Then
                 errorCount += 1
                 rejectedListOfLearnersStream.WriteLine(String.Format("LEARNER [Name: {0} - AccessionNo: {1}] has invalid value for DateRegisteredAtSchool. Readjust to valid date (Refer to SA-SAMS Screen 3.1.1).", surname & " " & learnerName, accessionNo))
                 rejectedListOfLearnersStream.WriteLine()

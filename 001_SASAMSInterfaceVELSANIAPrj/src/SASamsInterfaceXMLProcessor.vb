@@ -48,7 +48,7 @@ Public Class SASamsInterfaceXMLProcessor
 
     End Function
 
-    Public Function addChildOfChild(ByVal xmlChild As XmlElement, ByVal childName As String, Optional ByVal attributeName As String = Nothing, Optional ByVal attributeValue As Object = Nothing, Optional ByVal nodeValue As Object = Nothing) As XmlElement
+    Public Function addChildOfChild(ByVal parentElement As XmlElement, ByVal childName As String, Optional ByVal attributeName As String = Nothing, Optional ByVal attributeValue As Object = Nothing, Optional ByVal nodeValue As Object = Nothing) As XmlElement
 
         If (Not childName = Nothing) Then
             xmlChildOfChild = xmlDocument.CreateElement(childName)
@@ -65,7 +65,7 @@ Public Class SASamsInterfaceXMLProcessor
                 xmlChildOfChild.InnerText = nodeValue
             End If
 
-            xmlChild.AppendChild(xmlChildOfChild)
+            parentElement.AppendChild(xmlChildOfChild)
 
             Return xmlChildOfChild
         End If
@@ -163,7 +163,6 @@ Public Class SASamsInterfaceXMLProcessor
         gzip.Close()
         fs.Close()
 
-        Dim results As String = "Uncompressed size = " & bytes.Length & ", compressed size = " & compressed.Length.ToString()
 
     End Sub
 
@@ -193,7 +192,6 @@ Public Class SASamsInterfaceXMLProcessor
 
                             xmlDocument = stripDocumentNamespace(xmlDocument)
 
-                            Dim results As String = "Compressed size = " & buffer.Length & ", decompressed size = " & length.ToString()
                         End Using
                     End Using
                 End If
@@ -277,32 +275,30 @@ Public Class SASamsInterfaceXMLProcessor
 
         ' Create a new RSA key and save it in the container.  This key will encrypt
         ' a symmetric key, which is then be embedded in the XML document.
-        Using rsaProvidee As New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
+        Using rsaProvider As New System.Security.Cryptography.RSACryptoServiceProvider(cspParams)
 
             ' A lurits key stored by updateKeys is public only; a key pair in the container was
             ' generated here, so the built-in key is used in its place.
-            If (keyContainerName = "lurits") And Not rsaProvidee.PublicOnly Then
-                rsaProvidee.FromXmlString("<RSAKeyValue><Modulus>tMftkYkPiwmTQFHJfxHH9Ta065YYzoh2lQvsP8vlCXr6lXA7LQ9tjiRsE9dwfU+OzrkBvQZs3GUGC3EoVDIVQ/zsLvfvD3CudRJwXdJcpuvs/1osaZ6n0KJ8ioqqucrZmClJVL9/SfEEFCNoHsr2PVaVksMjXBVLO8D5ds7Cwj0=</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>")
+            If (keyContainerName = "lurits") And Not rsaProvider.PublicOnly Then
+                rsaProvider.FromXmlString("<RSAKeyValue><Modulus>tMftkYkPiwmTQFHJfxHH9Ta065YYzoh2lQvsP8vlCXr6lXA7LQ9tjiRsE9dwfU+OzrkBvQZs3GUGC3EoVDIVQ/zsLvfvD3CudRJwXdJcpuvs/1osaZ6n0KJ8ioqqucrZmClJVL9/SfEEFCNoHsr2PVaVksMjXBVLO8D5ds7Cwj0=</Modulus><Exponent>AQAB</Exponent></RSAKeyValue>")
             End If
 
-            Dim publicKey As String = rsaProvidee.ToXmlString(False)
             ' Create a new TripleDES key.
             Dim symmetricKey As New System.Security.Cryptography.TripleDESCryptoServiceProvider
 
-            Dim cipherData As New System.Security.Cryptography.Xml.EncryptedKey()
+            Dim encryptedKey As New System.Security.Cryptography.Xml.EncryptedKey()
 
-            cipherData.CipherData = New System.Security.Cryptography.Xml.CipherData(System.Security.Cryptography.Xml.EncryptedXml.EncryptKey(symmetricKey.Key, rsaProvidee, False))
-            cipherData.EncryptionMethod = New System.Security.Cryptography.Xml.EncryptionMethod("http://www.w3.org/2001/04/xmlenc#rsa-1_5")
+            encryptedKey.CipherData = New System.Security.Cryptography.Xml.CipherData(System.Security.Cryptography.Xml.EncryptedXml.EncryptKey(symmetricKey.Key, rsaProvider, False))
+            encryptedKey.EncryptionMethod = New System.Security.Cryptography.Xml.EncryptionMethod("http://www.w3.org/2001/04/xmlenc#rsa-1_5")
 
-            Dim publicKey2 As String = rsaProvidee.ToXmlString(False)
 
             If (Not keyContainerName = "lurits") Then
-                Dim privateKey As String = rsaProvidee.ToXmlString(True) 'private key for SASAMS domain
+                Dim privateKey As String = rsaProvider.ToXmlString(True) 'private key for SASAMS domain
             End If
 
-            Dim symEn As New System.Security.Cryptography.Xml.KeyInfoName()
-            symEn.Value = keyContainerName
-            cipherData.KeyInfo.AddClause(symEn)
+            Dim keyName As New System.Security.Cryptography.Xml.KeyInfoName()
+            keyName.Value = keyContainerName
+            encryptedKey.KeyInfo.AddClause(keyName)
 
             Dim encryptedContent As New System.Security.Cryptography.Xml.EncryptedXml()
 
@@ -314,7 +310,7 @@ Public Class SASamsInterfaceXMLProcessor
             encryptedData.Id = keyContainerName 'name of the rsa Key (SASAMS domain) as we are using the element to store data
             encryptedData.EncryptionMethod = New System.Security.Cryptography.Xml.EncryptionMethod("http://www.w3.org/2001/04/xmlenc#tripledes-cbc")
             encryptedData.KeyInfo = New System.Security.Cryptography.Xml.KeyInfo()
-            encryptedData.KeyInfo.AddClause(New System.Security.Cryptography.Xml.KeyInfoEncryptedKey(cipherData))
+            encryptedData.KeyInfo.AddClause(New System.Security.Cryptography.Xml.KeyInfoEncryptedKey(encryptedKey))
             encryptedData.CipherData.CipherValue = encryptedElementData
 
 
