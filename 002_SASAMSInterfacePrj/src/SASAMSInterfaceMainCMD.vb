@@ -32,7 +32,7 @@ Module SASAMSInterfaceMainCMD
         Dim processedCount As Integer = 0
         Dim abnormallyProcessedCount As Integer = 0
         Dim schoolConfigurationFound As Boolean = False
-        Dim interfacePathSet As Boolean = False
+        Dim controlDatabaseRestored As Boolean = False
 
         Console.ForegroundColor = ConsoleColor.Red
         Console.BackgroundColor = ConsoleColor.White
@@ -79,7 +79,7 @@ Module SASAMSInterfaceMainCMD
                 Else
                     ' The control database is restored at most once per run, and only after the
                     ' first configuration file has been read successfully.
-                    If Not interfacePathSet Then
+                    If Not controlDatabaseRestored Then
                         If processingEnvironment = "o" Then
                             Dim backupControlPopFile As New FileInfo(getAppDataPath() & "\backup\SASAMSInterfaceControlPOP.mdb")
                             Dim controlPopFile As New FileInfo(getSysConfigPath() & "\SASAMSInterfaceControlPOP.mdb")
@@ -106,7 +106,7 @@ Module SASAMSInterfaceMainCMD
                             End If
                         End If
 
-                        interfacePathSet = True
+                        controlDatabaseRestored = True
                     End If
 
                     If processSchool(configurationFileName) Then
@@ -601,18 +601,18 @@ Module SASAMSInterfaceMainCMD
 
         Dim i As Integer
 
-        Dim productName As String
-        Dim lastSequenceNumber As Integer
-        Dim transactionNumber As String
-        Dim transactionDate As String
+        Dim fileEmisNumber As String
+        Dim parsedNumber As Integer
+        Dim fileTime As String
+        Dim fileDate As String
 
         Dim fileSystemHttpProcessor As SASamsInterfaceHTTPProcessor
         Dim productNamePart As String
-        Dim tempTransactionDate As String
-        Dim transactionNameParts As String
+        Dim transactionCategory As String
+        Dim fileNamePrefix As String
 
         Dim newlySentFiles As New ArrayList
-        Dim errfound As Boolean = True
+        Dim fileNameValid As Boolean = True
 
         ' In POP mode a new processor is created here, so getFileNames comes from the transmission
         ' register rather than createInterface.
@@ -620,7 +620,7 @@ Module SASAMSInterfaceMainCMD
             interfaceProcessor = New SASamsInterfaceProcessor
             interfaceProcessor.createPOPTransmissionRegister(filePath)
         End If
-        Dim sentFielCount As Integer = 0
+        Dim sentFileCount As Integer = 0
         Dim receivedFileCount As Integer = 0
         Try
             If ((schoolStatusId = "9" And processingEnvironment = "o") Or
@@ -644,12 +644,12 @@ Module SASAMSInterfaceMainCMD
                                                                         filePath & "\sent\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1), True)
 
 
-                                    sentFielCount += 1
+                                    sentFileCount += 1
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
                                     writestream.WriteLine(dateNow & "  INFO  Sent interface file '" & interfaceProcessor.getFilePaths(i) & "' via FTP")
 
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
-                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFielCount)
+                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFileCount)
                                 Else
                                     processingMessage = "FTP login did not succeed for host address '" & serverAddress &
                                            "' port '" & serverPort & "'"
@@ -666,75 +666,75 @@ Module SASAMSInterfaceMainCMD
                         ' Files with no name or path are skipped without being moved or logged.
                         If Not (interfaceProcessor.getFileNames(i) Is Nothing) And Not (interfaceProcessor.getFilePaths(i) Is Nothing) AndAlso
                                 (Not (interfaceProcessor.getFileNames(i).Trim = "") And Not (interfaceProcessor.getFilePaths(i).Trim = "")) Then
-                            errfound = True
+                            fileNameValid = True
 
                             Try
                                 'Check file names 
 
                                 fileName = interfaceProcessor.getFileNames(i).Trim()
 
-                                productName = fileName.Substring(fileName.IndexOf("_") + 1)
-                                productName = productName.Remove(productName.IndexOf("_"))
-                                If productName = Nothing Then
-                                    errfound = False
-                                ElseIf productName.ToString = "" Then
-                                    errfound = False
+                                fileEmisNumber = fileName.Substring(fileName.IndexOf("_") + 1)
+                                fileEmisNumber = fileEmisNumber.Remove(fileEmisNumber.IndexOf("_"))
+                                If fileEmisNumber = Nothing Then
+                                    fileNameValid = False
+                                ElseIf fileEmisNumber = "" Then
+                                    fileNameValid = False
                                 End If
-                                lastSequenceNumber = CInt(productName)
+                                parsedNumber = CInt(fileEmisNumber)
 
 
-                                tempTransactionDate = fileName.Substring(fileName.IndexOf("_Tx") + 3)
-                                tempTransactionDate = tempTransactionDate.Remove(tempTransactionDate.IndexOf("_"))
-                                lastSequenceNumber = CInt(tempTransactionDate)
-                                If Not (fileName.Contains("_" & productName & "_Tx" & tempTransactionDate & "_")) Then
-                                    errfound = False
-                                End If
-
-
-                                transactionDate = fileName.Remove(fileName.LastIndexOf("_"))
-                                transactionDate = transactionDate.Substring(transactionDate.LastIndexOf("_") + 1)
-                                lastSequenceNumber = CInt(transactionDate)
-                                If Not (transactionDate.Length = 8) Then
-                                    errfound = False
+                                transactionCategory = fileName.Substring(fileName.IndexOf("_Tx") + 3)
+                                transactionCategory = transactionCategory.Remove(transactionCategory.IndexOf("_"))
+                                parsedNumber = CInt(transactionCategory)
+                                If Not (fileName.Contains("_" & fileEmisNumber & "_Tx" & transactionCategory & "_")) Then
+                                    fileNameValid = False
                                 End If
 
-                                transactionNumber = fileName.Substring(fileName.LastIndexOf("_") + 1)
-                                transactionNumber = transactionNumber.Remove(transactionNumber.IndexOf(".xml"))
-                                lastSequenceNumber = CInt(transactionNumber)
-                                If Not (transactionNumber.Length = 4) Then
-                                    errfound = False
+
+                                fileDate = fileName.Remove(fileName.LastIndexOf("_"))
+                                fileDate = fileDate.Substring(fileDate.LastIndexOf("_") + 1)
+                                parsedNumber = CInt(fileDate)
+                                If Not (fileDate.Length = 8) Then
+                                    fileNameValid = False
                                 End If
 
-                                If Not (fileName.EndsWith("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml")) Then
-                                    errfound = False
+                                fileTime = fileName.Substring(fileName.LastIndexOf("_") + 1)
+                                fileTime = fileTime.Remove(fileTime.IndexOf(".xml"))
+                                parsedNumber = CInt(fileTime)
+                                If Not (fileTime.Length = 4) Then
+                                    fileNameValid = False
                                 End If
 
-                                transactionNameParts = fileName.Remove(fileName.LastIndexOf("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml"))
+                                If Not (fileName.EndsWith("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml")) Then
+                                    fileNameValid = False
+                                End If
+
+                                fileNamePrefix = fileName.Remove(fileName.LastIndexOf("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml"))
 
                                 Try
-                                    lastSequenceNumber = CInt(transactionNameParts)
-                                    errfound = False
+                                    parsedNumber = CInt(fileNamePrefix)
+                                    fileNameValid = False
                                 Catch exc As Exception
 
                                 End Try
 
-                                If transactionNameParts.Contains("_") Then
-                                    errfound = False
+                                If fileNamePrefix.Contains("_") Then
+                                    fileNameValid = False
                                 End If
 
-                                productNamePart = transactionNameParts.Replace("Interface", "")
+                                productNamePart = fileNamePrefix.Replace("Interface", "")
                                 If productNamePart = "" Then
-                                    errfound = False
+                                    fileNameValid = False
                                 End If
 
 
                             Catch ex As Exception
-                                errfound = False
+                                fileNameValid = False
                             End Try
 
                             ' Invalid files are moved to errors, overwriting any file of the same
                             ' name, and the loop goes on to the next file.
-                            If Not errfound Then
+                            If Not fileNameValid Then
                                 My.Computer.FileSystem.MoveFile(interfaceProcessor.getFilePaths(i),
                                                                 filePath & "\errors\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1), True)
                                 dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
@@ -753,13 +753,13 @@ Module SASAMSInterfaceMainCMD
                                     My.Computer.FileSystem.MoveFile(interfaceProcessor.getFilePaths(i),
                                                                     filePath & "\sent\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1), True)
 
-                                    sentFielCount += 1
+                                    sentFileCount += 1
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
                                     writestream.WriteLine(dateNow & "  INFO  Sent interface file '" & interfaceProcessor.getFilePaths(i) & "' via HTTP")
                                     writestreamSystem.WriteLine(dateNow & "  INFO  Sent interface file '" & interfaceProcessor.getFilePaths(i) & "' via HTTP")
 
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
-                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFielCount)
+                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFileCount)
 
                                     newlySentFiles.Add(filePath & "\sent\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1))
                                 Catch ex As Exception
@@ -792,66 +792,66 @@ Module SASAMSInterfaceMainCMD
                     filename = filename.Replace("/", "\")
 
                     ' ArrayList.BinarySearch needs the sort above. It compares full path strings.
-                    Dim OK As Integer = newlySentFiles.BinarySearch(filename)
-                    If OK >= 0 Then
+                    Dim sentIndex As Integer = newlySentFiles.BinarySearch(filename)
+                    If sentIndex >= 0 Then
                         'No need to get feedback just copied over
                         Continue For
                     Else
 
                         ' This is an old file from prev runs
                         Dim shortFileName As String
-                        Dim mainFileName As String
+                        Dim shortFileNamePrefix As String
                         Try
                             shortFileName = filename.Trim.Substring(filename.LastIndexOf("\") + 1)
 
-                            productName = shortFileName.Substring(shortFileName.IndexOf("_") + 1)
-                            productName = productName.Remove(productName.IndexOf("_"))
-                            If productName = Nothing Then
+                            fileEmisNumber = shortFileName.Substring(shortFileName.IndexOf("_") + 1)
+                            fileEmisNumber = fileEmisNumber.Remove(fileEmisNumber.IndexOf("_"))
+                            If fileEmisNumber = Nothing Then
                                 Continue For
-                            ElseIf productName.ToString = "" Then
-                                Continue For
-                            End If
-                            lastSequenceNumber = CInt(productName)
-
-                            tempTransactionDate = shortFileName.Substring(shortFileName.IndexOf("_Tx") + 3)
-                            tempTransactionDate = tempTransactionDate.Remove(tempTransactionDate.IndexOf("_"))
-                            lastSequenceNumber = CInt(tempTransactionDate)
-                            If Not (shortFileName.Contains("_" & productName & "_Tx" & tempTransactionDate & "_")) Then
+                            ElseIf fileEmisNumber = "" Then
                                 Continue For
                             End If
+                            parsedNumber = CInt(fileEmisNumber)
 
-                            transactionDate = shortFileName.Remove(shortFileName.LastIndexOf("_"))
-                            transactionDate = transactionDate.Substring(transactionDate.LastIndexOf("_") + 1)
-                            lastSequenceNumber = CInt(transactionDate)
-                            If Not (transactionDate.Length = 8) Then
+                            transactionCategory = shortFileName.Substring(shortFileName.IndexOf("_Tx") + 3)
+                            transactionCategory = transactionCategory.Remove(transactionCategory.IndexOf("_"))
+                            parsedNumber = CInt(transactionCategory)
+                            If Not (shortFileName.Contains("_" & fileEmisNumber & "_Tx" & transactionCategory & "_")) Then
                                 Continue For
                             End If
 
-                            transactionNumber = shortFileName.Substring(shortFileName.LastIndexOf("_") + 1)
-                            transactionNumber = transactionNumber.Remove(transactionNumber.IndexOf(".xml"))
-                            lastSequenceNumber = CInt(transactionNumber)
-                            If Not (transactionNumber.Length = 4) Then
+                            fileDate = shortFileName.Remove(shortFileName.LastIndexOf("_"))
+                            fileDate = fileDate.Substring(fileDate.LastIndexOf("_") + 1)
+                            parsedNumber = CInt(fileDate)
+                            If Not (fileDate.Length = 8) Then
                                 Continue For
                             End If
 
-                            If Not (shortFileName.EndsWith("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml")) Then
+                            fileTime = shortFileName.Substring(shortFileName.LastIndexOf("_") + 1)
+                            fileTime = fileTime.Remove(fileTime.IndexOf(".xml"))
+                            parsedNumber = CInt(fileTime)
+                            If Not (fileTime.Length = 4) Then
                                 Continue For
                             End If
 
-                            mainFileName = shortFileName.Remove(shortFileName.LastIndexOf("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml"))
+                            If Not (shortFileName.EndsWith("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml")) Then
+                                Continue For
+                            End If
+
+                            shortFileNamePrefix = shortFileName.Remove(shortFileName.LastIndexOf("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml"))
 
                             Try
-                                lastSequenceNumber = CInt(mainFileName)
+                                parsedNumber = CInt(shortFileNamePrefix)
                                 Continue For
                             Catch exc As Exception
 
                             End Try
 
-                            If mainFileName.Contains("_") Then
+                            If shortFileNamePrefix.Contains("_") Then
                                 Continue For
                             End If
 
-                            productNamePart = mainFileName.Replace("Interface", "")
+                            productNamePart = shortFileNamePrefix.Replace("Interface", "")
                             If productNamePart = "" Then
                                 Continue For
                             End If
@@ -984,17 +984,17 @@ Module SASAMSInterfaceMainCMD
 
         Dim i As Integer
 
-        Dim productName As String
-        Dim lastSequenceNumber As Integer
-        Dim transactionNumber As String
-        Dim transactionDate As String
+        Dim fileEmisNumber As String
+        Dim parsedNumber As Integer
+        Dim fileTime As String
+        Dim fileDate As String
         Dim newlySentFiles As New ArrayList
 
         Dim productNamePart As String
-        Dim tempTransactionDate As String
-        Dim transactionNameParts As String
-        Dim errfound As Boolean = True
-        Dim sentFielCount As Integer = 0
+        Dim transactionCategory As String
+        Dim fileNamePrefix As String
+        Dim fileNameValid As Boolean = True
+        Dim sentFileCount As Integer = 0
         Dim objService As WCFServiceProcessor
         Dim response As Object
         Try
@@ -1007,9 +1007,9 @@ Module SASAMSInterfaceMainCMD
                 For i = 0 To interfaceProcessor.getFileNames.Length - 1
                     If Not (interfaceProcessor.getFileNames(i) Is Nothing) And Not (interfaceProcessor.getFilePaths(i) Is Nothing) AndAlso
                                 (Not (interfaceProcessor.getFileNames(i).Trim = "") And Not (interfaceProcessor.getFilePaths(i).Trim = "")) Then
-                        ' errfound stays True only when the name passes every check. False sends
+                        ' fileNameValid stays True only when the name passes every check. False sends
                         ' the file to the errors folder.
-                        errfound = True
+                        fileNameValid = True
 
                         Try
                             'Check file names 
@@ -1018,72 +1018,72 @@ Module SASAMSInterfaceMainCMD
 
                             ' With no underscore, IndexOf returns -1 and Remove(-1) throws, which
                             ' the catch also treats as an invalid name.
-                            productName = fileName.Substring(fileName.IndexOf("_") + 1)
-                            productName = productName.Remove(productName.IndexOf("_"))
-                            If productName = Nothing Then
-                                errfound = False
-                            ElseIf productName.ToString = "" Then
-                                errfound = False
+                            fileEmisNumber = fileName.Substring(fileName.IndexOf("_") + 1)
+                            fileEmisNumber = fileEmisNumber.Remove(fileEmisNumber.IndexOf("_"))
+                            If fileEmisNumber = Nothing Then
+                                fileNameValid = False
+                            ElseIf fileEmisNumber = "" Then
+                                fileNameValid = False
                             End If
-                            ' The assignment to lastSequenceNumber only forces CInt to throw on a
+                            ' The assignment to parsedNumber only forces CInt to throw on a
                             ' non-numeric piece; the catch below then marks the name invalid. The
                             ' same holds for the later CInt calls.
-                            lastSequenceNumber = CInt(productName)
+                            parsedNumber = CInt(fileEmisNumber)
 
 
-                            tempTransactionDate = fileName.Substring(fileName.IndexOf("_Tx") + 3)
-                            tempTransactionDate = tempTransactionDate.Remove(tempTransactionDate.IndexOf("_"))
-                            lastSequenceNumber = CInt(tempTransactionDate)
-                            If Not (fileName.Contains("_" & productName & "_Tx" & tempTransactionDate & "_")) Then
-                                errfound = False
+                            transactionCategory = fileName.Substring(fileName.IndexOf("_Tx") + 3)
+                            transactionCategory = transactionCategory.Remove(transactionCategory.IndexOf("_"))
+                            parsedNumber = CInt(transactionCategory)
+                            If Not (fileName.Contains("_" & fileEmisNumber & "_Tx" & transactionCategory & "_")) Then
+                                fileNameValid = False
                             End If
 
 
-                            transactionDate = fileName.Remove(fileName.LastIndexOf("_"))
-                            transactionDate = transactionDate.Substring(transactionDate.LastIndexOf("_") + 1)
-                            lastSequenceNumber = CInt(transactionDate)
-                            If Not (transactionDate.Length = 8) Then
-                                errfound = False
+                            fileDate = fileName.Remove(fileName.LastIndexOf("_"))
+                            fileDate = fileDate.Substring(fileDate.LastIndexOf("_") + 1)
+                            parsedNumber = CInt(fileDate)
+                            If Not (fileDate.Length = 8) Then
+                                fileNameValid = False
                             End If
 
-                            transactionNumber = fileName.Substring(fileName.LastIndexOf("_") + 1)
-                            transactionNumber = transactionNumber.Remove(transactionNumber.IndexOf(".xml"))
-                            lastSequenceNumber = CInt(transactionNumber)
-                            If Not (transactionNumber.Length = 4) Then
-                                errfound = False
+                            fileTime = fileName.Substring(fileName.LastIndexOf("_") + 1)
+                            fileTime = fileTime.Remove(fileTime.IndexOf(".xml"))
+                            parsedNumber = CInt(fileTime)
+                            If Not (fileTime.Length = 4) Then
+                                fileNameValid = False
                             End If
 
-                            If Not (fileName.EndsWith("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml")) Then
-                                errfound = False
+                            If Not (fileName.EndsWith("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml")) Then
+                                fileNameValid = False
                             End If
 
                             ' The prefix is whatever comes before the validated suffix. It must be
                             ' non-numeric, contain no underscore and still be non-empty once
                             ' "Interface" is removed.
-                            transactionNameParts = fileName.Remove(fileName.LastIndexOf("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml"))
+                            fileNamePrefix = fileName.Remove(fileName.LastIndexOf("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml"))
 
                             Try
-                                lastSequenceNumber = CInt(transactionNameParts)
-                                errfound = False
+                                parsedNumber = CInt(fileNamePrefix)
+                                fileNameValid = False
                             Catch exc As Exception
 
                             End Try
 
-                            If transactionNameParts.Contains("_") Then
-                                errfound = False
+                            If fileNamePrefix.Contains("_") Then
+                                fileNameValid = False
                             End If
 
-                            productNamePart = transactionNameParts.Replace("Interface", "")
+                            productNamePart = fileNamePrefix.Replace("Interface", "")
                             If productNamePart = "" Then
-                                errfound = False
+                                fileNameValid = False
                             End If
 
 
                         Catch ex As Exception
-                            errfound = False
+                            fileNameValid = False
                         End Try
 
-                        If Not errfound Then
+                        If Not fileNameValid Then
                             My.Computer.FileSystem.MoveFile(interfaceProcessor.getFilePaths(i),
                                                             filePath & "\errors\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1), True)
                             dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
@@ -1103,16 +1103,16 @@ Module SASAMSInterfaceMainCMD
                                     My.Computer.FileSystem.MoveFile(interfaceProcessor.getFilePaths(i),
                                                                 filePath & "\sent\" & interfaceProcessor.getFilePaths(i).Trim.Substring(interfaceProcessor.getFilePaths(i).LastIndexOf("\") + 1), True)
 
-                                    sentFielCount += 1
+                                    sentFileCount += 1
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
                                     writestream.WriteLine(dateNow & "  INFO  Sent interface file '" & interfaceProcessor.getFilePaths(i) & "' via HTTP")
                                     writestreamSystem.WriteLine(dateNow & "  INFO  Sent interface file '" & interfaceProcessor.getFilePaths(i) & "' via HTTP")
 
                                     dateNow = Format(Date.Now, "yyyy/MM/dd HH:mm")
-                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFielCount)
+                                    writestream.WriteLine(dateNow & "  INFO  Number of interface files sent so far = " & sentFileCount)
 
                                     ' Records the path the file was moved to, so
-                                    ' RecieveFeedbackFiles skips files uploaded in this run. The
+                                    ' ReceiveFeedbackFiles skips files uploaded in this run. The
                                     ' lookup compares whole path strings, so filePath must be
                                     ' written the way GetFiles reports it for the match to
                                     ' succeed.
@@ -1129,13 +1129,13 @@ Module SASAMSInterfaceMainCMD
                 Next
             End If
 
-            ' BinarySearch in RecieveFeedbackFiles needs the list sorted with the same default
+            ' BinarySearch in ReceiveFeedbackFiles needs the list sorted with the same default
             ' comparer.
             newlySentFiles.Sort()
 
             ' Feedback is requested only after every upload has finished. An upload exception
             ' returns earlier and skips it.
-            RecieveFeedbackFiles(newlySentFiles, filePath)
+            ReceiveFeedbackFiles(newlySentFiles, filePath)
         Catch ex As Exception
             ' The password is masked, but the user name and path are written to the school log.
             processingMessage = ex.Message & ex.StackTrace & " username: " & userId.Trim & " pasword: ********" & " filePath: " & filePath & "\receiving emis: " & emisNumber
@@ -1147,17 +1147,17 @@ Module SASAMSInterfaceMainCMD
     ''' Downloads feedback and report files for files uploaded in earlier runs. The allowed status
     ''' pairs here include "3" for "p" and "8" for "s", which the upload gate does not.
     ''' </summary>
-    Private Sub RecieveFeedbackFiles(ByVal newlySentFiles As ArrayList, ByVal filePath As String)
+    Private Sub ReceiveFeedbackFiles(ByVal newlySentFiles As ArrayList, ByVal filePath As String)
         Dim fileName As String
 
-        Dim productName As String
-        Dim lastSequenceNumber As Integer
-        Dim transactionNumber As String
-        Dim transactionDate As String
+        Dim fileEmisNumber As String
+        Dim parsedNumber As Integer
+        Dim fileTime As String
+        Dim fileDate As String
 
         Dim receivedFileName As String
         Dim productNamePart As String
-        Dim tempTransactionDate As String
+        Dim transactionCategory As String
         Dim objService As New WCFServiceProcessor
         Dim transactionFilesFeedback As Object
         Dim receivedFileCount As Integer
@@ -1181,68 +1181,68 @@ Module SASAMSInterfaceMainCMD
 
                 ' A non-negative result means the file was uploaded in this run, so feedback can't
                 ' exist yet.
-                Dim OK As Integer = newlySentFiles.BinarySearch(fileName)
-                If OK >= 0 Then
+                Dim sentIndex As Integer = newlySentFiles.BinarySearch(fileName)
+                If sentIndex >= 0 Then
                     'No need to get feedback just copied over
                     Continue For
                 Else
 
                     ' This is an old file from prev runs
                     Dim shortFileName As String
-                    Dim mainFileName As String
+                    Dim fileNamePrefix As String
                     Try
                         ' Applies the same name checks as the upload. Files that fail them are
                         ' skipped silently rather than moved.
                         shortFileName = fileName.Trim.Substring(fileName.LastIndexOf("\") + 1)
 
-                        productName = shortFileName.Substring(shortFileName.IndexOf("_") + 1)
-                        productName = productName.Remove(productName.IndexOf("_"))
-                        If productName = Nothing Then
+                        fileEmisNumber = shortFileName.Substring(shortFileName.IndexOf("_") + 1)
+                        fileEmisNumber = fileEmisNumber.Remove(fileEmisNumber.IndexOf("_"))
+                        If fileEmisNumber = Nothing Then
                             Continue For
-                        ElseIf productName.ToString = "" Then
-                            Continue For
-                        End If
-                        lastSequenceNumber = CInt(productName)
-
-                        tempTransactionDate = shortFileName.Substring(shortFileName.IndexOf("_Tx") + 3)
-                        tempTransactionDate = tempTransactionDate.Remove(tempTransactionDate.IndexOf("_"))
-                        lastSequenceNumber = CInt(tempTransactionDate)
-                        If Not (shortFileName.Contains("_" & productName & "_Tx" & tempTransactionDate & "_")) Then
+                        ElseIf fileEmisNumber = "" Then
                             Continue For
                         End If
+                        parsedNumber = CInt(fileEmisNumber)
 
-                        transactionDate = shortFileName.Remove(shortFileName.LastIndexOf("_"))
-                        transactionDate = transactionDate.Substring(transactionDate.LastIndexOf("_") + 1)
-                        lastSequenceNumber = CInt(transactionDate)
-                        If Not (transactionDate.Length = 8) Then
+                        transactionCategory = shortFileName.Substring(shortFileName.IndexOf("_Tx") + 3)
+                        transactionCategory = transactionCategory.Remove(transactionCategory.IndexOf("_"))
+                        parsedNumber = CInt(transactionCategory)
+                        If Not (shortFileName.Contains("_" & fileEmisNumber & "_Tx" & transactionCategory & "_")) Then
                             Continue For
                         End If
 
-                        transactionNumber = shortFileName.Substring(shortFileName.LastIndexOf("_") + 1)
-                        transactionNumber = transactionNumber.Remove(transactionNumber.IndexOf(".xml"))
-                        lastSequenceNumber = CInt(transactionNumber)
-                        If Not (transactionNumber.Length = 4) Then
+                        fileDate = shortFileName.Remove(shortFileName.LastIndexOf("_"))
+                        fileDate = fileDate.Substring(fileDate.LastIndexOf("_") + 1)
+                        parsedNumber = CInt(fileDate)
+                        If Not (fileDate.Length = 8) Then
                             Continue For
                         End If
 
-                        If Not (shortFileName.EndsWith("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml")) Then
+                        fileTime = shortFileName.Substring(shortFileName.LastIndexOf("_") + 1)
+                        fileTime = fileTime.Remove(fileTime.IndexOf(".xml"))
+                        parsedNumber = CInt(fileTime)
+                        If Not (fileTime.Length = 4) Then
                             Continue For
                         End If
 
-                        mainFileName = shortFileName.Remove(shortFileName.LastIndexOf("_" & productName & "_Tx" & tempTransactionDate & "_" & transactionDate & "_" & transactionNumber & ".xml"))
+                        If Not (shortFileName.EndsWith("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml")) Then
+                            Continue For
+                        End If
+
+                        fileNamePrefix = shortFileName.Remove(shortFileName.LastIndexOf("_" & fileEmisNumber & "_Tx" & transactionCategory & "_" & fileDate & "_" & fileTime & ".xml"))
 
                         Try
-                            lastSequenceNumber = CInt(mainFileName)
+                            parsedNumber = CInt(fileNamePrefix)
                             Continue For
                         Catch exc As Exception
 
                         End Try
 
-                        If mainFileName.Contains("_") Then
+                        If fileNamePrefix.Contains("_") Then
                             Continue For
                         End If
 
-                        productNamePart = mainFileName.Replace("Interface", "")
+                        productNamePart = fileNamePrefix.Replace("Interface", "")
                         If productNamePart = "" Then
                             Continue For
                         End If
@@ -1260,7 +1260,7 @@ Module SASAMSInterfaceMainCMD
                         ' "AbcInterface_123_Tx45_12345678_0001.xml" asks for the name with
                         ' "AbcInterface" replaced by the fixed feedback prefix and the rest
                         ' unchanged.
-                        receivedFileName = CStr(shortFileName.Replace(productNamePart & "Interface", "LURITSFeedbackFile"))
+                        receivedFileName = shortFileName.Replace(productNamePart & "Interface", "LURITSFeedbackFile")
                         If (ReceiveFeedbackFile(receivedFileName, IO.Path.Combine(filePath, "receiving"), productNamePart, transactionFilesFeedback)) Then
                             processedFileName = shortFileName.Replace(productNamePart & "Interface", productNamePart & "ProcessedFile")
                             ' Renaming to ProcessedFile marks the upload as answered. MoveFile
@@ -1286,7 +1286,7 @@ Module SASAMSInterfaceMainCMD
 
                         processedFileName = shortFileName.Replace(productNamePart & "Interface", "LURITSFeedbackFile")
 
-                        receivedFileName = CStr(processedFileName.Replace(".xml", ".txt"))
+                        receivedFileName = processedFileName.Replace(".xml", ".txt")
                         If (ReceiveFeedbackFile(receivedFileName, IO.Path.Combine(filePath, "errors"), productNamePart, transactionFilesFeedback)) Then
 
                             receivedFileCount += 1
