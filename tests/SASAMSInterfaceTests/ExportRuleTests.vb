@@ -14,7 +14,7 @@ Public Class ExportRuleTests
 
     Public Sub New()
         MakeDatabase(school, "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
-        MakeDatabase(control, "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
+        MakeDatabase(control, "SASAMSInterfaceVELSANIAPrj/SASAMSInterfaceControl.sql")
     End Sub
 
     ' Runs the export and gives the transaction categories of the files it wrote.

@@ -81,7 +81,7 @@ Public Class FeedbackTests
     ' control database has already processed (so nothing is exported) and whose category 7 sequence number is 2; A002 has one ANA mark row.
     Private Sub ApplyFeedback(ByVal ParamArray feedbackFiles As String())
         MakeDatabase(school, "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql", "insert into Ana2012FinalMarks (LearnerID, TSTransactionCategory, TSStatusFlag) values (2, 30, 3);")
-        MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql",
+        MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "SASAMSInterfaceVELSANIAPrj/SASAMSInterfaceControl.sql",
                      "insert into SchoolDatabases (SchoolDatabaseEMISCode, SchoolDatabaseDeploymentCode, SchoolDatabaseDeploymentDate, SchoolDatabaseExtractionFlag, SchoolDatabaseFeedbackFlag) values ('500123456', 'D1', '2026-01-10 08:00:00', 1, 1);" &
                      "insert into TransactionFiles (TransactionFileEmisCode, TransactionFileCode, TransactionFileName, TransactionFileSeqNo) values ('500123456', '7', 'SASAMSInterface_500123456_Tx07_20260101_0900.xml', 2);")
         Directory.CreateDirectory(Path.Combine(interfacePath, "receiving"))

@@ -82,7 +82,7 @@ Public Class ImportTests
     Function Import(ByVal writeFiles As Action, Optional ByVal targetSql As String = "") As String
         Dim school As String = Path.Combine(folder, "school.mdb")
         MakeDatabase(school, SchoolSchema, "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
-        MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
+        MakeDatabase(Path.Combine(folder, "SASAMSInterfaceControlSchool.mdb"), "SASAMSInterfaceVELSANIAPrj/SASAMSInterfaceControl.sql")
         Dim target As String = Path.Combine(folder, "import.mdb")
         MakeDatabase(target, SchoolSchema, targetSql)
         Dim processor As New SASamsInterfaceProcessor()

@@ -111,7 +111,7 @@ Module TestSupport
         Dim configurations As String = Path.Combine(folder, "configurations")
         Directory.CreateDirectory(configurations)
         WriteCompressed(Path.Combine(ControlFolder, "SASAMSInterfaceConfiguration.xml"), "<SASAMSInterfaceConfiguration><ConfigurationPath>" & WindowsPath(configurations) & "</ConfigurationPath></SASAMSInterfaceConfiguration>")
-        MakeDatabase(Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb"), "001_SASAMSInterfaceVELSANIAPrj/src/SASAMSInterfaceControl.sql")
+        MakeDatabase(Path.Combine(ControlFolder, "SASAMSInterfaceControlSchool.mdb"), "SASAMSInterfaceVELSANIAPrj/SASAMSInterfaceControl.sql")
         MakeDatabase(Path.Combine(folder, "school.mdb"), "stubs/Jet/SchoolDatabase.sql", "tests/SASAMSInterfaceTests/Data/SchoolData.sql")
         WriteCompressed(Path.Combine(configurations, "a-empty.xml"), SchoolConfiguration("", WindowsPath(folder, "other")))
         WriteCompressed(Path.Combine(configurations, "b-school.xml"), SchoolConfiguration(WindowsPath(folder, "school.mdb"), WindowsPath(folder, "interface")))
