@@ -121,7 +121,7 @@ Module TestSupport
     ' Runs SASAMSInterfaceCMD.exe as users start it and answers its closing key press.
     Function RunProgram() As String
         Dim configuration As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
-        Dim program As String = Path.Combine(RepositoryRoot(), "002_SASAMSInterfacePrj", "src", "bin", configuration, "net48", "SASAMSInterfaceCMD.exe")
+        Dim program As String = Path.Combine(RepositoryRoot(), "SASAMSInterfacePrj", "bin", configuration, "net48", "SASAMSInterfaceCMD.exe")
         Dim start As New ProcessStartInfo("mono", """" & program & """") With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim run As Process = Process.Start(start)
