@@ -43,8 +43,8 @@ Partial Public Class SASamsInterfaceProcessor
     End Function
 
     'function to dertermine if the old table exist in the database
-    Private Function OldTableExists() As Boolean
-        OldTableExists = False
+    Private Function ExtraMuralTableExists() As Boolean
+        ExtraMuralTableExists = False
         Dim table As New DataTable
         Try
             ' Opens only when needed, but the Finally closes the connection unconditionally. A
@@ -61,7 +61,7 @@ Partial Public Class SASamsInterfaceProcessor
                 ' Column 2 of the Tables schema rowset is TABLE_NAME, and the name match ignores
                 ' case.
                 If String.Equals(row.Item(2), "ExtraMural", StringComparison.CurrentCultureIgnoreCase) Then
-                    OldTableExists = True
+                    ExtraMuralTableExists = True
                     Exit For 'the whole for loop
                 End If
             Next
@@ -69,7 +69,7 @@ Partial Public Class SASamsInterfaceProcessor
         Finally
             dbConnection.Close()
         End Try
-        Return OldTableExists
+        Return ExtraMuralTableExists
     End Function
 
     'pick those that should be the newly registered for the learner and then add them to the xml

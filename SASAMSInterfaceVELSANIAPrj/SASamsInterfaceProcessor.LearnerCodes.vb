@@ -397,7 +397,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim columnValue As Object
         ' oldSamsTableExists is set to -1, the Visual Basic value of True, only when the old table
         ' exists. Otherwise the caller's value is left unchanged.
-        If OldTableExists() Then
+        If ExtraMuralTableExists() Then
             oldSamsTableExists = -1
             sql = "select * from ExtraMural where Learnerid = " & learnerID
             getRows(sql)

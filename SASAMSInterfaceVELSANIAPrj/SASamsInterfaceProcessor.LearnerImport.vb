@@ -411,7 +411,7 @@ Partial Public Class SASamsInterfaceProcessor
                 ' depends on IDs increasing and on no other insert into Learner_Info happening in
                 ' between.
                 tmp = New OleDbCommand("select max(ID) from learner_info", dbConnection).ExecuteScalar().ToString
-                If OldTableExists() Then
+                If ExtraMuralTableExists() Then
                     ' The parameters below are added in placeholder order. Their position in the
                     ' collection is what the activity ID indexes into, so the order must not
                     ' change.
@@ -457,7 +457,7 @@ Partial Public Class SASamsInterfaceProcessor
 
                         extraMuralCmd.Parameters.Item(activityIndex).Value = "yes"
                     Next
-                    ' OldTableExists closed the connection.
+                    ' ExtraMuralTableExists closed the connection.
                     dbConnection.Open()
                     extraMuralCmd.ExecuteNonQuery()
                     dbConnection.Close()

@@ -27,11 +27,11 @@ Partial Public Class SASamsInterfaceProcessor
                     ' Each parent gets a new ParentInformation element under topLayoutNode0.
                     ' topLayoutNode3 is then moved to its Record, so every field below lands in
                     ' that Record. The order of the calls here sets the element order in the file.
-                    topLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode0, XmlElement), "ParentInformation", Nothing, Nothing, Nothing) '30
-                    topLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "Record", "type", "4", Nothing) '31
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "EmisNumber", Nothing, Nothing, emisNumber) '31
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "LearnerNumber", Nothing, Nothing, luritsNumber) '31
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "Year", Nothing, Nothing, yearNow) '31
+                    topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode0, "ParentInformation", Nothing, Nothing, Nothing)
+                    topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Record", "type", "4", Nothing)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "EmisNumber", Nothing, Nothing, emisNumber)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "LearnerNumber", Nothing, Nothing, luritsNumber)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Year", Nothing, Nothing, yearNow)
 
                     columnValue = parentDetail.Title
                     columnValue = GetLearnerParentTitle(columnValue)
@@ -41,7 +41,7 @@ Partial Public Class SASamsInterfaceProcessor
                         columnValue = columnValue.ToString.Substring(0, 2)
                     End If
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentTitleID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentTitleID", Nothing, Nothing, columnValue)
                     columnValue = parentDetail.ParentSurname
                     ' Surnames longer than 50 characters are cut to 50. The warning logs the full
                     ' value first so the source can be corrected.
@@ -50,7 +50,7 @@ Partial Public Class SASamsInterfaceProcessor
                         columnValue = columnValue.ToString.Substring(0, 50)
                     End If
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentSurname", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentSurname", Nothing, Nothing, columnValue)
                     columnValue = parentDetail.Initials
                     ' Initials are limited to 5 characters and ID numbers to 13, using the same
                     ' warn-then-cut pattern.
@@ -59,22 +59,22 @@ Partial Public Class SASamsInterfaceProcessor
                         columnValue = columnValue.ToString.Substring(0, 5)
                     End If
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentInitials", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentInitials", Nothing, Nothing, columnValue)
                     columnValue = GetGenderId(parentDetail.Gender)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentGenderID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentGenderID", Nothing, Nothing, columnValue)
                     columnValue = GetRaceId(parentDetail.Race)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPopulationGroupID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPopulationGroupID", Nothing, Nothing, columnValue)
                     columnValue = GetLanguageID(parentDetail.HomeLanguage)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeLanguageID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeLanguageID", Nothing, Nothing, columnValue)
                     columnValue = parentDetail.ParentIDNumber
                     If columnValue.ToString.Length > 13 Then
                         writestream.WriteLine("WARNING FOR SA-SAMS The parent id number '" & columnValue & "' is invalid: Readjust to a correct id number length (learner name = " & learnerFirstName & ")")
                         columnValue = columnValue.ToString.Substring(0, 13)
                     End If
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentIDNumber", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentIDNumber", Nothing, Nothing, columnValue)
                     columnValue = GetLearnerParentRelationShip(parentDetail.RelationShip)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "RelationshipToLearnerID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "RelationshipToLearnerID", Nothing, Nothing, columnValue)
                     ' The third telephone pair is written as the cellphone. The first pair is the
                     ' home telephone, and the second pair is the work telephone.
                     columnValue = GetTelephoneNumbers(parentDetail.ThirdTelephoneCode)
@@ -82,31 +82,31 @@ Partial Public Class SASamsInterfaceProcessor
                     ' looked-up value rather than the raw field.
                     columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentCellphoneCode", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentCellphoneCode", Nothing, Nothing, columnValue)
                     columnValue = GetTelephoneNumbers(parentDetail.ThirdTelephoneNumber)
                     columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentCellphone", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentCellphone", Nothing, Nothing, columnValue)
                     columnValue = GetTelephoneNumbers(parentDetail.FirstTelephoneCode)
                     columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeTelephoneCode", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeTelephoneCode", Nothing, Nothing, columnValue)
 
                     columnValue = GetTelephoneNumbers(parentDetail.FirstTelephoneNumber)
                     columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeTelephone", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeTelephone", Nothing, Nothing, columnValue)
 
                     columnValue = GetTelephoneNumbers(parentDetail.SecondTelephoneCode)
                     columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentWorkTelephoneCode", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentWorkTelephoneCode", Nothing, Nothing, columnValue)
                     columnValue = GetTelephoneNumbers(parentDetail.SecondTelephoneNumber)
                     columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentWorkTelephone", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentWorkTelephone", Nothing, Nothing, columnValue)
                     columnValue = GetMaritalStatus(parentDetail.MaritalStatus)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentMaritalStatusID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentMaritalStatusID", Nothing, Nothing, columnValue)
 
                     ' Called between marital status and email, so anything it adds to the record
                     ' keeps that position.
@@ -114,7 +114,7 @@ Partial Public Class SASamsInterfaceProcessor
 
                     columnValue = parentDetail.EmailAddress
 
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentEmailAddress", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentEmailAddress", Nothing, Nothing, columnValue)
 
                     parentID = parentDetail.ParentID
 
@@ -145,11 +145,11 @@ Partial Public Class SASamsInterfaceProcessor
 
             For row As Integer = 0 To ds.Tables(0).Rows.Count - 1
                 'Create the parent record
-                topLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode0, XmlElement), "ParentInformation", Nothing, Nothing, Nothing) '30
-                topLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "Record", "type", "4", Nothing) '31
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "EmisNumber", Nothing, Nothing, emisNumber) '31
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "LearnerNumber", Nothing, Nothing, luritsNumber) '31
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "Year", Nothing, Nothing, yearNow) '31
+                topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode0, "ParentInformation", Nothing, Nothing, Nothing)
+                topLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Record", "type", "4", Nothing)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "EmisNumber", Nothing, Nothing, emisNumber)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "LearnerNumber", Nothing, Nothing, luritsNumber)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "Year", Nothing, Nothing, yearNow)
                 ' Values are read by row index from ds.Tables(0), which holds this learner's
                 ' parents at this point.
                 columnValue = GetItemValue(row, "Title")
@@ -161,70 +161,70 @@ Partial Public Class SASamsInterfaceProcessor
                     columnValue = columnValue.ToString.Substring(0, 2)
                 End If
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentTitleID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentTitleID", Nothing, Nothing, columnValue)
                 columnValue = GetItemValue(row, "SName")
                 If columnValue.ToString.Length > 50 Then
                     writestream.WriteLine("WARNING FOR SA-SAMS The parent  surname '" & columnValue & "' is invalid: Readjust to a surname (learner name = " & learnerFirstName & ")")
                     columnValue = columnValue.ToString.Substring(0, 50)
                 End If
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentSurname", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentSurname", Nothing, Nothing, columnValue)
                 columnValue = GetItemValue(row, "Initials")
                 If columnValue.ToString.Length > 5 Then
                     writestream.WriteLine("WARNING FOR SA-SAMS The parent initials '" & columnValue & "' is invalid: Readjust to correct length of not more than 5 characters (learner name = " & learnerFirstName & ")")
                     columnValue = columnValue.ToString.Substring(0, 5)
                 End If
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentInitials", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentInitials", Nothing, Nothing, columnValue)
                 columnValue = GetGenderId(GetItemValue(row, "Gender"))
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentGenderID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentGenderID", Nothing, Nothing, columnValue)
                 columnValue = GetRaceId(GetItemValue(row, "Race"))
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPopulationGroupID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPopulationGroupID", Nothing, Nothing, columnValue)
                 columnValue = GetLanguageID(GetItemValue(row, "Homelanguage"))
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeLanguageID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeLanguageID", Nothing, Nothing, columnValue)
                 columnValue = GetItemValue(row, "IDNumber")
                 If columnValue.ToString.Length > 13 Then
                     writestream.WriteLine("WARNING FOR SA-SAMS The parent id number '" & columnValue & "' is invalid: Readjust to a correct id number length (learner name = " & learnerFirstName & ")")
                     columnValue = columnValue.ToString.Substring(0, 13)
                 End If
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentIDNumber", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentIDNumber", Nothing, Nothing, columnValue)
                 columnValue = GetLearnerParentRelationShip(GetItemValue(row, "RelShip"))
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "RelationshipToLearnerID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "RelationshipToLearnerID", Nothing, Nothing, columnValue)
                 ' The telephone columns are read directly from the row. Tel3 is used as the
                 ' cellphone, Tel1 as home and Tel2 as work.
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel3Code"))
                 columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentCellphoneCode", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentCellphoneCode", Nothing, Nothing, columnValue)
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel3"))
                 columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentCellphone", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentCellphone", Nothing, Nothing, columnValue)
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel1Code"))
                 columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeTelephoneCode", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeTelephoneCode", Nothing, Nothing, columnValue)
 
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel1"))
                 columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentHomeTelephone", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentHomeTelephone", Nothing, Nothing, columnValue)
 
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel2Code"))
                 columnValue = CheckTelephoneCode(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentWorkTelephoneCode", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentWorkTelephoneCode", Nothing, Nothing, columnValue)
                 columnValue = GetTelephoneNumbers(ds.Tables(0).Rows(row)("Tel2"))
                 columnValue = CheckTelephoneNumber(columnValue, learnerFirstName)
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentWorkTelephone", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentWorkTelephone", Nothing, Nothing, columnValue)
                 columnValue = GetMaritalStatus(GetItemValue(row, "maritalstatus"))
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentMaritalStatusID", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentMaritalStatusID", Nothing, Nothing, columnValue)
 
                 columnValue = GetItemValue(row, "Email")
 
-                nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentEmailAddress", Nothing, Nothing, columnValue)
+                nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentEmailAddress", Nothing, Nothing, columnValue)
 
                 parentID = GetItemValue(row, "pi.ParentID")
 
@@ -256,36 +256,36 @@ Partial Public Class SASamsInterfaceProcessor
                     ' membershipStatus holds the GetTypeOfMemberID result, not row.MembershipStatus, so
                     ' the "8" test below is made on that id.
                     membershipStatus = columnValue
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "TypeOfMemberID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "TypeOfMemberID", Nothing, Nothing, columnValue)
 
                     'DATE ELECTED/APPOINTED
                     columnValue = row.DateElected
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "DateElected", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "DateElected", Nothing, Nothing, columnValue)
                     'CAPACITY
                     columnValue = GetCapacityID(row.Capacity)
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "SGBCapacityID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "SGBCapacityID", Nothing, Nothing, columnValue)
                     'STATUS OF MEMBER
                     columnValue = row.MembershipStatus
 
                     'If user is deceased use default value
                     If (membershipStatus = "8") Then
-                        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "SGBStatusID", Nothing, Nothing, "3")
+                        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "SGBStatusID", Nothing, Nothing, "3")
                     Else
                         ' An "A" status in any case gives 1; any other value, including empty,
                         ' gives 2.
                         columnValue = IIf(columnValue.ToString.Equals("A", StringComparison.InvariantCultureIgnoreCase), 1, 2)
-                        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "SGBStatusID", Nothing, Nothing, columnValue)
+                        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "SGBStatusID", Nothing, Nothing, columnValue)
                     End If
 
                     'LEVEL OF EDUCATION
                     columnValue = row.EdLevel
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "LevelOfEducationID", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "LevelOfEducationID", Nothing, Nothing, columnValue)
                     'TERM ENDS
                     columnValue = row.TermEnds
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "SGBTermEnds", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "SGBTermEnds", Nothing, Nothing, columnValue)
                     'DATE RESIGNED
                     columnValue = row.DateResigned
-                    nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "SGBDateResigned", Nothing, Nothing, columnValue)
+                    nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "SGBDateResigned", Nothing, Nothing, columnValue)
                     Exit For
                 End If
             Next

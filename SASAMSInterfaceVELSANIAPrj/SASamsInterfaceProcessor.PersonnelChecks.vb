@@ -102,18 +102,18 @@ Partial Public Class SASamsInterfaceProcessor
                 End Try
             Next
             ' StreetNo is "" when no token in the first address line is an integer.
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetNo", Nothing, Nothing, itemValue)
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetName", Nothing, Nothing, streetName)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNo", Nothing, Nothing, itemValue)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", Nothing, Nothing, streetName)
         Else
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetNo", Nothing, Nothing, "")
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetName", Nothing, Nothing, "")
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNo", Nothing, Nothing, "")
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", Nothing, Nothing, "")
         End If
         itemValue = GetItemValue(rowIndex, "pAddress2")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "Suburb", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Suburb", Nothing, Nothing, itemValue)
         itemValue = GetItemValue(rowIndex, "pAddress3")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "TownCityID", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TownCityID", Nothing, Nothing, itemValue)
         itemValue = GetItemValue(rowIndex, "pAddressCode")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "PostalCode", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostalCode", Nothing, Nothing, itemValue)
     End Sub
 
     Private Sub CreateSchoolGovernanceAddress(ByVal rowIndex As Integer)
@@ -131,18 +131,18 @@ Partial Public Class SASamsInterfaceProcessor
                     streetName = streetName & " " & splitString(index)
                 End Try
             Next
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetNo", Nothing, Nothing, itemValue)
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetName", Nothing, Nothing, streetName)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNo", Nothing, Nothing, itemValue)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", Nothing, Nothing, streetName)
         Else
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetNo", Nothing, Nothing, "")
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "StreetName", Nothing, Nothing, "")
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetNo", Nothing, Nothing, "")
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "StreetName", Nothing, Nothing, "")
         End If
         itemValue = GetItemValue(rowIndex, "pAddress2")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "Suburb", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Suburb", Nothing, Nothing, itemValue)
         itemValue = GetItemValue(rowIndex, "pAddress3")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "TownCityID", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "TownCityID", Nothing, Nothing, itemValue)
         itemValue = GetItemValue(rowIndex, "pAddressCode")
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "PostalCode", Nothing, Nothing, itemValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PostalCode", Nothing, Nothing, itemValue)
     End Sub
 
     Private Function GetCapacityID(ByVal columnValue As Object) As Object
@@ -251,7 +251,7 @@ Partial Public Class SASamsInterfaceProcessor
                         columnValue = "13"
                 End Select
             End If
-            nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "ReasonLeftID", Nothing, Nothing, columnValue)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ReasonLeftID", Nothing, Nothing, columnValue)
             ' A cause of death is only written for transaction category 16. An empty or
             ' unrecognised Mortality value is sent as 5, the same code as "unknown".
             If transactionCategoryId = "16" Then
@@ -273,7 +273,7 @@ Partial Public Class SASamsInterfaceProcessor
                     Case Else
                         columnValue = "5"
                 End Select
-                nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "CauseOfDeathID", Nothing, Nothing, columnValue)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "CauseOfDeathID", Nothing, Nothing, columnValue)
             End If
         End If
         ' ds must be back on the caller's table before the next line, because rowIndex refers
@@ -285,32 +285,32 @@ Partial Public Class SASamsInterfaceProcessor
         ElseIf columnValue = 0 Then
             columnValue = "0"
         End If
-        nextLayoutNode1 = xmlp.addChildOfChild(CType(topLayoutNode1, XmlElement), "LURITSPersonnelID", Nothing, Nothing, columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LURITSPersonnelID", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateParentPhysicalAddress(ByVal learnerParent As ParentDetails)
         Dim columnValue As Object = learnerParent.StreetAddressLineOne
         ' ParentStreetNo is always empty. Unlike the SGB address, the whole first street line
         ' goes into ParentStreetName without being split.
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentStreetNo", Nothing, Nothing, "")
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentStreetName", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentStreetNo", Nothing, Nothing, "")
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentStreetName", Nothing, Nothing, columnValue)
         columnValue = learnerParent.StreetAddressLineTwo
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentSuburb", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentSuburb", Nothing, Nothing, columnValue)
         columnValue = learnerParent.StreetAddressLineThree
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentTownCityID", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentTownCityID", Nothing, Nothing, columnValue)
         columnValue = learnerParent.StreetCode
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentStreetPostalCode", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentStreetPostalCode", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateParentPostalAddress(ByVal learnerParent As ParentDetails)
         Dim columnValue As Object = learnerParent.PostalAddressOne
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPostalAddress", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPostalAddress", Nothing, Nothing, columnValue)
         columnValue = learnerParent.PostalAddressTwo
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPostalSuburb", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPostalSuburb", Nothing, Nothing, columnValue)
         columnValue = learnerParent.PostalAddressThree
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPostalTownCityID", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPostalTownCityID", Nothing, Nothing, columnValue)
         columnValue = learnerParent.PostalCode
-        nextLayoutNode3 = xmlp.addChildOfChild(CType(topLayoutNode3, XmlElement), "ParentPostalCode", Nothing, Nothing, columnValue)
+        nextLayoutNode3 = xmlp.addChildOfChild(topLayoutNode3, "ParentPostalCode", Nothing, Nothing, columnValue)
     End Sub
 
     ''' <summary>

@@ -50,7 +50,7 @@ Partial Public Class SASamsInterfaceProcessor
         ' This flag is set before rows are filtered, so it stays True even when no row passes
         ' correctPersonnelRow.
         _dataFoundForExport = True
-        headerNode = xmlp.addChildOfChild(CType(rootNode, XmlElement), "Header", Nothing, Nothing, Nothing)
+        headerNode = xmlp.addChildOfChild(rootNode, "Header", Nothing, Nothing, Nothing)
         fileName = BuildFileName(transactionCategoryId, fileDateStamp)
         GetPersonnelLeaveOfAbsenceInBulk()
         rowIndex = 0
