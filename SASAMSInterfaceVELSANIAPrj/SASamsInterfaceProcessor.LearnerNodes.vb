@@ -38,7 +38,7 @@ Partial Public Class SASamsInterfaceProcessor
         Dim reportCycleIndex As Integer = 0
         Dim reportCycleMarkCounter As Integer = 0
         Dim subjectId As String
-        Dim testResult As Object
+        Dim columnValue As Object
         Dim counter As Integer
 
 
@@ -51,12 +51,12 @@ Partial Public Class SASamsInterfaceProcessor
         ' written and 0 is returned.
         If reportCycleIndex < ds.Tables(0).Rows.Count Then
 
-            testResult = ds.Tables(0).Rows(reportCycleIndex).Item("CycleNo")
-            If testResult Is Nothing Or testResult Is DBNull.Value Then
-                testResult = ""
+            columnValue = ds.Tables(0).Rows(reportCycleIndex).Item("CycleNo")
+            If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                columnValue = ""
             End If
 
-            reportCycleNumber = testResult
+            reportCycleNumber = columnValue
 
             ' Keeps the ReportCycles rows, because the ReportMarks query below replaces ds.
             dsPreviousPrevious = ds
@@ -93,11 +93,11 @@ Partial Public Class SASamsInterfaceProcessor
                 ' string.
                 If schoolSubjectCodeIndex < ds.Tables(0).Rows.Count Then
 
-                    testResult = ds.Tables(0).Rows(schoolSubjectCodeIndex).Item("LuritsCode")
-                    If testResult Is Nothing Or testResult Is DBNull.Value Then
-                        testResult = ""
+                    columnValue = ds.Tables(0).Rows(schoolSubjectCodeIndex).Item("LuritsCode")
+                    If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                        columnValue = ""
                     End If
-                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SubjectID", Nothing, Nothing, testResult)
+                    nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SubjectID", Nothing, Nothing, columnValue)
 
                 Else
                     nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SubjectID", Nothing, Nothing, "")
@@ -110,26 +110,26 @@ Partial Public Class SASamsInterfaceProcessor
 
                 nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "Term", Nothing, Nothing, reportCycleNumber)
 
-                testResult = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Cass")
-                If testResult Is Nothing Or testResult Is DBNull.Value Then
-                    testResult = ""
+                columnValue = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Cass")
+                If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "CassMark", Nothing, Nothing, testResult)
-                testResult = ds.Tables(0).Rows(reportCycleMarkCounter).Item("ExamMark")
-                If testResult Is Nothing Or testResult Is DBNull.Value Then
-                    testResult = ""
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "CassMark", Nothing, Nothing, columnValue)
+                columnValue = ds.Tables(0).Rows(reportCycleMarkCounter).Item("ExamMark")
+                If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamMark", Nothing, Nothing, testResult)
-                testResult = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Mark")
-                If testResult Is Nothing Or testResult Is DBNull.Value Then
-                    testResult = ""
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ExamMark", Nothing, Nothing, columnValue)
+                columnValue = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Mark")
+                If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FinalMark", Nothing, Nothing, testResult)
-                testResult = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Symbol")
-                If testResult Is Nothing Or testResult Is DBNull.Value Then
-                    testResult = ""
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FinalMark", Nothing, Nothing, columnValue)
+                columnValue = ds.Tables(0).Rows(reportCycleMarkCounter).Item("Symbol")
+                If columnValue Is Nothing Or columnValue Is DBNull.Value Then
+                    columnValue = ""
                 End If
-                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SubjectSymbol", Nothing, Nothing, testResult)
+                nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SubjectSymbol", Nothing, Nothing, columnValue)
 
                 reportCycleMarkCounter = reportCycleMarkCounter + 1
                 ' counter starts at the VB default of 0, so the return value is the number of mark
@@ -235,86 +235,86 @@ Partial Public Class SASamsInterfaceProcessor
 
     Private Sub CreatePersonalInformationNodes(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
-        testResult = GetItemValue(rowIndex, "SName")
+        columnValue = GetItemValue(rowIndex, "SName")
 
-        testResult = CheckNameOrSurname(testResult, "learner", "Surname", GetItemValue(rowIndex, "FName"))
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerSurname", Nothing, Nothing, testResult)
+        columnValue = CheckNameOrSurname(columnValue, "learner", "Surname", GetItemValue(rowIndex, "FName"))
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerSurname", Nothing, Nothing, columnValue)
         nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerPreviousSurname", Nothing, Nothing, GetItemValue(rowIndex, "PrevSName"))
 
-        testResult = GetItemValue(rowIndex, "FName")
-        testResult = CheckNameOrSurname(testResult, "learner", "first name", GetItemValue(rowIndex, "FName"))
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName1", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "FName")
+        columnValue = CheckNameOrSurname(columnValue, "learner", "first name", GetItemValue(rowIndex, "FName"))
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName1", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "SecondName")
-        testResult = CheckNameOrSurname(testResult, "learner", "second name", GetItemValue(rowIndex, "FName"))
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName2", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "SecondName")
+        columnValue = CheckNameOrSurname(columnValue, "learner", "second name", GetItemValue(rowIndex, "FName"))
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName2", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "ThirdName")
-        testResult = CheckNameOrSurname(testResult, "learner", "third name", GetItemValue(rowIndex, "FName"))
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName3", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "ThirdName")
+        columnValue = CheckNameOrSurname(columnValue, "learner", "third name", GetItemValue(rowIndex, "FName"))
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LearnerName3", Nothing, Nothing, columnValue)
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("Citizenship")
-        testResult = GetImmigrantID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ImmigrantID", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("Citizenship")
+        columnValue = GetImmigrantID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ImmigrantID", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "IDNo")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NationalIDNo", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "IDNo")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NationalIDNo", Nothing, Nothing, columnValue)
         ' Called right after the NationalIDNo node is added, so that node exists when encryptXML
         ' runs.
         xmlp.encryptXML("NationalIDNo", "lurits")
-        testResult = GetItemValue(rowIndex, "ReasonForNoIDNo")
+        columnValue = GetItemValue(rowIndex, "ReasonForNoIDNo")
 
         ' A blank reason is replaced: "0" when an ID number is present, "3" when it is not. A
         ' reason that is filled in is written as it stands.
-        If String.IsNullOrWhiteSpace(testResult.ToString()) = True Then
+        If String.IsNullOrWhiteSpace(columnValue.ToString()) = True Then
 
             If String.IsNullOrWhiteSpace(GetItemValue(rowIndex, "IDNo")) = False Then
-                testResult = "0"
+                columnValue = "0"
             Else
-                testResult = "3"
+                columnValue = "3"
             End If
 
         End If
 
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ReasonForNoIDNo", Nothing, Nothing, testResult)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ReasonForNoIDNo", Nothing, Nothing, columnValue)
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("NameDiacritics")
-        testResult = GetNameDiacriticsID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NameDiacriticsID", Nothing, Nothing, testResult)
-        testResult = ds.Tables(0).Rows(rowIndex).Item("BirthDate")
-        testResult = GetValidDate(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BirthDate", Nothing, Nothing, testResult)
-        testResult = ds.Tables(0).Rows(rowIndex).Item("Race")
-        testResult = GetPopulationGroupID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PopulationGroupID", Nothing, Nothing, testResult)
-        testResult = ds.Tables(0).Rows(rowIndex).Item("Gender")
-        testResult = GetGenderId(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "GenderID", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("NameDiacritics")
+        columnValue = GetNameDiacriticsID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NameDiacriticsID", Nothing, Nothing, columnValue)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("BirthDate")
+        columnValue = GetValidDate(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BirthDate", Nothing, Nothing, columnValue)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("Race")
+        columnValue = GetPopulationGroupID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PopulationGroupID", Nothing, Nothing, columnValue)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("Gender")
+        columnValue = GetGenderId(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "GenderID", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateLanguages(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
-        testResult = GetItemValue(rowIndex, "HomeLanguage")
-        testResult = CreateLanguageID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HomeLanguageID", Nothing, Nothing, testResult)
-        testResult = GetItemValue(rowIndex, "OtherHomeLanguage")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherHomeLanguage", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "HomeLanguage")
+        columnValue = CreateLanguageID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "HomeLanguageID", Nothing, Nothing, columnValue)
+        columnValue = GetItemValue(rowIndex, "OtherHomeLanguage")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherHomeLanguage", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "InstructionLanguage")
-        testResult = CreateLanguageID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LanguageTeachingLearningID", Nothing, Nothing, testResult)
-        testResult = GetItemValue(rowIndex, "OtherTeachingLanguage")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherTeachingLanguage", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "InstructionLanguage")
+        columnValue = CreateLanguageID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "LanguageTeachingLearningID", Nothing, Nothing, columnValue)
+        columnValue = GetItemValue(rowIndex, "OtherTeachingLanguage")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherTeachingLanguage", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "PreferredLanguage")
-        testResult = CreateLanguageID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PreferredLanguageID", Nothing, Nothing, testResult)
-        testResult = GetItemValue(rowIndex, "OtherPreferredLanguage")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherPreferredLanguage", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "PreferredLanguage")
+        columnValue = CreateLanguageID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PreferredLanguageID", Nothing, Nothing, columnValue)
+        columnValue = GetItemValue(rowIndex, "OtherPreferredLanguage")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherPreferredLanguage", Nothing, Nothing, columnValue)
 
     End Sub
 
@@ -335,92 +335,92 @@ Partial Public Class SASamsInterfaceProcessor
     Private Sub CreateOtherLearnerInfoNodes(ByVal rowIndex As Integer, ByVal gradeId As Integer, ByVal yearNow As String, ByVal luritsNumber As String, ByVal transactionCategoryId As String)
 
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
         'LEARNER PREVIOUS ENROLMENT
         CreateLearnerPreviousEnrolment(rowIndex)
 
-        testResult = GetItemValue(rowIndex, "CountryResidence")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherCountryID", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "CountryResidence")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "OtherCountryID", Nothing, Nothing, columnValue)
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("FirstProvince")
-        testResult = GetFirstProvinceIndicator(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FirstProvinceID", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("FirstProvince")
+        columnValue = GetFirstProvinceIndicator(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "FirstProvinceID", Nothing, Nothing, columnValue)
 
-        testResult = GetItemValue(rowIndex, "PreviousPlacementofSchool")
-        testResult = GetPrePrimaryProgrammeID(testResult, gradeId)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrePrimaryProgrammeID", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "PreviousPlacementofSchool")
+        columnValue = GetPrePrimaryProgrammeID(columnValue, gradeId)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "PrePrimaryProgrammeID", Nothing, Nothing, columnValue)
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("Boarder")
-        testResult = CreateBoarderID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderID", Nothing, Nothing, testResult)
-        testResult = GetItemValue(rowIndex, "BoarderNumber")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderNumber", Nothing, Nothing, testResult)
-        testResult = GetItemValue(rowIndex, "BoarderHostel")
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderHostel", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("Boarder")
+        columnValue = CreateBoarderID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderID", Nothing, Nothing, columnValue)
+        columnValue = GetItemValue(rowIndex, "BoarderNumber")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderNumber", Nothing, Nothing, columnValue)
+        columnValue = GetItemValue(rowIndex, "BoarderHostel")
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "BoarderHostel", Nothing, Nothing, columnValue)
 
         'if the transaction is an update (4) then don't do anything with the SG.
         'if the transaction is not an update (4) then populate the SG info
         If (transactionCategoryId <> "4") Then
 
-            testResult = ds.Tables(0).Rows(rowIndex).Item("SGRegister")
-            testResult = CreateSocialGrantID(testResult)
-            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SocialGrantRegisterID", Nothing, Nothing, testResult)
-            testResult = ds.Tables(0).Rows(rowIndex).Item("SGReceive")
-            testResult = CreateSocialGrantReceiveID(testResult)
-            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SocialGrantReceiveID", Nothing, Nothing, testResult)
+            columnValue = ds.Tables(0).Rows(rowIndex).Item("SGRegister")
+            columnValue = CreateSocialGrantID(columnValue)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SocialGrantRegisterID", Nothing, Nothing, columnValue)
+            columnValue = ds.Tables(0).Rows(rowIndex).Item("SGReceive")
+            columnValue = CreateSocialGrantReceiveID(columnValue)
+            nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SocialGrantReceiveID", Nothing, Nothing, columnValue)
 
         End If
 
         'LEARNER GRANTS - even though this method is called here, the method should be called before the social grant information is retreived
         CreateLearnerGrants(rowIndex, yearNow, luritsNumber)
 
-        testResult = GetItemValue(rowIndex, "Transport")
+        columnValue = GetItemValue(rowIndex, "Transport")
         ' A blank transport value is written as "0".
-        If (String.IsNullOrWhiteSpace(testResult)) Then
-            testResult = "0"
+        If (String.IsNullOrWhiteSpace(columnValue)) Then
+            columnValue = "0"
         End If
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ModeOfTransportID", Nothing, Nothing, testResult)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "ModeOfTransportID", Nothing, Nothing, columnValue)
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("PSNP")
-        testResult = CreateNutritionProgrammeID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NutritionProgrammeID", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("PSNP")
+        columnValue = CreateNutritionProgrammeID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "NutritionProgrammeID", Nothing, Nothing, columnValue)
 
     End Sub
 
     Private Sub CreateGradeID(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
-        testResult = GetItemValue(rowIndex, "Grade")
-        testResult = GetGradeID(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "GradeID", Nothing, Nothing, testResult)
+        columnValue = GetItemValue(rowIndex, "Grade")
+        columnValue = GetGradeID(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "GradeID", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateDateRegisteredAtSchool(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("TheDate")
-        testResult = GetDateRegisteredAtSchool(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "DateRegistered", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("TheDate")
+        columnValue = GetDateRegisteredAtSchool(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "DateRegistered", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateLSENStatusID(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
 
-        testResult = ds.Tables(0).Rows(rowIndex).Item("LSENStatus")
-        testResult = GetSNEStatus(testResult)
-        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SNEStatusID", Nothing, Nothing, testResult)
+        columnValue = ds.Tables(0).Rows(rowIndex).Item("LSENStatus")
+        columnValue = GetSNEStatus(columnValue)
+        nextLayoutNode1 = xmlp.addChildOfChild(topLayoutNode1, "SNEStatusID", Nothing, Nothing, columnValue)
     End Sub
 
     Private Sub CreateReasonLeftAndMortalityID(ByVal rowIndex As Integer)
 
-        Dim testResult As Object
+        Dim columnValue As Object
         Dim accessionNo As String
-        testResult = GetItemValue(rowIndex, "AccessionNo")
-        accessionNo = testResult
+        columnValue = GetItemValue(rowIndex, "AccessionNo")
+        accessionNo = columnValue
 
         ' Reason left is written before mortality, which fixes their order in the record.
         CreateReasonLeft(accessionNo)
